@@ -1,0 +1,10 @@
+namespace Calendar_NET
+{
+	public enum CalendarEventRepeatPeriod
+	{
+		Daily					= 0,
+		Weekly					= 1,
+		Monthly					= 2,
+		Yearly					= 3
+	}
+}

@@ -1,0 +1,9 @@
+namespace WebMail
+{
+	public class ErrorScreen  
+	{
+		#region Controls
+		protected System.Web.UI.WebControls.Label lblError;
+		#endregion
+	}
+}

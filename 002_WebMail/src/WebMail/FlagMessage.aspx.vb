@@ -1,0 +1,200 @@
+Imports ADVIMAP4Lib
+Namespace WebMail
+''' <summary>
+''' Flags or unflags the selected messages on the IMAP server, then redirects back to the message
+''' list that sent the request.
+''' </summary>
+Public Class FlagMessage
+    Inherits System.Web.UI.Page
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    ''' <summary>
+    ''' The query string "search" chooses the cross-folder path, "markAs" is "flagged" or
+    ''' "unflagged", and "ctrlArray" is a comma-separated UID list. The server and the credentials
+    ''' come from session.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Dim Ctrl, Ctrls, Ctrlss, Count, Count2, arr, arr2, Element1 As Object
+        Dim IMAP4ServerName As New IMAP4()
+        IMAP4ServerName.ServerName = Session("IMAP4ServerName")
+        ' Port and timeout are read as strings from appSettings and converted when assigned.
+        IMAP4ServerName.Port = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Port")
+        IMAP4ServerName.Timeout = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Timeout")
+        IMAP4ServerName.UserName = Session("User_Name")
+        IMAP4ServerName.Password = Session("Password")
+        Dim CntVariable, ArrayLenVar
+        CntVariable = 0
+        If Request.QueryString("search") = "yes" Then
+            If Request.QueryString("ctrlArray") <> "" Then
+                Ctrlss = Split(Request.QueryString("ctrlArray"), ",")
+                ' This is the highest index of the selected UIDs, so "5,9" gives 1. Matching stops
+                ' once every selected UID has been used.
+                ArrayLenVar = UBound(Ctrlss)
+                ' Session("Array2D") holds one column per search hit, with the mailbox name in row
+                ' 0 and the UID in row 1.
+                arr2 = Session("Array2D")
+                Count2 = UBound(arr2, 2)
+                For Count = 0 To Count2
+                    ' Selected UIDs are matched in column order, so ctrlArray must list them in
+                    ' the same order as Array2D.
+                    If CntVariable <= ArrayLenVar Then
+                        If arr2(1, Count) = Ctrlss(CntVariable) Then
+                            Ctrl = arr2(0, Count)
+                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
+                            ' Each hit may be in a different folder, so the mailbox is set for
+                            ' every message before the fetch.
+                            IMAP4ServerName.MailBoxName = Ctrl
+                            IMAP4ServerName.DataItems = "GetHeader"
+                            arr = IMAP4ServerName.UIDFetch
+                            ' On a server error the reason text becomes the whole response and no
+                            ' redirect follows.
+                            If IMAP4ServerName.IsError = 1 Then
+                                Response.Write(IMAP4ServerName.ErrorReason)
+                                Response.End()
+                            End If
+                            For Each Element1 In arr
+                                ' UCase makes the match ignore case. InStr returns 0 when \Flagged
+                                ' is absent, which tests as False.
+                                If InStr(UCase(Element1.Flags), "\FLAGGED") Then
+                                    If Request.QueryString("markAs") = "unflagged" Then
+                                        ' "-flags" removes only \Flagged and leaves the message's
+                                        ' other flags.
+                                        IMAP4ServerName.DataItems = "-flags"
+                                        If Request.QueryString("ctrlArray") <> "" Then
+                                            IMAP4ServerName.MailBoxName = Ctrl
+                                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
+                                            IMAP4ServerName.DataItemValues = "\Flagged"
+                                            arr = IMAP4ServerName.UIDStore
+                                        Else
+                                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
+                                            IMAP4ServerName.DataItemValues = "\Flagged"
+                                            arr = IMAP4ServerName.UIDStore
+                                        End If
+                                        If Session("ShowAllMails") = "yes" Then
+                                            ' FileName must already carry a query string because
+                                            ' the parameters are appended with "&". NextCount and
+                                            ' BackCount keep the user on the same page of the
+                                            ' list.
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes")
+                                        Else
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged")
+                                        End If
+                                    End If
+                                Else
+                                    If Request.QueryString("markAs") = "flagged" Then
+                                        ' "+flags" adds \Flagged without replacing other flags.
+                                        ' The mailbox is still the one set for this hit.
+                                        IMAP4ServerName.DataItems = "+flags"
+                                        If Request.QueryString("ctrlArray") <> "" Then
+                                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
+                                            IMAP4ServerName.DataItemValues = "\Flagged"
+                                            arr = IMAP4ServerName.UIDStore
+                                        Else
+                                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
+                                            IMAP4ServerName.DataItemValues = "\Flagged"
+                                            arr = IMAP4ServerName.UIDStore
+                                        End If
+                                        If Session("ShowAllMails") = "yes" Then
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes")
+                                        Else
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged")
+                                        End If
+                                    End If
+                                End If
+                            Next
+                            ' This advances only after a match, so the next selected UID is
+                            ' compared with later columns.
+                            CntVariable = CntVariable + 1
+                        End If
+                    End If
+                Next
+            End If
+        Else
+
+            ' Outside search, all selected UIDs belong to the current folder held in session.
+            IMAP4ServerName.MailBoxName = Session("MailboxName")
+            IMAP4ServerName.DataItems = "GetHeader"
+            If Request.QueryString("ctrlArray") <> "" Then
+                Ctrls = Replace(Request.QueryString("ctrlArray"), ",", "")
+                IMAP4ServerName.MessageNumberOrUid = Ctrls
+                arr = IMAP4ServerName.UIDFetch
+            Else
+                ' With no selection, the target is the message currently open.
+                IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
+                arr = IMAP4ServerName.UIDFetch
+            End If
+            If IMAP4ServerName.IsError = 1 Then
+                Response.Write(IMAP4ServerName.ErrorReason)
+                Response.End()
+            End If
+            For Each Element1 In arr
+                If InStr(UCase(Element1.Flags), "\FLAGGED") Then
+                    If Request.QueryString("markAs") = "unflagged" Then
+                        IMAP4ServerName.DataItems = "-flags"
+                        If Request.QueryString("ctrlArray") <> "" Then
+                            IMAP4ServerName.MessageNumberOrUid = Ctrls
+                            IMAP4ServerName.DataItemValues = "\Flagged"
+                            arr = IMAP4ServerName.UIDStore
+                        Else
+                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
+                            IMAP4ServerName.DataItemValues = "\Flagged"
+                            arr = IMAP4ServerName.UIDStore
+                        End If
+                        If Session("ShowAllMails") = "yes" Then
+                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes")
+                        Else
+                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged")
+                        End If
+                    End If
+                Else
+                    If Request.QueryString("markAs") = "flagged" Then
+                        IMAP4ServerName.DataItems = "+flags"
+                        If Request.QueryString("ctrlArray") <> "" Then
+                            IMAP4ServerName.MessageNumberOrUid = Ctrls
+                            IMAP4ServerName.DataItemValues = "\Flagged"
+                            arr = IMAP4ServerName.UIDStore
+                        Else
+                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
+                            IMAP4ServerName.DataItemValues = "\Flagged"
+                            arr = IMAP4ServerName.UIDStore
+                        End If
+                        If Session("ShowAllMails") = "yes" Then
+                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes")
+                        Else
+                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged")
+                        End If
+                    End If
+                End If
+            Next
+        End If
+        ' This is reached when no store was sent, for example when every message already had the
+        ' requested state. The list is then shown without a MarkAs parameter.
+        If Session("ShowAllMails") = "yes" Then
+            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&showAllMails=yes")
+        Else
+            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount"))
+        End If
+        IMAP4ServerName = Nothing
+        GC.Collect()
+    End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,137 @@
+/*
+ * Builds the site's Settings object once and keeps it in application state under
+ * "webmail_settings", so every later Create call in any request returns that same cached instance.
+ * The plain overloads read settings from the data folder. The url overload also copies a matching
+ * domain's values over the common, webmail, contacts and calendar sections before caching. Reset
+ * drops the cached entry, and it is the only way shown here to make the next Create build a fresh
+ * object, for example after settings are saved.
+ */
+using System.Web;
+using System.Web.UI;
+
+namespace WebMail
+{
+    public class SettingsCreator : Control
+    {
+        #region Methods
+
+        /// <summary>
+        /// Uses the folder from Utils.GetDataFolderPath, which matters only when no cached object
+        /// exists yet.
+        /// </summary>
+        public Settings Create()
+        {
+            return Create(Utils.GetDataFolderPath());
+        }
+
+        public Settings Create(string dataFolder)
+        {
+            // This instance is used only to call CreateInstance on; it is then replaced by either
+            // the cached object or the one CreateInstance returns.
+            Settings settings = new Settings();
+
+            // When Context is null, nothing is read from or added to the cache, so each call
+            // builds a new object.
+            if (Context != null && Context.Application["webmail_settings"] != null)
+            {
+                settings = (Settings)Context.Application["webmail_settings"];
+            }
+            else
+            {
+                settings = settings.CreateInstance(dataFolder);
+                if (Context != null)
+                {
+                    Context.Application.Add("webmail_settings", settings);
+                }
+            }
+
+            return settings;
+        }
+
+        /// <summary>
+        /// Domain values are applied only when the cache is empty. Once an object is cached, the
+        /// url is ignored, and the domain that built the cache applies to every caller. This
+        /// overload reads Context without a null test, so it needs a request.
+        /// </summary>
+        public Settings Create(string dataFolder, string url)
+        {
+            Settings settings = new Settings();
+            if (Context.Application["webmail_settings"] != null)
+            {
+                settings = (Settings)Context.Application["webmail_settings"];
+            }
+            else
+            {
+                Domain dom = Domain.GetDomainByUrl(url);
+
+                Reset();
+                settings = settings.CreateInstance(dataFolder);
+
+                // When no domain matches the url, the object read from the data folder is cached
+                // unchanged.
+                if (dom != null)
+                {
+                    settings.Common.SiteName = dom.SiteName;
+                    settings.Common.DefaultTimeZone = (short) dom.DefUserTimezone;
+                    settings.Common.DefaultLanguage = dom.Lang;
+                    settings.Common.AllowRegistration = dom.AllowRegistration;
+                    settings.Common.AllowPasswordReset = dom.AllowPasswordReset;
+
+                    settings.Webmail.IncomingMailProtocol = dom.MailIncomingProtocol;
+                    settings.Webmail.IncomingMailServer = dom.MailIncomingHost;
+                    settings.Webmail.IncomingMailPort = dom.MailIncomingPort;
+
+                    settings.Webmail.OutgoingMailServer = dom.MailOutgoingHost;
+                    settings.Webmail.OutgoingMailPort = dom.MailOutgoingPort;
+                    settings.Webmail.ReqSmtpAuth = dom.MailOutgoingAuthentication;
+                    settings.Webmail.MailsPerPage = dom.MsgsPerPage;
+                    settings.Webmail.DefaultSkin = dom.Skin;
+                    settings.Webmail.Layout = dom.Layout;
+                    settings.Webmail.OutgoingMailLogin = dom.MailOutgoingLogin;
+                    settings.Webmail.OutgoingMailPassword = dom.MailOutgoingPassword;
+                    settings.Webmail.OutgoingMailUseSSL = dom.MailOutgoingUseSSL;
+                    settings.Webmail.OutgoingSendingMethod = dom.MailOutgoingSendingMethod;
+
+                    settings.Webmail.UserQuota = dom.UserQuota;
+                    settings.Webmail.AllowWebMail = dom.AllowWebMail;
+                    settings.Webmail.AllowUsersChangeInterfaceSettings = dom.AllowChangeInterfaceSettings;
+                    settings.Webmail.AllowUsersChangeAccountSettings = dom.AllowChangeAccountSettings;
+                    settings.Webmail.AllowUsersAddNewAccounts = dom.AllowUsersAddAccounts;
+                    settings.Webmail.MailsPerPage = dom.MsgsPerPage;
+                    settings.Webmail.DefaultSkin = dom.Skin;
+                    settings.Webmail.Savemail = dom.SaveMail;
+                    settings.Webmail.AutoCheckMailInterval = dom.AutoCheckMailInterval;
+
+                    settings.Contacts.AllowContacts = dom.AllowContacts;
+                    settings.Contacts.ContactsPerPage = dom.ContactsPerPage;
+                    settings.Contacts.GlobalABVisibility = dom.GlobalAddrBook;
+
+                    settings.Calendar.AllowCalendar = dom.AllowCalendar;
+                    settings.Calendar.WeekStartsOn = dom.CalWeekStartsOn;
+                    settings.Calendar.ShowWeekends = dom.CalShowWeekends;
+                    settings.Calendar.WorkdayStarts = dom.CalWorkdayStarts;
+                    settings.Calendar.WorkdayEnds = dom.CalWorkdayEnds;
+                    settings.Calendar.ShowWorkDay = dom.CalShowWorkday;
+                    settings.Calendar.DefaultTab = dom.CalDefaultTab;
+                }
+                Context.Application.Add("webmail_settings", settings);
+            }
+
+            return settings;
+        }
+        
+        /// <summary>
+        /// Removes the cached object so the next Create call rebuilds it from the data folder; the
+        /// domain edit page calls this after saving global settings.
+        /// </summary>
+        public void Reset()
+        {
+            if (Context.Application["webmail_settings"] != null)
+            {
+                Context.Application.Remove("webmail_settings");
+            }
+        }
+        
+        #endregion
+    }
+}

@@ -1,0 +1,52 @@
+using System;
+using System.Globalization;
+using System.Web;
+using System.Web.SessionState;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+using System.Web.UI.HtmlControls;
+using System.IO;
+using WebMail;
+namespace WebMailPro
+{
+	/// <summary>
+	/// Summary description for download_message.
+	/// </summary>
+	public class download_message : System.Web.UI.Page
+	{
+		protected System.Web.UI.HtmlControls.HtmlForm Form1;
+
+		protected void Page_Load(object sender, System.EventArgs e)
+		{
+            if (Session["AUTH"] == null)
+            {
+                Response.Redirect("../../Login.aspx", true);
+            }
+            string Idz = Request["id"];
+            if (!string.IsNullOrEmpty(Idz))//确认是否存在该变量
+            {
+                string[] idl = Idz.Split(new[] {"----"}, StringSplitOptions.None);
+                if (idl.Length > 1)
+                {//是要下载该邮件
+                    string path = idl[1];
+                    if (File.Exists(path))
+                    {
+                        var fStream = File.ReadAllBytes(path);
+
+                        Response.Clear();
+                        Response.ContentType = "application/octet-stream";
+                        Response.AddHeader("Accept-Ranges", "bytes");
+                        Response.AddHeader("Content-Length",
+                                           fStream.Length.ToString(CultureInfo.InvariantCulture));
+                        Response.AddHeader("Content-Disposition",
+                                           string.Format("attachment; filename=\"{0}.eml\"",
+                                                         Path.GetFileNameWithoutExtension(path)));
+                        Response.AddHeader("Content-Transfer-Encoding", "binary");
+                        Response.BinaryWrite(fStream);
+                        Response.Flush();
+                    }
+                }
+            }
+		}
+	}
+}
