@@ -64,7 +64,7 @@ service lmtp {
 }
 CONF
 touch /etc/dovecot/local.users
-for u in alice bob; do   # the local mail users the tests log in with (password = user name)
+for u in alice bob carol dave; do   # the local mail users the tests log in with (password = user name)
 	grep -q "^$u:" /etc/dovecot/local.users || echo "$u:{PLAIN}$u:5000:5000::/var/mail/vhosts/$u" >> /etc/dovecot/local.users
 done
 chown root:dovecot /etc/dovecot/local.users && chmod 640 /etc/dovecot/local.users
