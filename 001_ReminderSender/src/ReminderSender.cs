@@ -254,7 +254,7 @@ namespace ReminderSender
 
 				string body_txt = CreateReminderTextBody(account.Email, eventName, date, calendarName, eventText, reminderUrl);
 
-				string subject = string.Format("{0} {1} {2} {3}{4}, {5} {6} {7:D2}", _res.GetString("Event"), eventName, _res.GetString("ReminderEventBegin"), _weekDays[date.DayOfWeek].ToString(), date.Day, _months[date.Month - 1], date.Hour, date.Minute);
+				string subject = string.Format("{0} {1} {2}{3}, {4} {5} {6:D2}:{7:D2}", _res.GetString("Event"), eventName, _res.GetString("ReminderEventBegin"), _weekDays[date.DayOfWeek].ToString(), date.Day, _months[date.Month - 1], date.Hour, date.Minute);
 
 				if (SendReminderMessage(account, subject, body, body_txt))
 				{
@@ -429,8 +429,8 @@ namespace ReminderSender
 				if (weekDay[i])
 				{
 					weekDays[j] = i;
-					newdates[j] = new DateTime(startDate.Year, startDate.Month, startDate.Day - (currentDayNumber - i), startDate.Hour, startDate.Minute, startDate.Second);
-					currentDates[j] = new DateTime(currentEventDate.Year, currentEventDate.Month, currentEventDate.Day - (currentDayNumber - i), currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
+					newdates[j] = startDate.AddDays(i - currentDayNumber);
+					currentDates[j] = currentEventDate.AddDays(i - currentDayNumber);
 					j++;
 				}
 			}
@@ -498,7 +498,7 @@ namespace ReminderSender
 
 					case (int)Periods.Month:
 					case (int)Periods.Year:
-						if (repeatDataRow["week_number"] != DBNull.Value)
+						if (repeatDataRow["week_number"] == DBNull.Value)
 						{
 							bool correctDay = true;
 
@@ -527,7 +527,7 @@ namespace ReminderSender
 								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay.AddMonths(counter * repeatOrder);
 								DateTime TimeFromFirstMonthDay1 = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
 								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1.AddMonths(counter * repeatOrder);
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod, Convert.ToInt16(eventDataRow["week_number"]), weekDays[0]);
+								nextDate = GetDateInMonth(monthAfterRepeatPeriod, weekNumber, weekDays[0]);
 
 							}
 							else
@@ -540,7 +540,7 @@ namespace ReminderSender
 								TimeFromFirstMonthDay1 = TimeFromFirstMonthDay1.AddYears(counter * repeatOrder);
 								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1.AddMonths(1);
 
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod, Convert.ToInt16(eventDataRow["week_number"]), weekDays[0]);
+								nextDate = GetDateInMonth(monthAfterRepeatPeriod, weekNumber, weekDays[0]);
 							}
 						}
 						break;

@@ -1,0 +1,124 @@
+using System;
+using System.Data;
+using MySql.Data.MySqlClient;
+
+namespace WebMail
+{
+	/// <summary>
+	/// The web mail's tables on the database of the settings (MySQL/MariaDB). Connect before the
+	/// Select/Update calls and Disconnect after them; every table name takes the settings' DbPrefix.
+	/// </summary>
+	public class DbManager
+	{
+		protected readonly string _connectionString;
+		protected readonly string _prefix;
+		protected MySqlConnection _connection;
+
+		public DbManager(Settings settings)
+		{
+			_connectionString = GetConnectionString(settings);
+			_prefix = settings.Common.DbPrefix;
+		}
+
+		public static string GetConnectionString(Settings settings)
+		{
+			MySqlConnectionStringBuilder builder = new MySqlConnectionStringBuilder();
+			builder.Server = settings.Common.DbHost;
+			builder.Database = settings.Common.DbName;
+			builder.UserID = settings.Common.DbLogin;
+			builder.Password = settings.Common.DbPassword;
+			builder.SslMode = MySqlSslMode.None;
+			builder.CharacterSet = "utf8mb4";
+			return builder.ConnectionString;
+		}
+
+		public void Connect()
+		{
+			try
+			{
+				_connection = new MySqlConnection(_connectionString);
+				_connection.Open();
+			}
+			catch (MySqlException ex)
+			{
+				throw new WebMailDatabaseException(ex.Message, ex);
+			}
+		}
+
+		public void Disconnect()
+		{
+			if (_connection != null) _connection.Close();
+			_connection = null;
+		}
+
+		/// <summary>
+		/// Runs sql with its parameters given as name, value, name, value ...
+		/// </summary>
+		protected DataTable ExecuteQuery(string sql, params object[] pars)
+		{
+			DataTable table = new DataTable();
+			using (MySqlCommand cmd = CreateCommand(sql, pars))
+			using (MySqlDataAdapter adapter = new MySqlDataAdapter(cmd))
+			{
+				Run(() => adapter.Fill(table));
+			}
+			return table;
+		}
+
+		protected int ExecuteNonQuery(string sql, params object[] pars)
+		{
+			using (MySqlCommand cmd = CreateCommand(sql, pars))
+			{
+				int result = 0;
+				Run(() => { result = cmd.ExecuteNonQuery(); });
+				return result;
+			}
+		}
+
+		protected object ExecuteScalar(string sql, params object[] pars)
+		{
+			using (MySqlCommand cmd = CreateCommand(sql, pars))
+			{
+				object result = null;
+				Run(() => { result = cmd.ExecuteScalar(); });
+				return result;
+			}
+		}
+
+		private MySqlCommand CreateCommand(string sql, object[] pars)
+		{
+			MySqlCommand cmd = new MySqlCommand(sql.Replace("#__", _prefix), _connection);
+			for (int i = 0; i + 1 < pars.Length; i += 2)
+			{
+				cmd.Parameters.AddWithValue((string)pars[i], pars[i + 1] ?? DBNull.Value);
+			}
+			return cmd;
+		}
+
+		private static void Run(Action action)
+		{
+			try
+			{
+				action();
+			}
+			catch (MySqlException ex)
+			{
+				throw new WebMailDatabaseException(ex.Message, ex);
+			}
+		}
+
+		public Account SelectAccountData(int id_acct)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_accounts WHERE id_acct = @id_acct", "@id_acct", id_acct);
+			return table.Rows.Count > 0 ? Account.Parse(table.Rows[0]) : null;
+		}
+	}
+
+	public class DbManagerCreator
+	{
+		public DbManager CreateDbManager(string dataFolder)
+		{
+			return new DbManager(new Settings().CreateInstance(dataFolder));
+		}
+	}
+}

@@ -1,0 +1,43 @@
+using System;
+using System.Configuration;
+using System.IO;
+using System.Web;
+
+namespace WebMail
+{
+	public class Utils
+	{
+		/// <summary>
+		/// The data folder: Settings.DataFolder when a program outside the site set it, else the
+		/// web.config value dataFolderPath, taken from the site's root when it is relative.
+		/// </summary>
+		public static string GetDataFolderPath()
+		{
+			if (Settings.DataFolder != null) return Settings.DataFolder;
+			string path = ConfigurationManager.AppSettings["dataFolderPath"] ?? "App_Data";
+			if (!Path.IsPathRooted(path) && HttpRuntime.AppDomainAppPath != null)
+			{
+				path = Path.Combine(HttpRuntime.AppDomainAppPath, path);
+			}
+			return path;
+		}
+
+		public static string GetLogFilePath()
+		{
+			return Path.Combine(Path.Combine(GetDataFolderPath(), "logs"), "log.txt");
+		}
+
+		/// <summary>
+		/// Text as the database returns it; the storage keeps text as it is.
+		/// </summary>
+		public static string ConvertFromDBString(DbManager dbm, string value)
+		{
+			return value;
+		}
+
+		public static string EncodeHtml(string value)
+		{
+			return HttpUtility.HtmlEncode(value);
+		}
+	}
+}

@@ -1,0 +1,20 @@
+using System;
+
+namespace WebMail
+{
+	public class WebMailException : Exception
+	{
+		public WebMailException() { }
+		public WebMailException(string message) : base(message) { }
+		public WebMailException(string message, Exception inner) : base(message, inner) { }
+		public WebMailException(Exception inner) : base(inner.Message, inner) { }
+	}
+
+	public class WebMailDatabaseException : WebMailException
+	{
+		public WebMailDatabaseException() { }
+		public WebMailDatabaseException(string message) : base(message) { }
+		public WebMailDatabaseException(string message, Exception inner) : base(message, inner) { }
+		public WebMailDatabaseException(Exception inner) : base(inner) { }
+	}
+}

@@ -1,0 +1,174 @@
+// Stand-in for the outside mail component (see MailBee.csproj): the MIME message types the project uses,
+// kept as plain values and turned into (or read from) a MimeKit message at the edges.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+using MimeKit;
+
+namespace MailBee.Mime
+{
+	public enum MailTransferEncoding { None, Raw7bit, Raw8bit, QuotedPrintable, Base64 }
+
+	public enum NewAttachmentOptions { None }
+
+	public class EmailAddress
+	{
+		public string Email = string.Empty;
+		public string DisplayName = string.Empty;
+
+		public EmailAddress() { }
+		public EmailAddress(string email) { AsString = email; }
+		public EmailAddress(string email, string displayName) { Email = email ?? string.Empty; DisplayName = displayName ?? string.Empty; }
+
+		/// <summary>"Name" &lt;address&gt;, or the address alone; setting it parses such text.</summary>
+		public string AsString
+		{
+			get { return ToMailbox().ToString(); }
+			set
+			{
+				MailboxAddress box;
+				if (!string.IsNullOrEmpty(value) && MailboxAddress.TryParse(value, out box)) { Email = box.Address; DisplayName = box.Name ?? string.Empty; }
+				else { Email = value ?? string.Empty; DisplayName = string.Empty; }
+			}
+		}
+
+		public override string ToString() { return AsString; }
+
+		internal MailboxAddress ToMailbox() { return new MailboxAddress(DisplayName, Email); }
+	}
+
+	public class EmailAddressCollection : IEnumerable
+	{
+		private readonly List<EmailAddress> _items = new List<EmailAddress>();
+
+		public EmailAddressCollection() { }
+		public EmailAddressCollection(string addresses) { AsString = addresses; }
+
+		public int Count { get { return _items.Count; } }
+		public EmailAddress this[int index] { get { return _items[index]; } }
+		public void Add(EmailAddress address) { _items.Add(address); }
+		public IEnumerator GetEnumerator() { return _items.GetEnumerator(); }
+
+		/// <summary>The addresses joined by ", "; setting it parses a comma or semicolon separated list.</summary>
+		public string AsString
+		{
+			get { return string.Join(", ", _items.ConvertAll(a => a.AsString).ToArray()); }
+			set
+			{
+				_items.Clear();
+				InternetAddressList list;
+				if (string.IsNullOrEmpty(value) || !InternetAddressList.TryParse(value.Replace(';', ','), out list)) return;
+				foreach (MailboxAddress box in list.Mailboxes) _items.Add(new EmailAddress(box.Address, box.Name));
+			}
+		}
+
+		public override string ToString() { return AsString; }
+
+		internal InternetAddressList ToList()
+		{
+			InternetAddressList list = new InternetAddressList();
+			foreach (EmailAddress a in _items) list.Add(a.ToMailbox());
+			return list;
+		}
+	}
+
+	public class TextBodyPart
+	{
+		public string ContentType = "text/plain";
+		public string Charset = "utf-8";
+		public MailTransferEncoding TransferEncoding = MailTransferEncoding.None;
+		public string Text = string.Empty;
+	}
+
+	public class BodyPartCollection
+	{
+		internal readonly List<TextBodyPart> Items = new List<TextBodyPart>();
+
+		public TextBodyPart Add(string contentType)
+		{
+			TextBodyPart part = new TextBodyPart { ContentType = contentType };
+			Items.Add(part);
+			return part;
+		}
+	}
+
+	public class Attachment
+	{
+		public byte[] Data = new byte[0];
+		public string FilenameOriginal = string.Empty;
+		public string ContentType = "application/octet-stream";
+	}
+
+	public class AttachmentCollection
+	{
+		internal readonly List<Attachment> Items = new List<Attachment>();
+
+		public int Count { get { return Items.Count; } }
+		public Attachment this[int index] { get { return Items[index]; } }
+
+		public void Add(byte[] data, string filename, string contentId, string contentType, object headers, NewAttachmentOptions options, MailTransferEncoding encoding)
+		{
+			Items.Add(new Attachment { Data = data, FilenameOriginal = filename, ContentType = contentType ?? MimeTypes.GetMimeType(filename) });
+		}
+	}
+
+	public class MailMessage
+	{
+		private EmailAddress _from = new EmailAddress();
+		private EmailAddressCollection _to = new EmailAddressCollection();
+		private readonly BodyPartCollection _bodyParts = new BodyPartCollection();
+		private readonly AttachmentCollection _attachments = new AttachmentCollection();
+
+		public EmailAddress From { get { return _from; } set { _from = value ?? new EmailAddress(); } }
+		public EmailAddressCollection To { get { return _to; } set { _to = value ?? new EmailAddressCollection(); } }
+		public string Subject = string.Empty;
+		public DateTime Date = DateTime.Now;
+		public string Charset = "utf-8";
+		public string BodyPlainText = string.Empty;
+		public string BodyHtmlText = string.Empty;
+		public BodyPartCollection BodyParts { get { return _bodyParts; } }
+		public AttachmentCollection Attachments { get { return _attachments; } }
+
+		/// <summary>Builds the MimeKit message that a transport sends.</summary>
+		public MimeMessage ToMimeMessage()
+		{
+			MimeMessage msg = new MimeMessage();
+			msg.From.Add(_from.ToMailbox());
+			msg.To.AddRange(_to.ToList());
+			msg.Subject = Subject;
+			msg.Date = Date;
+
+			Multipart alternative = new Multipart("alternative");
+			if (!string.IsNullOrEmpty(BodyPlainText)) alternative.Add(Text("text/plain", Charset, BodyPlainText));
+			if (!string.IsNullOrEmpty(BodyHtmlText)) alternative.Add(Text("text/html", Charset, BodyHtmlText));
+			foreach (TextBodyPart part in _bodyParts.Items) alternative.Add(Text(part.ContentType, part.Charset, part.Text));
+			MimeEntity body = alternative.Count == 1 ? alternative[0] : alternative.Count == 0 ? (MimeEntity)Text("text/plain", Charset, string.Empty) : alternative;
+
+			if (_attachments.Count > 0)
+			{
+				Multipart mixed = new Multipart("mixed") { body };
+				foreach (Attachment a in _attachments.Items)
+				{
+					MimePart part = new MimePart(MimeKit.ContentType.Parse(a.ContentType));
+					part.Content = new MimeContent(new MemoryStream(a.Data));
+					part.ContentDisposition = new ContentDisposition(ContentDisposition.Attachment);
+					part.ContentTransferEncoding = ContentEncoding.Base64;
+					part.FileName = a.FilenameOriginal;
+					mixed.Add(part);
+				}
+				body = mixed;
+			}
+			msg.Body = body;
+			return msg;
+		}
+
+		private static TextPart Text(string contentType, string charset, string text)
+		{
+			TextPart part = new TextPart(MimeKit.ContentType.Parse(contentType).MediaSubtype);
+			part.SetText(string.IsNullOrEmpty(charset) ? "utf-8" : charset, text ?? string.Empty);
+			return part;
+		}
+	}
+}
