@@ -4,11 +4,15 @@
  * parameter, as the ICalendarDB layer this class implements takes them: a name and its text.
  */
 using System;
+using System.Collections;
+using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Data;
 using System.Globalization;
+using LitJson;
 using MySql.Data.MySqlClient;
 using WebMail;
+using WebMail.Constants;
 
 namespace Calendar_NET
 {
@@ -211,6 +215,17 @@ namespace Calendar_NET
 		public DataTable SelectUserData(int user_id)
 		{
 			return Select("acal_users_data", "user_id", user_id.ToString(CultureInfo.InvariantCulture));
+		}
+
+		/// <summary>The UTC offset in minutes of _userid's time zone, or of the site's when the user chose none.</summary>
+		public int GetTimeZone()
+		{
+			DataTable dt = SelectUserData(_userid);
+			object zone = dt.Rows.Count > 0 ? dt.Rows[0]["timezone"] : DBNull.Value;
+			TimeZoneItem item = new TimeZones()[zone == DBNull.Value ? GetSettings().Common.DefaultTimeZone : Convert.ToInt32(zone)];
+			if (item == null) return 0;
+			string[] parts = item.Offset.Split(':');
+			return int.Parse(parts[0], CultureInfo.InvariantCulture) * 60 + (item.Offset.StartsWith("-") ? -1 : 1) * int.Parse(parts[1], CultureInfo.InvariantCulture);
 		}
 
 		public void UpdateUsersData(int settings_id, int user_id, byte timeformat, byte dateformat, byte showweekends, byte workdaystarts,
@@ -439,6 +454,153 @@ namespace Calendar_NET
 				str_to_email = @str_to_email, int_access_level = @int_access_level, calendar_active = @calendar_active WHERE id_share = @id_share",
 				Pars("@id_share", id_share, "@id_user", id_user, "@id_calendar", id_calendar, "@id_to_user", id_to_user,
 					"@str_to_email", str_to_email, "@int_access_level", int_access_level, "@calendar_active", calendar_active));
+		}
+
+		#endregion
+
+		#region Publishing
+
+		/// <summary>id_user, id_calendar and int_access_level of the publication with this hash.</summary>
+		public DataTable GetCalendarParametersByHash(string hash)
+		{
+			return ExecuteQuery("SELECT id_user, id_calendar, int_access_level FROM #__acal_publications WHERE str_md5 = @hash", Pars("@hash", hash));
+		}
+
+		/// <summary>The calendar's id, name, description and color; empty when there is no such calendar.</summary>
+		public IDictionary SelectPublicCalendarHash(string calendar_id)
+		{
+			OrderedDictionary json = new OrderedDictionary();
+			Calendar calendar = Calendar.Load(Convert.ToInt32(calendar_id, CultureInfo.InvariantCulture));
+			if (calendar != null)
+			{
+				json.Add("calendarId", calendar.CalendarID.ToString(CultureInfo.InvariantCulture));
+				json.Add("name", Utils.EncodeHtml(calendar.CalendarName));
+				json.Add("description", Utils.EncodeHtml(calendar.CalendarDescription));
+				json.Add("color", calendar.CalendarColor.ToString(CultureInfo.InvariantCulture));
+			}
+			return json;
+		}
+
+		public string SelectPublicCalendar(string calendar_id)
+		{
+			return JsonMapper.ToJson(SelectPublicCalendarHash(calendar_id));
+		}
+
+		public string SelectEvents(string from, string till, string user_id, bool is_public, string calendar_id)
+		{
+			return JsonMapper.ToJson(SelectEventsHash(from, till, user_id, is_public, calendar_id));
+		}
+
+		/// <summary>
+		/// The calendar's events that overlap [from, till) (dates as 'yyyy-MM-dd[ HH:mm:ss]', UTC), a repeating
+		/// event once per occurrence, as GetEventsSequence expands it less its exclusions: event id -> occurrence
+		/// number (0 for a single event) -> fields. user_id and is_public are as the published pages pass them
+		/// ("0", true): the calendar id alone chooses the events.
+		/// </summary>
+		public IDictionary SelectEventsHash(string from, string till, string user_id, bool is_public, string calendar_id)
+		{
+			DateTime dtFrom = DateTime.Parse(from, CultureInfo.InvariantCulture);
+			DateTime dtTill = DateTime.Parse(till, CultureInfo.InvariantCulture);
+			List<CalendarEvent> events = new List<CalendarEvent>();
+			DataTable dt = ExecuteQuery(@"SELECT e.*, r.repeat_period, r.repeat_order, r.repeat_num, r.repeat_until, r.week_number, r.repeat_end,
+				r.sun, r.mon, r.tue, r.wed, r.thu, r.fri, r.sat FROM #__acal_events e
+				LEFT JOIN #__acal_eventrepeats r ON r.id_event = e.event_id AND e.event_repeats = 1
+				WHERE e.calendar_id = @calendar_id AND e.event_timefrom < @till AND (r.id_repeat IS NOT NULL OR e.event_timetill >= @from)",
+				Pars("@calendar_id", calendar_id, "@from", dtFrom, "@till", dtTill));
+			foreach (DataRow row in dt.Rows)
+			{
+				CalendarEvent ev = new CalendarEvent() {
+					event_id = Convert.ToInt32(row["event_id"]),
+					calendar_id = Convert.ToInt32(row["calendar_id"]),
+					event_timefrom = Convert.ToDateTime(row["event_timefrom"]),
+					event_timetill = Convert.ToDateTime(row["event_timetill"]),
+					event_allday = Convert.ToBoolean(row["event_allday"]),
+					event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
+					event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString())
+				};
+				if (row["repeat_period"] == DBNull.Value)
+				{
+					events.Add(ev);
+					continue;
+				}
+				ev.event_type = CalendarEventType.Repeatable;
+				ev.repeat_period = (CalendarEventRepeatPeriod)Convert.ToInt32(row["repeat_period"]);
+				ev.repeat_order = Convert.ToInt32(row["repeat_order"]);
+				ev.repeats_num = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsAfterNIterations ? Convert.ToInt32(row["repeat_num"]) : 0;
+				ev.is_repeat_until_limit = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsByDate;
+				ev.repeat_until = row["repeat_until"] != DBNull.Value ? Convert.ToDateTime(row["repeat_until"]) : DateTime.MinValue;
+				ev.week_number = row["week_number"] != DBNull.Value ? Convert.ToInt32(row["week_number"]) : -1;
+				ev.sun = Convert.ToBoolean(row["sun"]); ev.mon = Convert.ToBoolean(row["mon"]); ev.tue = Convert.ToBoolean(row["tue"]);
+				ev.wed = Convert.ToBoolean(row["wed"]); ev.thu = Convert.ToBoolean(row["thu"]); ev.fri = Convert.ToBoolean(row["fri"]);
+				ev.sat = Convert.ToBoolean(row["sat"]);
+				// An exclusion replaces occurrence id_repeat + 1 (id_repeat counts from 0) by its own times, or drops it.
+				foreach (DataRow exc in SelectExclusion(ev.event_id).Rows)
+				{
+					ev.excluded_occurences_numbers.Add(Convert.ToInt32(exc["id_repeat"]) + 1);
+					if (Convert.ToBoolean(exc["is_deleted"]) || Convert.ToDateTime(exc["event_timefrom"]) >= dtTill || Convert.ToDateTime(exc["event_timetill"]) < dtFrom) continue;
+					events.Add(new CalendarEvent() {
+						event_id = ev.event_id, calendar_id = ev.calendar_id, event_allday = Convert.ToBoolean(exc["event_allday"]),
+						event_timefrom = Convert.ToDateTime(exc["event_timefrom"]), event_timetill = Convert.ToDateTime(exc["event_timetill"]),
+						event_name = Utils.ConvertFromDBString(null, exc["event_name"].ToString()),
+						event_text = Utils.ConvertFromDBString(null, exc["event_text"].ToString()),
+						current_occurence = Convert.ToInt32(exc["id_repeat"]) + 1 });
+				}
+				foreach (CalendarEvent occurrence in ev.GetEventsSequence(dtFrom, dtTill))
+				{
+					occurrence.event_allday = ev.event_allday;
+					events.Add(occurrence);
+				}
+			}
+			events.Sort(CalendarEvent.CompareEvents);
+
+			OrderedDictionary json = new OrderedDictionary();
+			foreach (CalendarEvent ev in events)
+			{
+				string eventKey = ev.event_id.ToString(CultureInfo.InvariantCulture);
+				OrderedDictionary occurrences = json[eventKey] as OrderedDictionary;
+				if (occurrences == null)
+				{
+					occurrences = new OrderedDictionary();
+					json.Add(eventKey, occurrences);
+				}
+				occurrences[ev.current_occurence.ToString(CultureInfo.InvariantCulture)] = new OrderedDictionary {
+					{ "eventId", eventKey },
+					{ "calendarId", ev.calendar_id.ToString(CultureInfo.InvariantCulture) },
+					{ "timeFrom", DbDate(ev.event_timefrom) },
+					{ "timeTill", DbDate(ev.event_timetill) },
+					{ "allDay", ev.event_allday ? "1" : "0" },
+					{ "name", Utils.EncodeHtml(ev.event_name) },
+					{ "text", Utils.EncodeHtml(ev.event_text) },
+					{ "occurrence", ev.current_occurence.ToString(CultureInfo.InvariantCulture) }
+				};
+			}
+			return json;
+		}
+
+		/// <summary>
+		/// The UTC bounds of the current month's weeks in the time zone (minutes from UTC), the weeks beginning
+		/// on weekStartsOn (0 Sunday): the first week's start and the start of the week after the last.
+		/// </summary>
+		public static string[] getMonthLimits(byte weekStartsOn, int timeZone)
+		{
+			DateTime now = DateTime.UtcNow.AddMinutes(timeZone);
+			DateTime first = new DateTime(now.Year, now.Month, 1);
+			DateTime next = first.AddMonths(1);
+			DateTime start = first.AddDays(-(((int)first.DayOfWeek - weekStartsOn + 7) % 7));
+			DateTime end = next.AddDays((weekStartsOn - (int)next.DayOfWeek + 7) % 7);
+			return new string[] { DbDate(start.AddMinutes(-timeZone)), DbDate(end.AddMinutes(-timeZone)) };
+		}
+
+		/// <summary>{"error":{"code":..,"message":..}}</summary>
+		public string GetErrorJsonString(string code, string message)
+		{
+			OrderedDictionary error = new OrderedDictionary { { "code", code }, { "message", message } };
+			return JsonMapper.ToJson(new OrderedDictionary { { "error", error } });
+		}
+
+		private static string DbDate(DateTime date)
+		{
+			return date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
 		}
 
 		#endregion

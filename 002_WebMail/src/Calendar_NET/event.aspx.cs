@@ -97,6 +97,7 @@ namespace Calendar_NET
                 catch (Exception ex)
                 {
                     Log.WriteException(ex);
+                    error = (int)ErrorCodes.ErrorGettingAppointment;
                 }
             }
             else

@@ -13,8 +13,6 @@ namespace Calendar_NET
 
 	using LitJson;
 
-	using MailServerApi;
-
 	using WebMail;
 
 	public class published_processing : System.Web.UI.Page

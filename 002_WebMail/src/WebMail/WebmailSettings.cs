@@ -21,6 +21,7 @@ namespace WebMail
 		public string DbPassword { get; set; } = string.Empty;
 		public string DbPrefix { get; set; } = string.Empty;
 		public string DefaultLanguage { get; set; } = "English";
+		public string DefaultSkin { get; set; } = "AllaVo";
 		public short DefaultTimeZone { get; set; }
 		public bool EnableLogging { get; set; }
 		public string IncomingMailServer { get; set; } = string.Empty;
@@ -28,6 +29,8 @@ namespace WebMail
 		public string OutgoingMailServer { get; set; } = string.Empty;
 		public int OutgoingMailPort { get; set; }
 		public bool ReqSmtpAuth { get; set; }
+		/// <summary>The first day of a calendar week: 0 Sunday, 1 Monday ... (as DayOfWeek counts).</summary>
+		public byte WeekStartsOn { get; set; }
 
 		public WebmailSettings CreateInstance()
 		{

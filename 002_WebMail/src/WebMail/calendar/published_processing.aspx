@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="true" ContentType="application/json" Inherits="Calendar_NET.published_processing" %>
