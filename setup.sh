@@ -56,6 +56,18 @@ userdb {
   driver = passwd-file
   args = username_format=%n /etc/dovecot/local.users
 }
+namespace inbox {
+  inbox = yes
+  mailbox Trash {
+    auto = create
+  }
+  mailbox Sent {
+    auto = create
+  }
+  mailbox Drafts {
+    auto = create
+  }
+}
 service lmtp {
   inet_listener lmtp {
     address = 127.0.0.1
@@ -68,7 +80,7 @@ for u in alice bob carol dave; do   # the local mail users the tests log in with
 	grep -q "^$u:" /etc/dovecot/local.users || echo "$u:{PLAIN}$u:5000:5000::/var/mail/vhosts/$u" >> /etc/dovecot/local.users
 done
 chown root:dovecot /etc/dovecot/local.users && chmod 640 /etc/dovecot/local.users
-pgrep -x dovecot >/dev/null || dovecot -c /etc/dovecot/local.conf
+pgrep -x dovecot >/dev/null && doveadm -c /etc/dovecot/local.conf reload || dovecot -c /etc/dovecot/local.conf
 
 # Postfix: 127.0.0.1:25, every local recipient handed to Dovecot over LMTP.
 postconf -e 'inet_interfaces = loopback-only' 'inet_protocols = ipv4' \
