@@ -88,7 +88,7 @@ Public Class DeleteMail
         Else
             ADVIMAP4Lib_IMAP4.MailBoxName = Session("MailboxName")
             If Request.QueryString("ctrlArray") <> "" Then
-                ctrlArray = Replace(Request.QueryString("ctrlArray"), ",", "")
+                ctrlArray = Request.QueryString("ctrlArray")
                 ADVIMAP4Lib_IMAP4.MessageNumberOrUid = ctrlArray
                 ADVIMAP4Lib_IMAP4.NewMailBoxName = System.Configuration.ConfigurationSettings.AppSettings("Deleted")
                 If (Session("MailboxName") <> System.Configuration.ConfigurationSettings.AppSettings("Deleted")) Then

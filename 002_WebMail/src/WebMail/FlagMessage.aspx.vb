@@ -133,7 +133,7 @@ Public Class FlagMessage
             IMAP4ServerName.MailBoxName = Session("MailboxName")
             IMAP4ServerName.DataItems = "GetHeader"
             If Request.QueryString("ctrlArray") <> "" Then
-                Ctrls = Replace(Request.QueryString("ctrlArray"), ",", "")
+                Ctrls = Request.QueryString("ctrlArray")
                 IMAP4ServerName.MessageNumberOrUid = Ctrls
                 arr = IMAP4ServerName.UIDFetch
             Else

@@ -85,7 +85,7 @@ Public Class MailManager
     End Sub
     Private Sub CheckForXMLFile()
         Dim XMLFileName As Object
-        XMLFileName = Me.Server.MapPath("AddressBook") + "\" & Me.Session.Item("User_Name") & ".xml"
+        XMLFileName = Me.Server.MapPath("AddressBook") + "/" & Me.Session.Item("User_Name") & ".xml"
         If Not (System.IO.File.Exists(XMLFileName)) Then
             Dim objFStream As System.IO.FileStream
             objFStream = System.IO.File.Create(XMLFileName)
@@ -206,7 +206,7 @@ Public Class MailManager
     Public Function DisplayContacts()
         Dim strFilePath, strXMLFile
         strFilePath = Server.MapPath("AddressBook")
-        strXMLFile = strFilePath & "\" & Session("User_Name") & ".xml"
+        strXMLFile = strFilePath & "/" & Session("User_Name") & ".xml"
         Dim XMLDoc As System.Xml.XmlDocument
         XMLDoc = New System.Xml.XmlDocument
         ' If fails meens no mails are found
@@ -222,7 +222,7 @@ Public Class MailManager
         Dim outPutMSG
         Dim strFilePath, strXMLFile
         strFilePath = Server.MapPath("AddressBook")
-        strXMLFile = strFilePath & "\" & Session("User_Name") & ".xml"
+        strXMLFile = strFilePath & "/" & Session("User_Name") & ".xml"
         If Page.IsPostBack Then
             Dim XMLDoc As System.Xml.XmlDocument
             XMLDoc = New System.Xml.XmlDocument
@@ -343,7 +343,7 @@ Public Class MailManager
     Private Sub RemoveContact()
         Dim strFilePath, strXMLFile
         strFilePath = Server.MapPath("AddressBook")
-        strXMLFile = strFilePath & "\" & Session("User_Name") & ".xml"
+        strXMLFile = strFilePath & "/" & Session("User_Name") & ".xml"
         If Request.QueryString("option") = "remove" Then
             Dim XMLDoc As New System.Xml.XmlDocument
             Try
@@ -374,7 +374,7 @@ Public Class MailManager
         Dim returnMSG
 
         strFilePath = Server.MapPath("AddressBook")
-        strXMLFile = strFilePath & "\" & Session("User_Name") & ".xml"
+        strXMLFile = strFilePath & "/" & Session("User_Name") & ".xml"
         Dim XMLDoc As System.Xml.XmlDocument
         Dim Contact As System.Xml.XmlNode
         Dim Contacts As System.Xml.XmlNodeList
@@ -409,7 +409,7 @@ Public Class MailManager
         Dim XMLDoc As System.Xml.XmlDocument
         If Not (Request.QueryString("email") = "") Then
             XMLFilePath = Server.MapPath("AddressBook")
-            XMLFile = XMLFilePath & "\" & Session("User_Name") & ".xml"
+            XMLFile = XMLFilePath & "/" & Session("User_Name") & ".xml"
             XMLDoc = New System.Xml.XmlDocument
             Try
                 XMLDoc.Load(XMLFile)

@@ -83,7 +83,7 @@ Public Class MessageDetails
             objImapMail.MessageNumberOrUid = Request.QueryString("UID")
             objImapMail.DataItems = "GetAll"
             objImapMail.AttachmentPath = Server.MapPath("Attachments")      'Server Path for Attachments
-            ServerPath = Request.ServerVariables("Server_Name") & ":" & Request.ServerVariables("Server_Port") & Request.ServerVariables("Path_Info")
+            ServerPath = Request.ServerVariables("Server_Name") & ":" & Request.ServerVariables("Server_Port") & Request.ServerVariables("Script_Name")
             ServerPath = Left(ServerPath, InStrRev(ServerPath, "/"))
             objImapMail.AttachmentPathHTTP = "http://" & ServerPath & "Attachments/"        'HTTP path for Attachments
             objMessages = objImapMail.UIDFetch()
@@ -207,8 +207,6 @@ Public Class MessageDetails
                     Session("MailTo") = Session("User_Name")
                     Session("MailDate") = objElement.Date
                     Session("MailCc") = objElement.Cc
-                    Session("AttachmentSaved") = objElement.AttachmentSaved
-                    Session("AttachmentSent") = objElement.AttachmentSent
                 Next
             End If
 
@@ -242,7 +240,7 @@ Public Class MessageDetails
             If Session("Language") <> "" Then
                 Dim xmlDoc As New XmlDocument
                 xmlDoc.LoadXml(strMessage)
-                strXmlFilePath = Server.MapPath("Languages") & "\" + Session("Language") + "\MessageDetails.xslt"
+                strXmlFilePath = Server.MapPath("Languages") & "/" + Session("Language") + "/MessageDetails.xslt"
                 Dim objXsl As New XmlDocument
                 objXsl.XmlResolver = Nothing
                 objXsl.Load(strXmlFilePath)

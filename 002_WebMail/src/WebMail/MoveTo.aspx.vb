@@ -70,7 +70,7 @@ Partial Public Class MoveTo
         Else
             objIMAP4.MailBoxName = Session("MailboxName")
             If Request.QueryString("ctrlArray") <> "" Then
-                MailboxArray = Replace(Request.QueryString("ctrlArray"), ",", "")
+                MailboxArray = Request.QueryString("ctrlArray")
                 objIMAP4.MessageNumberOrUid = MailboxArray
                 objIMAP4.NewMailBoxName = Request.QueryString("MailboxName")
                 objIMAP4.UIDCopy()

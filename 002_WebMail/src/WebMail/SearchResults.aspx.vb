@@ -416,7 +416,7 @@ Public Class SearchResults
                     Dim resolver As System.Xml.XmlUrlResolver
                     Dim xmlString As System.IO.StringWriter
                     Dim htmlData As String
-                    xslPath = Server.MapPath("Languages") & "\" + Session("Language") + "\ShowMails.xslt"
+                    xslPath = Server.MapPath("Languages") & "/" + Session("Language") + "/ShowMails.xslt"
                     ' Create Your XSL File
                     Dim xslDoc As New System.Xml.XmlDocument
                     xslDoc.Load(xslPath)
@@ -679,7 +679,7 @@ Public Class SearchResults
                     Dim resolver As System.Xml.XmlUrlResolver
                     Dim xmlString As System.IO.StringWriter
                     Dim htmlData As String
-                    xslPath = Server.MapPath("Languages") & "\" + Session("Language") + "\ShowMails.xslt"
+                    xslPath = Server.MapPath("Languages") & "/" + Session("Language") + "/ShowMails.xslt"
                     ' Create Your XSL File
                     Dim xslDoc As New System.Xml.XmlDocument
                     xslDoc.Load(xslPath)

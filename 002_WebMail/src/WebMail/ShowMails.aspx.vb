@@ -452,7 +452,7 @@ Public Class ShowMails
 
             Dim XslFile
 
-            XslFile = (Server.MapPath("Languages") & "\" & Session.Item("Language") & "\ShowMails.xslt")
+            XslFile = (Server.MapPath("Languages") & "/" & Session.Item("Language") & "/ShowMails.xslt")
 
             Dim transform2 As XslTransform = New XslTransform()
 

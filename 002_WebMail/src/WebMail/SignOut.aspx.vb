@@ -36,7 +36,7 @@ Public Class SignOut
         If LCase(Request.ServerVariables("Server_Name")) = "productsite.example" Then
             Response.Redirect("../index.cfm")
         Else
-            Response.Redirect("default.aspx")
+            Response.Redirect("Default.aspx")
         End If
 
 
