@@ -1,0 +1,173 @@
+' One test a job of the Visual Basic web mail, through its pages as a browser uses them.
+Public Class WebMailTests
+    Implements IClassFixture(Of Site)
+    Private ReadOnly site As Site
+
+    Public Sub New(ByVal site As Site)
+        Me.site = site
+    End Sub
+
+    Private Function LogIn(ByVal user As String) As Browser
+        Dim b As New Browser(site.Url)
+        Assert.Contains("Mailboxes.aspx", b.Post("Default.aspx", "txtUserName", user & "@localhost", "txtPassword", user))
+        Return b
+    End Function
+
+    Private Shared Function Unique(ByVal word As String) As String
+        Return word & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ' The UID in the checkbox of the listed message with this subject.
+    Private Shared Function UidOf(ByVal page As String, ByVal subject As String) As String
+        Return Regex.Match(page, "value=(\d+) />((?!myCheck).)*" & subject).Groups(1).Value
+    End Function
+
+    Private Shared Function Field(ByVal page As String, ByVal name As String) As String
+        Return Net.WebUtility.HtmlDecode(Regex.Match(page, "name=""" & name & """[^>]* value=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub LogInRefusesAWrongPasswordAndOpensTheMainWindow()
+        Dim b As New Browser(site.Url)
+        Assert.Contains("Log-in failed", b.Post("Default.aspx", "txtUserName", "carol@localhost", "txtPassword", "dave"))
+        Assert.Contains("top.location = 'Default.aspx'", b.Get("Mailboxes.aspx"))
+        Dim main = b.Post("Default.aspx", "txtUserName", "carol@localhost", "txtPassword", "carol")
+        For Each frame In {"RightHeader", "Mailboxes", "ShowMails", "MailManager", "CheckUpdates"}
+            Assert.Contains("src=""" & frame & ".aspx""", main)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FolderListShowsTheCountsAndNewMailIsNoticed()
+        Dim b = LogIn("carol")
+        Dim count As Integer
+        Using c = Imap("carol")
+            c.Inbox.Open(FolderAccess.ReadOnly)
+            count = c.Inbox.Count
+        End Using
+        Dim list = b.Get("Mailboxes.aspx")
+        Assert.Matches("MailboxName=INBOX""[^>]*>Inbox</a>\s*</td>\s*<td>" & count & "</td>", list)
+        Assert.Contains("MailboxName=Trash", list)
+        Assert.DoesNotContain("Mailboxes.aspx", b.Get("CheckUpdates.aspx"))
+        Dim subject = Unique("News")
+        Send("dave", "carol", subject)
+        Arrived("carol", subject)
+        Assert.Contains("top.frames['Mailboxes'].location = 'Mailboxes.aspx'", b.Get("CheckUpdates.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub MessagesArePagedNewestFirst()
+        Dim folder = Unique("Paging")
+        Fill("carol", folder, 21)
+        Dim b = LogIn("carol")
+        Dim first = b.Get("ShowMails.aspx?MailboxName=" & folder)
+        Assert.Equal(20, Regex.Matches(first, "name='myCheck'").Count)
+        Assert.Contains(folder & " 21<", first)
+        Assert.Contains("ShowMails.aspx?NextCount=21", first)
+        Dim second = b.Get("ShowMails.aspx?NextCount=21")
+        Assert.Equal(1, Regex.Matches(second, "name='myCheck'").Count)
+        Assert.Contains(folder & " 1<", second)
+    End Sub
+
+    <Fact>
+    Public Sub AMessageFromDaveOpensWithItsBodyAndItsAttachmentDownloads()
+        Dim subject = Unique("Report")
+        Send("dave", "carol", subject, "attached notes")
+        Arrived("carol", subject)
+        Dim b = LogIn("carol")
+        Dim page = b.Get("MessageDetails.aspx?UID=" & UidOf(b.Get("ShowMails.aspx"), subject) & "&MailboxName=INBOX")
+        Assert.Contains("Body of " & subject, page)
+        Assert.Equal("attached notes", b.Get(Regex.Match(page, "href=""(http://[^""]*/Attachments/[^""]*)""").Groups(1).Value))
+        Using c = Imap("carol")
+            c.Inbox.Open(FolderAccess.ReadOnly)
+            Assert.Equal(1, c.Inbox.Search(SearchQuery.SubjectContains(subject).And(SearchQuery.Seen)).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplyAndForwardSendMailThatArrives()
+        Dim subject = Unique("Question")
+        Send("dave", "carol", subject, "attached notes")
+        Arrived("carol", subject)
+        Dim b = LogIn("carol")
+        Dim message = "MessageDetails.aspx?UID=" & UidOf(b.Get("ShowMails.aspx"), subject) & "&MailboxName=INBOX"
+        b.Get(message)
+        Dim reply = b.Get("ComposeMail.aspx?option=reply")
+        Assert.Contains("The message was sent", b.Post("SendMail.aspx", "txtTo", Field(reply, "txtTo"), "txtCc", "", "txtSubject", Field(reply, "txtSubject"), "txtBody", "Yes."))
+        Assert.Contains("Yes.", Arrived("dave", "Re: " & subject).TextBody)
+        b.Get(message)
+        Dim forward = b.Get("ComposeMail.aspx?option=forward")
+        b.Post("SendMail.aspx", "txtTo", "dave@localhost", "txtCc", "", "txtSubject", Field(forward, "txtSubject"), "txtBody", "See it.", "Attachment", Field(forward, "Attachment"))
+        Dim names As New List(Of String)
+        For Each attachment As MimePart In Arrived("dave", "Fwd: " & subject).Attachments
+            names.Add(attachment.FileName)
+        Next
+        Assert.Equal({"notes.txt"}, names)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteMoveAndFlagActOnTheChosenMessagesOnly()
+        Dim folder = Unique("Work"), target = Unique("Kept")
+        Dim uids = Fill("carol", folder, 5)
+        Fill("carol", target, 0)
+        Dim b = LogIn("carol")
+        b.Get("ShowMails.aspx?MailboxName=" & folder)
+        Assert.Contains("The messages were deleted", b.Get("DeleteMail.aspx?ctrlArray=" & uids(0) & "," & uids(1)))
+        Assert.Contains("The messages were marked flagged", b.Get("FlagMessage.aspx?markAs=flagged&ctrlArray=" & uids(2) & "," & uids(4)))
+        Assert.Contains("The messages were moved", b.Get("MoveTo.aspx?MailboxName=" & target & "&ctrlArray=" & uids(3) & "," & uids(4)))
+        Using c = Imap("carol")
+            Dim source = c.GetFolder(folder), moved = c.GetFolder(target), trash = c.GetFolder("Trash")
+            source.Open(FolderAccess.ReadOnly)
+            Assert.Equal(1, source.Search(SearchQuery.SubjectContains(folder & " 3").And(SearchQuery.Flagged)).Count)
+            Assert.Equal(1, source.Count)
+            moved.Open(FolderAccess.ReadOnly)
+            Assert.Equal(1, moved.Search(SearchQuery.SubjectContains(folder & " 5").And(SearchQuery.Flagged)).Count)
+            Assert.Equal(1, moved.Search(SearchQuery.SubjectContains(folder & " 4").And(SearchQuery.NotFlagged)).Count)
+            trash.Open(FolderAccess.ReadOnly)
+            Assert.Equal(2, trash.Search(SearchQuery.SubjectContains(folder)).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub QuickAndAdvancedSearchFindAMessageByAWordOfItsSubject()
+        Dim word = Unique("Budget")
+        Send("dave", "carol", "About the " & word & " plan")
+        Arrived("carol", word)
+        Dim b = LogIn("carol")
+        b.PostBack("RightHeader.aspx", "txtSearch", word)
+        Assert.Contains("About the " & word, b.Get("SearchResults.aspx?search=yes"))
+        b.PostBack("RightHeader.aspx", "txtHiddenAdvancedSearch", "yes", "SelSubject", "SUBJECT", "txtSubject", word, "SelSearchIn", "inbox")
+        Assert.Contains("About the " & word, b.Get("SearchResults.aspx?search=yes&advancedsearch=yes"))
+    End Sub
+
+    <Fact>
+    Public Sub AFolderIsCreatedRenamedAndDeleted()
+        Dim name = Unique("Projects"), renamed = Unique("Archive")
+        Dim b = LogIn("carol")
+        Assert.Contains("The folder was created", b.PostBack("MailManager.aspx", "txtFolderName", name))
+        Assert.Contains(name, Folders("carol"))
+        Assert.Contains("The folder was renamed", b.PostBack("MailManager.aspx", "txtHiddenFolderName", name, "txtHiddenNewFolderName", renamed))
+        Assert.DoesNotContain(name, Folders("carol"))
+        Assert.Contains(renamed, Folders("carol"))
+        Assert.Contains("The folder was deleted", b.PostBack("MailManager.aspx", "txtHiddenDeleteFolderName", renamed))
+        Assert.DoesNotContain(renamed, Folders("carol"))
+    End Sub
+
+    <Fact>
+    Public Sub AContactIsAddedShownAndRemoved()
+        Dim email = Unique("ann") & "@example.test"
+        Dim b = LogIn("carol")
+        Assert.Contains("The contact was added", b.PostBack("MailManager.aspx", "txtFirstName", "Ann", "txtLastName", "Lee", "txtPrimaryEmail", email, "txtCompany", "Acme"))
+        Assert.Contains(email, IO.File.ReadAllText(site.Root & "/AddressBook/carol@localhost.xml"))
+        Assert.Matches("Company</td>\s*<td>Acme</td>", b.Get("MailManager.aspx?email=" & email))
+        Assert.Contains("The contact was removed", b.Get("MailManager.aspx?option=remove&email=" & email))
+        Assert.DoesNotContain(email, b.Get("MailManager.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub SignOutEndsTheSession()
+        Dim b = LogIn("carol")
+        Assert.Contains("txtPassword", b.Get("SignOut.aspx"))
+        Assert.Contains("top.location = 'Default.aspx'", b.Get("Mailboxes.aspx"))
+    End Sub
+End Class
