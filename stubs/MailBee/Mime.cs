@@ -4,6 +4,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Text;
 using MimeKit;
 
@@ -99,6 +100,8 @@ namespace MailBee.Mime
 		public byte[] Data = new byte[0];
 		public string FilenameOriginal = string.Empty;
 		public string ContentType = "application/octet-stream";
+		/// <summary>The file the attachment was saved to, once its holder saved it.</summary>
+		public string SavedAs = string.Empty;
 	}
 
 	public class AttachmentCollection
@@ -130,6 +133,27 @@ namespace MailBee.Mime
 		public string BodyHtmlText = string.Empty;
 		public BodyPartCollection BodyParts { get { return _bodyParts; } }
 		public AttachmentCollection Attachments { get { return _attachments; } }
+
+		/// <summary>Takes the fields, bodies and attachments of the MIME message in data (as a server gave it).</summary>
+		public void LoadMessage(byte[] data)
+		{
+			MimeMessage msg = MimeMessage.Load(new MemoryStream(data));
+			MailboxAddress from = msg.From.Mailboxes.FirstOrDefault();
+			_from = from != null ? new EmailAddress(from.Address, from.Name) : new EmailAddress();
+			_to = new EmailAddressCollection();
+			foreach (MailboxAddress box in msg.To.Mailboxes) _to.Add(new EmailAddress(box.Address, box.Name));
+			Subject = msg.Subject ?? string.Empty;
+			Date = msg.Date.UtcDateTime;
+			BodyPlainText = msg.TextBody ?? string.Empty;
+			BodyHtmlText = msg.HtmlBody ?? string.Empty;
+			_attachments.Items.Clear();
+			foreach (MimePart part in msg.Attachments.OfType<MimePart>())
+			{
+				MemoryStream content = new MemoryStream();
+				part.Content.DecodeTo(content);
+				_attachments.Items.Add(new Attachment { Data = content.ToArray(), FilenameOriginal = part.FileName ?? string.Empty, ContentType = part.ContentType.MimeType });
+			}
+		}
 
 		/// <summary>Builds the MimeKit message that a transport sends.</summary>
 		public MimeMessage ToMimeMessage()

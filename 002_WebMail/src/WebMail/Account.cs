@@ -26,6 +26,35 @@ namespace WebMail
 		public bool MailOutgoingAuthentication { get; set; }
 		public bool GetMailAtLogin { get; set; }
 		public int IDDomain { get; set; }
+		public IncomingMailProtocol MailIncomingProtocol { get; set; } = IncomingMailProtocol.Imap4;
+		public MailMode MailMode { get; set; }
+		public User UserOfAccount { get; set; }
+
+		/// <summary>
+		/// The account id (of the user idUser; -1: of any user) whose deleted (disabled) flag is deleted, with its
+		/// user and the user's settings; null when there is none.
+		/// </summary>
+		public static Account LoadFromDb(int id, int idUser, bool deleted)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				Account acct = dbm.SelectAccountData(id);
+				if (acct == null || acct.Deleted != deleted || (idUser != -1 && acct.IDUser != idUser)) return null;
+				acct.UserOfAccount = dbm.SelectUser(acct.IDUser);
+				return acct;
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		public static Account LoadFromDb(int id, int idUser)
+		{
+			return LoadFromDb(id, idUser, false);
+		}
 
 		/// <summary>
 		/// Loads the account from the database of the settings in dataFolder (for programs outside the
@@ -67,7 +96,23 @@ namespace WebMail
 			acct.MailOutgoingAuthentication = Convert.ToBoolean(row["mail_out_auth"]);
 			acct.GetMailAtLogin = Convert.ToBoolean(row["getmail_at_login"]);
 			acct.IDDomain = Convert.ToInt32(row["id_domain"]);
+			acct.MailIncomingProtocol = (IncomingMailProtocol)Convert.ToInt32(row["mail_protocol"]);
+			acct.MailMode = (MailMode)Convert.ToInt32(row["mail_mode"]);
 			return acct;
 		}
+	}
+
+	/// <summary>awm_accounts.mail_protocol</summary>
+	public enum IncomingMailProtocol
+	{
+		Pop3 = 0,
+		Imap4 = 1
+	}
+
+	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>
+	public enum MailMode
+	{
+		DeleteMessagesFromServer = 0,
+		LeaveMessagesOnServer = 1
 	}
 }

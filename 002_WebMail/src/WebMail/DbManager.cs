@@ -12,10 +12,12 @@ namespace WebMail
 	{
 		protected readonly string _connectionString;
 		protected readonly string _prefix;
+		protected readonly Settings _settings;
 		protected MySqlConnection _connection;
 
 		public DbManager(Settings settings)
 		{
+			_settings = settings;
 			_connectionString = GetConnectionString(settings);
 			_prefix = settings.Common.DbPrefix;
 		}
@@ -111,6 +113,38 @@ namespace WebMail
 		{
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_accounts WHERE id_acct = @id_acct", "@id_acct", id_acct);
 			return table.Rows.Count > 0 ? Account.Parse(table.Rows[0]) : null;
+		}
+
+		/// <summary>The first enabled account with this address, null when there is none.</summary>
+		public Account SelectAccountByEmail(string email)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_accounts WHERE email = @email AND deleted = 0 ORDER BY def_acct DESC, id_acct LIMIT 1", "@email", email);
+			return table.Rows.Count > 0 ? Account.Parse(table.Rows[0]) : null;
+		}
+
+		public AccountCollection SelectUserAccounts(int id_user)
+		{
+			AccountCollection accounts = new AccountCollection();
+			foreach (DataRow row in ExecuteQuery("SELECT * FROM #__awm_accounts WHERE id_user = @id_user ORDER BY id_acct", "@id_user", id_user).Rows)
+			{
+				accounts.Add(Account.Parse(row));
+			}
+			return accounts;
+		}
+
+		/// <summary>The user with the settings of its awm_settings row, or the site's defaults; null when there is no such user.</summary>
+		public User SelectUser(int id_user)
+		{
+			DataTable table = ExecuteQuery(@"SELECT u.id_user, u.deleted, COALESCE(s.msgs_per_page, 20) AS msgs_per_page, COALESCE(s.def_timezone, @def_timezone) AS def_timezone
+				FROM #__a_users u LEFT JOIN #__awm_settings s ON s.id_user = u.id_user WHERE u.id_user = @id_user",
+				"@id_user", id_user, "@def_timezone", _settings.Common.DefaultTimeZone);
+			if (table.Rows.Count == 0) return null;
+			User user = new User();
+			user.ID = id_user;
+			user.Deleted = Convert.ToBoolean(table.Rows[0]["deleted"]);
+			user.Settings.MsgsPerPage = Convert.ToInt16(table.Rows[0]["msgs_per_page"]);
+			user.Settings.DefaultTimeZone = Convert.ToInt16(table.Rows[0]["def_timezone"]);
+			return user;
 		}
 	}
 

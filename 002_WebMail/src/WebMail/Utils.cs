@@ -1,7 +1,11 @@
 using System;
 using System.Configuration;
 using System.IO;
+using System.Security.Cryptography;
+using System.Text;
+using System.Text.RegularExpressions;
 using System.Web;
+using System.Web.SessionState;
 
 namespace WebMail
 {
@@ -38,6 +42,63 @@ namespace WebMail
 		public static string EncodeHtml(string value)
 		{
 			return HttpUtility.HtmlEncode(value);
+		}
+
+		/// <summary>
+		/// A reversible encoding of a password (Base64 of its UTF-8 bytes), as the auto-login cookie hashes it.
+		/// </summary>
+		public static string EncodePassword(string password)
+		{
+			return Convert.ToBase64String(Encoding.UTF8.GetBytes(password ?? string.Empty));
+		}
+
+		/// <summary>The MD5 of the text's UTF-8 bytes in lower-case hex.</summary>
+		public static string GetMD5DigestHexString(string text)
+		{
+			using (MD5 md5 = MD5.Create())
+			{
+				return BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", string.Empty).ToLowerInvariant();
+			}
+		}
+
+		/// <summary>The text of an HTML body: line breaks for br, p and div, tags dropped, entities decoded.</summary>
+		public static string ConvertHtmlToPlain(string html)
+		{
+			string text = Regex.Replace(html ?? string.Empty, @"<(script|style)[^>]*>.*?</\1>", string.Empty, RegexOptions.IgnoreCase | RegexOptions.Singleline);
+			text = Regex.Replace(text, @"<(br|/p|/div)[^>]*>", "\n", RegexOptions.IgnoreCase);
+			return HttpUtility.HtmlDecode(Regex.Replace(text, "<[^>]*>", string.Empty));
+		}
+
+		/// <summary>
+		/// HTML that shows the plain text as it is: encoded, line breaks as br. makeLinks and linkTarget are
+		/// for turning addresses into links, which no caller asks for (false).
+		/// </summary>
+		public static string MakeHtmlBodyFromPlainBody(string plainBody, bool makeLinks, string linkTarget)
+		{
+			return HttpUtility.HtmlEncode(plainBody ?? string.Empty).Replace("\r\n", "\n").Replace("\n", "<br />");
+		}
+
+		/// <summary>
+		/// The site-relative link of download-attachment.aspx for an attachment saved into the session's temp
+		/// folder (Attachment.SavedAs). The page always sends it as a file to save: inline is false on every caller.
+		/// </summary>
+		public static string GetAttachmentDownloadLink(MailBee.Mime.Attachment attachment, bool inline)
+		{
+			return "download-attachment.aspx?temp_filename=" + HttpUtility.UrlEncode(Path.GetFileName(attachment.SavedAs))
+				+ "&filename=" + HttpUtility.UrlEncode(attachment.FilenameOriginal);
+		}
+
+		/// <summary>The folder's name in the site's language for Inbox, Sent Items, Drafts and Trash; else its own name.</summary>
+		public static string GetLocalizedFolderNameByType(Folder folder)
+		{
+			if (folder.Type == FolderType.Custom) return folder.Name;
+			return new WebmailResourceManagerCreator().CreateResourceManager().GetString("Folder" + folder.Type);
+		}
+
+		/// <summary>The folder of the session's temporary files (attachments of the messages it opened).</summary>
+		public static string GetTempFolderName(HttpSessionState session)
+		{
+			return Path.Combine(Path.Combine(GetDataFolderPath(), "temp"), session.SessionID);
 		}
 	}
 }

@@ -41,6 +41,44 @@ CREATE TABLE IF NOT EXISTS awm_accounts (
   KEY id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
+CREATE TABLE IF NOT EXISTS awm_settings (
+  id_setting INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  msgs_per_page SMALLINT NOT NULL DEFAULT 20,
+  def_timezone SMALLINT NOT NULL DEFAULT 13,
+  UNIQUE KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_folders (
+  id_folder INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  type TINYINT NOT NULL DEFAULT 4,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  full_path VARCHAR(255) NOT NULL DEFAULT '',
+  KEY id_acct_index (id_acct)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_messages (
+  id_msg INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  id_folder_db INT NOT NULL,
+  str_uid VARCHAR(255) NOT NULL DEFAULT '',
+  int_uid BIGINT NOT NULL DEFAULT 0,
+  from_msg TEXT,
+  to_msg TEXT,
+  subject TEXT,
+  msg_date DATETIME NULL,
+  size INT NOT NULL DEFAULT 0,
+  attachments TINYINT(1) NOT NULL DEFAULT 0,
+  seen TINYINT(1) NOT NULL DEFAULT 0,
+  KEY id_folder_index (id_folder_db)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_messages_body (
+  id_msg INT NOT NULL PRIMARY KEY,
+  msg LONGBLOB NOT NULL
+) DEFAULT CHARSET=utf8mb4;
+
 CREATE TABLE IF NOT EXISTS acal_calendars (
   calendar_id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   user_id INT NOT NULL,

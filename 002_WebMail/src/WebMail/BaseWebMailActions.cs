@@ -1,0 +1,118 @@
+using System.IO;
+using System.Web.UI;
+using MailBee.Mime;
+
+namespace WebMail
+{
+	/// <summary>
+	/// What the web mail's screens do with the folders and messages of the logged-in account.
+	/// </summary>
+	public class BaseWebMailActions
+	{
+		private readonly Account _account;
+		private readonly Page _page;
+
+		public BaseWebMailActions(Account account, Page page)
+		{
+			_account = account;
+			_page = page;
+		}
+
+		public FolderCollection GetFolders()
+		{
+			DbStorage db = DbStorageCreator.CreateDatabaseStorage(_account);
+			try
+			{
+				db.Connect();
+				return db.GetFolders();
+			}
+			finally
+			{
+				db.Disconnect();
+			}
+		}
+
+		/// <summary>The account's folder with this id, or null.</summary>
+		public Folder GetFolder(long idFolder)
+		{
+			foreach (Folder folder in GetFolders()) if (folder.ID == idFolder) return folder;
+			return null;
+		}
+
+		/// <summary>The account's first folder of this type; an empty one (id -1) before the first check has made it.</summary>
+		public Folder GetFolder(FolderType type)
+		{
+			foreach (Folder folder in GetFolders()) if (folder.Type == type) return folder;
+			Folder none = new Folder();
+			none.Type = type;
+			return none;
+		}
+
+		/// <summary>
+		/// One page (of the user's messages-per-page) of the folder's messages, newest first, whose subject,
+		/// sender or recipients hold lookFor; msgCount: how many match, unreadCount: the folder's unread
+		/// messages. folderName, sortField, sortOrder and searchFields take the values the screens pass
+		/// (the folder's name, 0, 0 and 1: that order and those fields).
+		/// </summary>
+		public WebMailMessageCollection GetMessages(long idFolder, string folderName, int page, int sortField, int sortOrder, string lookFor,
+			int searchFields, out int msgCount, out int unreadCount)
+		{
+			DbStorage db = DbStorageCreator.CreateDatabaseStorage(_account);
+			try
+			{
+				db.Connect();
+				return db.GetMessages(idFolder, page, _account.UserOfAccount.Settings.MsgsPerPage, lookFor, out msgCount, out unreadCount);
+			}
+			finally
+			{
+				db.Disconnect();
+			}
+		}
+
+		/// <summary>
+		/// The account's message idMsg (the other ids are those the screens carry along; the database id names
+		/// the message), now seen; its attachments are saved into the session's temp folder (Attachment.SavedAs).
+		/// Throws WebMailException when the account has no such message.
+		/// </summary>
+		public WebMailMessage GetMessage(int idMsg, string uid, long idFolder, string folderFullName, int overrideCharset, bool headersOnly, MessageMode mode)
+		{
+			DbStorage db = DbStorageCreator.CreateDatabaseStorage(_account);
+			WebMailMessage msg;
+			try
+			{
+				db.Connect();
+				msg = db.GetMessage(idMsg);
+				if (msg == null) throw new WebMailException("No such message: " + idMsg);
+				db.SetMessageSeen(idMsg);
+			}
+			finally
+			{
+				db.Disconnect();
+			}
+			string temp = Utils.GetTempFolderName(_page.Session);
+			Directory.CreateDirectory(temp);
+			for (int i = 0; i < msg.MailBeeMessage.Attachments.Count; i++)
+			{
+				Attachment attachment = msg.MailBeeMessage.Attachments[i];
+				attachment.SavedAs = Path.Combine(temp, idMsg + "_" + i);
+				File.WriteAllBytes(attachment.SavedAs, attachment.Data);
+			}
+			return msg;
+		}
+
+		/// <summary>Deletes the account's message idMsg as MailProcessor.DeleteMessage says, on the server and in the database.</summary>
+		public void DeleteMessage(int idMsg)
+		{
+			MailProcessor mp = new MailProcessor(DbStorageCreator.CreateDatabaseStorage(_account));
+			try
+			{
+				mp.Connect();
+				mp.DeleteMessage(idMsg);
+			}
+			finally
+			{
+				mp.Disconnect();
+			}
+		}
+	}
+}

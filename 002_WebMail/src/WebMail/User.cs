@@ -1,0 +1,44 @@
+using System.Collections.Generic;
+
+namespace WebMail
+{
+	/// <summary>
+	/// A user of the web mail (a row of a_users) with the settings of awm_settings.
+	/// </summary>
+	public class User
+	{
+		public int ID { get; set; }
+		public bool Deleted { get; set; }
+		public UserSettings Settings { get; set; } = new UserSettings();
+
+		public AccountCollection GetUserAccounts()
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				AccountCollection accounts = dbm.SelectUserAccounts(ID);
+				foreach (Account acct in accounts) acct.UserOfAccount = this;
+				return accounts;
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+	}
+
+	/// <summary>
+	/// The settings of a user (awm_settings); a user without a row has the site's defaults.
+	/// </summary>
+	public class UserSettings
+	{
+		public short MsgsPerPage { get; set; } = 20;
+		/// <summary>An id of WebMail.Constants.TimeZones.</summary>
+		public short DefaultTimeZone { get; set; }
+	}
+
+	public class AccountCollection : List<Account>
+	{
+	}
+}
