@@ -213,6 +213,22 @@ namespace Calendar_NET
 			return Select("acal_users_data", "user_id", user_id.ToString(CultureInfo.InvariantCulture));
 		}
 
+		public bool IsUserDataExists(int user_id)
+		{
+			return SelectUserData(user_id).Rows.Count > 0;
+		}
+
+		public void InsertUsersData(int user_id, byte timeformat, byte dateformat, byte showweekends, byte workdaystarts, byte workdayends,
+			byte showworkday, byte weekstartson, byte defaulttab, string country, short timezone, byte alltimezones)
+		{
+			ExecuteNonQuery(@"INSERT INTO #__acal_users_data (user_id, timeformat, dateformat, showweekends, workdaystarts, workdayends, showworkday,
+				weekstartson, defaulttab, country, timezone, alltimezones) VALUES (@user_id, @timeformat, @dateformat, @showweekends, @workdaystarts,
+				@workdayends, @showworkday, @weekstartson, @defaulttab, @country, @timezone, @alltimezones)",
+				Pars("@user_id", user_id, "@timeformat", timeformat, "@dateformat", dateformat, "@showweekends", showweekends,
+					"@workdaystarts", workdaystarts, "@workdayends", workdayends, "@showworkday", showworkday, "@weekstartson", weekstartson,
+					"@defaulttab", defaulttab, "@country", country, "@timezone", timezone, "@alltimezones", alltimezones));
+		}
+
 		public void UpdateUsersData(int settings_id, int user_id, byte timeformat, byte dateformat, byte showweekends, byte workdaystarts,
 			byte workdayends, byte showworkday, byte weekstartson, byte defaulttab, string country, short timezone, byte alltimezones,
 			byte autoaddinvitation, string reminders_web_url)
@@ -235,6 +251,12 @@ namespace Calendar_NET
 		{
 			return ExecuteNonQueryAndGetLastID(@"INSERT INTO #__acal_calendars (user_id, calendar_name, calendar_description, calendar_str_id)
 				VALUES (@user_id, @name, @desc, @str_id)", Pars("@user_id", user_id, "@name", name, "@desc", desc, "@str_id", str_id));
+		}
+
+		/// <summary>The calendar a user starts with.</summary>
+		public void InsertDefaultCalendar(int user_id)
+		{
+			CreateCalendar(user_id, "My Calendar", string.Empty, null);
 		}
 
 		public DataTable SelectCalendar(int calendar_id)

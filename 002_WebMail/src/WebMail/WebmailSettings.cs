@@ -28,6 +28,17 @@ namespace WebMail
 		public string OutgoingMailServer { get; set; } = string.Empty;
 		public int OutgoingMailPort { get; set; }
 		public bool ReqSmtpAuth { get; set; }
+		// a new user's calendar settings (acal_users_data)
+		public byte DefaultTimeFormat { get; set; } = 1;
+		public byte DefaultDateFormat { get; set; } = 1;
+		public byte ShowWeekends { get; set; } = 1;
+		public byte WorkdayStarts { get; set; } = 9;
+		public byte WorkdayEnds { get; set; } = 18;
+		public byte ShowWorkDay { get; set; } = 1;
+		public byte WeekStartsOn { get; set; }
+		public byte DefaultTab { get; set; } = 2;
+		public string DefaultCountry { get; set; } = string.Empty;
+		public byte AllTimeZones { get; set; }
 
 		public WebmailSettings CreateInstance()
 		{

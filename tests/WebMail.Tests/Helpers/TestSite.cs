@@ -52,6 +52,9 @@ namespace WebMail.Tests
 			throw new InvalidOperationException("xsp4 did not answer on " + BaseUrl);
 		}
 
+		/// <summary>The cookies the next requests send.</summary>
+		public CookieContainer Cookies { get { return _cookies; } }
+
 		/// <summary>Forgets the cookies: the next request starts a new session.</summary>
 		public void NewSession()
 		{

@@ -45,6 +45,7 @@ namespace WebMail.PDA
 						if(String.Compare(encinfo, cook_data.Value, true, System.Globalization.CultureInfo.InvariantCulture) == 0) 
 						{
 							this.Session.Add("account", this.acct);
+							this.Session["AUserId"] = this.acct.IDUser;
 							cook_id.Expires = DateTime.Now.AddDays(14);
 						}
 					}

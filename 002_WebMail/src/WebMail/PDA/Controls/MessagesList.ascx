@@ -1,0 +1,8 @@
+<%@ Control Language="C#" AutoEventWireup="true" Inherits="WebMail.PDA.MessagesList" %>
+<div><asp:HyperLink id="hlkCheckMail" runat="server" NavigateUrl="../pdawebmail.aspx?screen=check_mail" Text="Check mail" />
+ <asp:HyperLink id="hlkFolders" runat="server" NavigateUrl="../pdawebmail.aspx?screen=allfolders" Text="Folders" /></div>
+<div><asp:Label id="lblReport" runat="server" /></div>
+<h3><asp:Label id="lblFolder" runat="server" /></h3>
+<div><input type="text" id="tbLookFor" runat="server" /></div>
+<div id="divMessages" runat="server"></div>
+<div><asp:HyperLink id="hlkPrevPage" runat="server" /> <asp:Label id="lblPage" runat="server" /> <asp:HyperLink id="hlkNextPage" runat="server" /></div>
