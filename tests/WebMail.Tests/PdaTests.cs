@@ -11,7 +11,7 @@ using Xunit;
 
 namespace WebMail.Tests
 {
-	/// <summary>The site with a web mail user whose account is the local mail user bob.</summary>
+	/// <summary>The site with a web mail user whose account is the local mail user bob (alice: the POP3 test).</summary>
 	public class PdaSite : IDisposable
 	{
 		public readonly TestSite Site = new TestSite();
@@ -22,19 +22,20 @@ namespace WebMail.Tests
 			TestData.AddUser("bob");
 		}
 
-		public static ImapClient Imap()
+		public static ImapClient Imap(string user = "bob")
 		{
 			ImapClient imap = new ImapClient();
 			imap.Connect("127.0.0.1", 143, MailKit.Security.SecureSocketOptions.None);
-			imap.Authenticate("bob", "bob");
+			imap.Authenticate(user, user);
 			return imap;
 		}
 
-		/// <summary>Removes from bob's mailbox what the tests put there.</summary>
+		/// <summary>Removes from the mailboxes what the tests put there.</summary>
 		public void Dispose()
 		{
 			Site.Dispose();
-			using (ImapClient imap = Imap())
+			foreach (string user in new[] { "bob", "alice" })
+			using (ImapClient imap = Imap(user))
 			{
 				foreach (IMailFolder folder in imap.GetFolders(imap.PersonalNamespaces[0]))
 				{
@@ -59,20 +60,20 @@ namespace WebMail.Tests
 			tag = fixture.Tag;
 		}
 
-		private string LogIn(string password, bool remember = false)
+		private string LogIn(string password, bool remember = false, string user = "bob")
 		{
 			site.NewSession();
 			string page = site.Get("PDA/default.aspx");
-			string[] fields = { "email", "bob@localhost", "password", password, "login", "Log in", "remember", "on" };
+			string[] fields = { "email", user + "@localhost", "password", password, "login", "Log in", "remember", "on" };
 			return site.PostBack("PDA/default.aspx", page, fields.Take(remember ? 8 : 6).ToArray());
 		}
 
-		private static void Append(string folderName, string subject, bool seen, byte[] attachment = null)
+		private static void Append(string folderName, string subject, bool seen, byte[] attachment = null, string user = "bob")
 		{
 			BodyBuilder body = new BodyBuilder { TextBody = "Body of " + subject + "\nsecond line" };
 			if (attachment != null) body.Attachments.Add("data.bin", attachment);
 			MimeMessage msg = new MimeMessage(new[] { new MailboxAddress("Ann Sender", "ann@localhost") }, new[] { new MailboxAddress("", "bob@localhost") }, subject, body.ToMessageBody());
-			using (ImapClient imap = PdaSite.Imap())
+			using (ImapClient imap = PdaSite.Imap(user))
 				imap.GetFolder(folderName).Append(msg, seen ? MessageFlags.Seen : MessageFlags.None);
 		}
 
@@ -170,6 +171,31 @@ namespace WebMail.Tests
 			string folders = site.Get("PDA/pdawebmail.aspx?screen=allfolders");
 			Assert.Matches(">Inbox</a> \\(\\d+/\\d+\\)", folders);
 			Assert.Contains(">" + tag + "Box</a> (1/2)", folders);
+		}
+
+		[Fact]
+		public void Pop3_CheckMailKeepsTheMessageOnTheServer_DeleteMovesItToTrashThenOffTheServer()
+		{
+			string subject = tag + " pop3";
+			TestData.AddUser("alice");
+			TestData.Sql("UPDATE awm_accounts SET mail_protocol = 0, mail_inc_port = 110, mail_mode = 1 WHERE email = 'alice@localhost'");
+			Append("INBOX", subject, false, null, "alice");
+			LogIn("alice", false, "alice");
+			string id = MessageId(site.Get("PDA/pdawebmail.aspx?screen=check_mail"), subject);
+			Assert.Matches(">Inbox</a>.*>Sent Items</a>.*>Drafts</a>.*>Trash</a> \\(0/0\\)", site.Get("PDA/pdawebmail.aspx?screen=allfolders"));
+
+			string delete = "PDA/pdawebmail.aspx?screen=delete&id=" + Uri.EscapeDataString(id);
+			Assert.DoesNotContain(">" + subject + "<", site.PostBack(delete, site.Get(delete), "ctl00$btnDelete", "Delete"));
+			Assert.Contains("Trash</a> (1/1)", site.Get("PDA/pdawebmail.aspx?screen=allfolders"));
+			Assert.Single(TestData.WaitForMail("alice", subject, 1));
+
+			site.PostBack(delete, site.Get(delete), "ctl00$btnDelete", "Delete");
+			Assert.Contains("Trash</a> (0/0)", site.Get("PDA/pdawebmail.aspx?screen=allfolders"));
+			using (ImapClient imap = PdaSite.Imap("alice"))
+			{
+				imap.Inbox.Open(FolderAccess.ReadOnly);
+				Assert.Empty(imap.Inbox.Search(SearchQuery.SubjectContains(subject)));
+			}
 		}
 	}
 }
