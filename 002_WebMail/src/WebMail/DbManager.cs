@@ -112,6 +112,19 @@ namespace WebMail
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_accounts WHERE id_acct = @id_acct", "@id_acct", id_acct);
 			return table.Rows.Count > 0 ? Account.Parse(table.Rows[0]) : null;
 		}
+
+		public Subadmin SelectSubadmin(string login)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_subadmins WHERE login = @login", "@login", login);
+			return table.Rows.Count > 0 ? Subadmin.Parse(table.Rows[0]) : null;
+		}
+
+		/// <summary>Disables the accounts of the users past the first count users (by id).</summary>
+		public void DisableAccountsPastUsers(int count)
+		{
+			ExecuteNonQuery(@"UPDATE #__awm_accounts a LEFT JOIN (SELECT id_user FROM #__a_users WHERE deleted = 0 ORDER BY id_user LIMIT @count) u
+				ON a.id_user = u.id_user SET a.deleted = 1 WHERE u.id_user IS NULL", "@count", count);
+		}
 	}
 
 	public class DbManagerCreator

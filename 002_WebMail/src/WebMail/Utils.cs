@@ -2,6 +2,7 @@ using System;
 using System.Configuration;
 using System.IO;
 using System.Web;
+using CheckKey;
 
 namespace WebMail
 {
@@ -20,6 +21,20 @@ namespace WebMail
 				path = Path.Combine(HttpRuntime.AppDomainAppPath, path);
 			}
 			return path;
+		}
+
+		/// <summary>Days left of a valid trial key, else -1.</summary>
+		public static int GetTrialDaysLeft(string licenseKey)
+		{
+			Key key = new Key(licenseKey);
+			return key.IsValid && key.IsTrial ? key.DaysLeft : -1;
+		}
+
+		/// <summary>The number of users a valid key allows (0: no key, or no limit).</summary>
+		public static int GetLicensesNum(string licenseKey)
+		{
+			Key key = new Key(licenseKey);
+			return key.IsValid ? key.LimitsCount : 0;
 		}
 
 		public static string GetLogFilePath()

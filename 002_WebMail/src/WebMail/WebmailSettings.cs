@@ -28,6 +28,7 @@ namespace WebMail
 		public string OutgoingMailServer { get; set; } = string.Empty;
 		public int OutgoingMailPort { get; set; }
 		public bool ReqSmtpAuth { get; set; }
+		public string LicenseKey { get; set; } = string.Empty;
 
 		public WebmailSettings CreateInstance()
 		{

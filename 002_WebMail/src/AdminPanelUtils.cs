@@ -1,0 +1,102 @@
+/*
+ * Helpers of the admin panel: its folders, the licence check, who is logged in, the messages the
+ * host page shows and the values kept in the session.
+ */
+using System;
+using System.IO;
+using System.Security.Cryptography;
+using System.Text;
+using System.Web;
+using System.Web.SessionState;
+using System.Web.UI;
+using CheckKey;
+
+namespace WebMail
+{
+	public class AdminPanelUtils
+	{
+		public const string PageErrorMessageKey = "PageErrorMessage";
+		public const string PageReportMessageKey = "PageReportMessage";
+
+		/// <summary>The web mail's folder: the site's root.</summary>
+		public static string GetWebMailFolder()
+		{
+			return HttpRuntime.AppDomainAppPath;
+		}
+
+		/// <summary>The web mail's data folder (its settings file, langs, schema, log).</summary>
+		public static string GetWebMailDataFolder()
+		{
+			return Utils.GetDataFolderPath();
+		}
+
+		/// <summary>The admin panel's own data folder, inside the web mail's.</summary>
+		public static string GetAdminPanelDataFolderPath()
+		{
+			return Path.Combine(GetWebMailDataFolder(), "adminpanel");
+		}
+
+		public static bool ValidationLicenseKey(string licenseKey)
+		{
+			return new Key(licenseKey).IsValid;
+		}
+
+		public static bool IsSuperAdmin(HttpSessionState session, AdminPanelSettings settings)
+		{
+			return session["AUTH"] != null && session["AdminID"] == null && (string)session["AUTH"] == settings.User;
+		}
+
+		/// <summary>The form in which admin passwords are stored: the hex MD5 of the password.</summary>
+		public static string EncryptPassword(string password)
+		{
+			using (MD5 md5 = MD5.Create())
+			{
+				StringBuilder hex = new StringBuilder();
+				foreach (byte b in md5.ComputeHash(Encoding.UTF8.GetBytes(password)))
+				{
+					hex.Append(b.ToString("x2"));
+				}
+				return hex.ToString();
+			}
+		}
+
+		public static void SetPageErrorMessage(Page page, string message)
+		{
+			page.Items[PageErrorMessageKey] = message;
+		}
+
+		public static void SetPageReportMessage(Page page, string message)
+		{
+			page.Items[PageReportMessageKey] = message;
+		}
+
+		/// <summary>
+		/// Shows the messages a previous request left in the session (before a redirect) on the page.
+		/// </summary>
+		public static void ShowReportAndReportMessages(Page page)
+		{
+			object message = LoadState("SessPageErrorMessage", page.Session);
+			if (message != null)
+			{
+				SetPageErrorMessage(page, message.ToString());
+				page.Session.Remove("SessPageErrorMessage");
+			}
+			message = LoadState("SessPageReportMessage", page.Session);
+			if (message != null)
+			{
+				SetPageReportMessage(page, message.ToString());
+				page.Session.Remove("SessPageReportMessage");
+			}
+		}
+
+		public static void SaveState(string key, object value, HttpSessionState session)
+		{
+			session[key] = value;
+		}
+
+		public static object LoadState(string key, HttpSessionState session)
+		{
+			return session[key];
+		}
+	}
+}

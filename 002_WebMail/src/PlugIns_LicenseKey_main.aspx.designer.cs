@@ -1,0 +1,4 @@
+public partial class PlugIns_LicenseKey_main
+{
+    protected global::System.Web.UI.WebControls.PlaceHolder ContentPlaceHolder;
+}
