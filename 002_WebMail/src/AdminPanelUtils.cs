@@ -36,6 +36,30 @@ namespace WebMail
 			return Path.Combine(GetWebMailDataFolder(), "adminpanel");
 		}
 
+		/// <summary>The languages of the web mail: the files of the data folder's langs folder.</summary>
+		public static string[] GetSupportedLangs(string dataFolder)
+		{
+			return GetNames(Directory.GetFiles(Path.Combine(dataFolder, "langs"), "*.txt"));
+		}
+
+		/// <summary>The skins of the web mail: the folders of its skins folder.</summary>
+		public static string[] GetSupportedSkins(string webMailFolder)
+		{
+			string skins = Path.Combine(webMailFolder, "skins");
+			return GetNames(Directory.Exists(skins) ? Directory.GetDirectories(skins) : new string[0]);
+		}
+
+		private static string[] GetNames(string[] paths)
+		{
+			string[] names = new string[paths.Length];
+			for (int i = 0; i < paths.Length; i++)
+			{
+				names[i] = Path.GetFileNameWithoutExtension(paths[i]);
+			}
+			Array.Sort(names, StringComparer.OrdinalIgnoreCase);
+			return names;
+		}
+
 		public static bool ValidationLicenseKey(string licenseKey)
 		{
 			return new Key(licenseKey).IsValid;

@@ -41,7 +41,7 @@ public class PlugIns_WebMail_main : AdminPanelMainPlugin
     {
         bool CanShow = false;
 
-        if (Plugin.IsPluginExist(MapPath(""), "WebMailLite"))
+        if (Plugin.IsPluginExist(MapPath("."), "WebMailLite"))
         {
             CanShow = true;
         }

@@ -16,6 +16,7 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using System.Xml.Linq;
+using WebMail;
 
 /// <summary>
 /// User control for the login settings section; its server controls come from the markup and are

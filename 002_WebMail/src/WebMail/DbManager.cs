@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
+using System.Data.SqlClient;
 using MySql.Data.MySqlClient;
 
 namespace WebMail
@@ -20,6 +22,11 @@ namespace WebMail
 			_prefix = settings.Common.DbPrefix;
 		}
 
+		/// <summary>A manager for Connect(connectionString) alone (the admin panel's connection test).</summary>
+		protected DbManager()
+		{
+		}
+
 		public static string GetConnectionString(Settings settings)
 		{
 			MySqlConnectionStringBuilder builder = new MySqlConnectionStringBuilder();
@@ -34,18 +41,50 @@ namespace WebMail
 
 		public void Connect()
 		{
+			Connect(_connectionString);
+		}
+
+		public virtual void Connect(string connectionString)
+		{
 			try
 			{
-				_connection = new MySqlConnection(_connectionString);
+				_connection = new MySqlConnection(connectionString);
 				_connection.Open();
 			}
-			catch (MySqlException ex)
+			catch (Exception ex) when (ex is MySqlException || ex is ArgumentException)
 			{
 				throw new WebMailDatabaseException(ex.Message, ex);
 			}
 		}
 
-		public void Disconnect()
+		/// <summary>
+		/// The connection string of the admin panel's database settings: the custom one, an ODBC
+		/// data source, or the one of the database type.
+		/// </summary>
+		public static string CreateConnectionString(bool useCustomConnectionString, string customConnectionString, string dsn,
+			SupportedDatabase dbType, string pathToMdb, string login, string password, string dbName, string host)
+		{
+			if (useCustomConnectionString)
+			{
+				return customConnectionString;
+			}
+			if (!string.IsNullOrEmpty(dsn))
+			{
+				return string.Format("DSN={0};Uid={1};Pwd={2}", dsn, login, password);
+			}
+			switch (dbType)
+			{
+				case SupportedDatabase.MsAccess:
+					return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + pathToMdb;
+				case SupportedDatabase.MsSqlServer:
+					return new SqlConnectionStringBuilder { DataSource = host, InitialCatalog = dbName, UserID = login, Password = password }.ConnectionString;
+				default:
+					return new MySqlConnectionStringBuilder { Server = host, Database = dbName, UserID = login, Password = password,
+						SslMode = MySqlSslMode.None, CharacterSet = "utf8mb4" }.ConnectionString;
+			}
+		}
+
+		public virtual void Disconnect()
 		{
 			if (_connection != null) _connection.Close();
 			_connection = null;
@@ -111,6 +150,25 @@ namespace WebMail
 		{
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_accounts WHERE id_acct = @id_acct", "@id_acct", id_acct);
 			return table.Rows.Count > 0 ? Account.Parse(table.Rows[0]) : null;
+		}
+
+		public Domain SelectDomainData(int id)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_domains WHERE id_domain = @id_domain", "@id_domain", id);
+			return table.Rows.Count > 0 ? Domain.Parse(table.Rows[0]) : null;
+		}
+
+		public void UpdateDomainData(Domain domain)
+		{
+			List<string> sets = new List<string>();
+			List<object> pars = new List<object>();
+			foreach (KeyValuePair<string, object> value in domain.GetValues())
+			{
+				if (value.Key != "id_domain") sets.Add(value.Key + " = @" + value.Key);
+				pars.Add("@" + value.Key);
+				pars.Add(value.Value);
+			}
+			ExecuteNonQuery("UPDATE #__awm_domains SET " + string.Join(", ", sets) + " WHERE id_domain = @id_domain", pars.ToArray());
 		}
 
 		public Subadmin SelectSubadmin(string login)

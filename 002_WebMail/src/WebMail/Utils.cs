@@ -1,6 +1,7 @@
 using System;
 using System.Configuration;
 using System.IO;
+using System.Text;
 using System.Web;
 using CheckKey;
 
@@ -40,6 +41,34 @@ namespace WebMail
 		public static string GetLogFilePath()
 		{
 			return Path.Combine(Path.Combine(GetDataFolderPath(), "logs"), "log.txt");
+		}
+
+		/// <summary>The web mail's folder, as the admin panel sets it.</summary>
+		public static string SettingsPath { get; set; }
+
+		/// <summary>The text of the file ("" when there is none).</summary>
+		public static string LoadFromFile(string path, Encoding encoding)
+		{
+			return File.Exists(path) ? File.ReadAllText(path, encoding) : string.Empty;
+		}
+
+		/// <summary>The text of count bytes of the file from offset on.</summary>
+		public static string LoadFromFile(string path, Encoding encoding, int offset, int count)
+		{
+			using (FileStream stream = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+			{
+				byte[] bytes = new byte[count];
+				stream.Seek(offset, SeekOrigin.Begin);
+				int read = stream.Read(bytes, 0, count);
+				return encoding.GetString(bytes, 0, read);
+			}
+		}
+
+		/// <summary>Empties the log file.</summary>
+		public static void ClearLog()
+		{
+			string path = GetLogFilePath();
+			if (File.Exists(path)) File.WriteAllText(path, string.Empty);
 		}
 
 		/// <summary>

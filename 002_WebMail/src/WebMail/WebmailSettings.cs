@@ -29,6 +29,42 @@ namespace WebMail
 		public int OutgoingMailPort { get; set; }
 		public bool ReqSmtpAuth { get; set; }
 		public string LicenseKey { get; set; } = string.Empty;
+		public string DbDsn { get; set; } = string.Empty;
+		public string DbPathToMdb { get; set; } = string.Empty;
+		public string DbCustomConnectionString { get; set; } = string.Empty;
+		public bool UseCustomConnectionString { get; set; }
+		public bool UseDSN { get; set; }
+		public IncomingMailProtocol IncomingMailProtocol { get; set; } = IncomingMailProtocol.Imap4;
+		public bool AllowDirectMode { get; set; }
+		public bool DirectModeIsDefault { get; set; }
+		public long AttachmentSizeLimit { get; set; }
+		public bool EnableAttachmentSizeLimit { get; set; }
+		public long MailboxSizeLimit { get; set; }
+		public bool EnableMailboxSizeLimit { get; set; }
+		public bool TakeImapQuota { get; set; }
+		public bool AllowUsersChangeEmailSettings { get; set; }
+		public bool AllowNewUsersRegister { get; set; }
+		public bool AllowUsersAddNewAccounts { get; set; }
+		public bool AllowUsersChangeAccountsDef { get; set; }
+		public int DefaultUserCharset { get; set; } = 65001;
+		public bool AllowUsersChangeCharset { get; set; }
+		public bool AllowUsersChangeTimeZone { get; set; }
+		public short MailsPerPage { get; set; } = 20;
+		public string DefaultSkin { get; set; } = string.Empty;
+		public bool AllowUsersChangeSkin { get; set; }
+		public bool AllowUsersChangeLanguage { get; set; }
+		public bool ShowTextLabels { get; set; }
+		public bool AllowAjax { get; set; }
+		public bool AllowDhtmlEditor { get; set; }
+		public bool AllowContacts { get; set; }
+		public bool AllowCalendar { get; set; }
+		public ViewMode ViewMode { get; set; }
+		public LoginMode HideLoginMode { get; set; }
+		public string DefaultDomainOptional { get; set; } = string.Empty;
+		public bool AllowAdvancedLogin { get; set; }
+		public bool AutomaticCorrectLoginSettings { get; set; }
+		public bool AllowLanguageOnLogin { get; set; }
+		public GlobalAddressBookEnum GlobalAddressBook { get; set; }
 
 		public WebmailSettings CreateInstance()
 		{

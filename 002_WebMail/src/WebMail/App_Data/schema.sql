@@ -172,3 +172,214 @@ CREATE TABLE IF NOT EXISTS awm_subadmins (
   description VARCHAR(255) NOT NULL DEFAULT '',
   UNIQUE KEY login_index (login)
 ) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_subadmin_domains (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_admin INT NOT NULL,
+  id_domain INT NOT NULL
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_domains (
+  id_domain INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  url VARCHAR(255) NOT NULL DEFAULT '',
+  site_name VARCHAR(255) NOT NULL DEFAULT '',
+  settings_mail_protocol TINYINT NOT NULL DEFAULT 1,
+  settings_mail_inc_host VARCHAR(255) NOT NULL DEFAULT '',
+  settings_mail_inc_port INT NOT NULL DEFAULT 143,
+  settings_mail_out_host VARCHAR(255) NOT NULL DEFAULT '',
+  settings_mail_out_port INT NOT NULL DEFAULT 25,
+  settings_mail_out_auth TINYINT(1) NOT NULL DEFAULT 0,
+  allow_direct_mode TINYINT(1) NOT NULL DEFAULT 0,
+  direct_mode_is_def TINYINT(1) NOT NULL DEFAULT 0,
+  attachment_size_limit BIGINT NOT NULL DEFAULT 0,
+  allow_attachment_limit TINYINT(1) NOT NULL DEFAULT 0,
+  mailbox_size_limit BIGINT NOT NULL DEFAULT 0,
+  allow_mailbox_limit TINYINT(1) NOT NULL DEFAULT 0,
+  take_quota TINYINT(1) NOT NULL DEFAULT 0,
+  allow_new_users_change_settings TINYINT(1) NOT NULL DEFAULT 0,
+  allow_auto_reg_on_login TINYINT(1) NOT NULL DEFAULT 0,
+  allow_users_add_accounts TINYINT(1) NOT NULL DEFAULT 0,
+  allow_users_change_account_def TINYINT(1) NOT NULL DEFAULT 0,
+  def_user_charset INT NOT NULL DEFAULT 65001,
+  allow_users_change_charset TINYINT(1) NOT NULL DEFAULT 0,
+  def_user_timezone SMALLINT NOT NULL DEFAULT 0,
+  allow_users_change_timezone TINYINT(1) NOT NULL DEFAULT 0,
+  msgs_per_page SMALLINT NOT NULL DEFAULT 20,
+  skin VARCHAR(255) NOT NULL DEFAULT '',
+  lang VARCHAR(255) NOT NULL DEFAULT '',
+  allow_users_change_skin TINYINT(1) NOT NULL DEFAULT 0,
+  allow_users_change_lang TINYINT(1) NOT NULL DEFAULT 0,
+  show_text_labels TINYINT(1) NOT NULL DEFAULT 0,
+  allow_ajax TINYINT(1) NOT NULL DEFAULT 1,
+  allow_editor TINYINT(1) NOT NULL DEFAULT 0,
+  allow_contacts TINYINT(1) NOT NULL DEFAULT 0,
+  allow_calendar TINYINT(1) NOT NULL DEFAULT 0,
+  view_mode TINYINT NOT NULL DEFAULT 0,
+  save_mail SMALLINT NOT NULL DEFAULT 0,
+  hide_login_mode TINYINT NOT NULL DEFAULT 0,
+  domain_to_use VARCHAR(255) NOT NULL DEFAULT '',
+  allow_advanced_login TINYINT(1) NOT NULL DEFAULT 0,
+  allow_auto_detect_and_correct TINYINT(1) NOT NULL DEFAULT 0,
+  allow_choosing_lang TINYINT(1) NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_settings (
+  id_setting INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  msgs_per_page SMALLINT NOT NULL DEFAULT 20,
+  auto_checkmail_interval INT NOT NULL DEFAULT 0,
+  white_listing TINYINT(1) NOT NULL DEFAULT 0,
+  x_spam TINYINT(1) NOT NULL DEFAULT 0,
+  last_login DATETIME NULL,
+  logins_count INT NOT NULL DEFAULT 0,
+  def_skin VARCHAR(255) NOT NULL DEFAULT '',
+  def_lang VARCHAR(255) NOT NULL DEFAULT '',
+  def_charset_inc INT NOT NULL DEFAULT 65001,
+  def_charset_out INT NOT NULL DEFAULT 65001,
+  def_timezone SMALLINT NOT NULL DEFAULT 0,
+  def_date_fmt VARCHAR(20) NOT NULL DEFAULT '',
+  def_time_fmt TINYINT NOT NULL DEFAULT 0,
+  def_editor TINYINT(1) NOT NULL DEFAULT 1,
+  allow_dhtml_editor TINYINT(1) NOT NULL DEFAULT 1,
+  allow_direct_mode TINYINT(1) NOT NULL DEFAULT 0,
+  allow_change_settings TINYINT(1) NOT NULL DEFAULT 1,
+  allow_change_account_settings TINYINT(1) NOT NULL DEFAULT 1,
+  allow_change_interface_settings TINYINT(1) NOT NULL DEFAULT 1,
+  hide_contacts TINYINT(1) NOT NULL DEFAULT 0,
+  hide_folders TINYINT(1) NOT NULL DEFAULT 0,
+  view_mode TINYINT NOT NULL DEFAULT 1,
+  layout TINYINT NOT NULL DEFAULT 0,
+  horiz_resizer SMALLINT NOT NULL DEFAULT 150,
+  vert_resizer SMALLINT NOT NULL DEFAULT 115,
+  mark TINYINT NOT NULL DEFAULT 0,
+  reply TINYINT NOT NULL DEFAULT 0,
+  mailbox_limit BIGINT NOT NULL DEFAULT 0,
+  UNIQUE KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_folders (
+  id_folder INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  id_parent INT NOT NULL DEFAULT -1,
+  type SMALLINT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  full_path VARCHAR(255) NOT NULL DEFAULT '',
+  sync_type TINYINT NOT NULL DEFAULT 0,
+  hide TINYINT(1) NOT NULL DEFAULT 0,
+  fld_order SMALLINT NOT NULL DEFAULT 1,
+  flags VARCHAR(255) NOT NULL DEFAULT '',
+  KEY id_acct_index (id_acct)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_folders_tree (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_folder INT NOT NULL,
+  id_parent INT NOT NULL,
+  folder_level TINYINT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_messages (
+  id BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_msg INT NOT NULL,
+  id_acct INT NOT NULL,
+  id_folder_db INT NOT NULL,
+  str_uid VARCHAR(255) NOT NULL DEFAULT '',
+  int_uid BIGINT NOT NULL DEFAULT 0,
+  from_msg VARCHAR(255) NOT NULL DEFAULT '',
+  to_msg VARCHAR(255) NOT NULL DEFAULT '',
+  subject VARCHAR(255) NOT NULL DEFAULT '',
+  msg_date DATETIME NULL,
+  size BIGINT NOT NULL DEFAULT 0,
+  priority TINYINT NOT NULL DEFAULT 3,
+  sensitivity TINYINT NOT NULL DEFAULT 0,
+  flags INT NOT NULL DEFAULT 0,
+  attachments TINYINT(1) NOT NULL DEFAULT 0,
+  deleted TINYINT(1) NOT NULL DEFAULT 0,
+  KEY id_acct_folder_index (id_acct, id_folder_db)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_messages_body (
+  id BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  id_msg INT NOT NULL,
+  msg LONGBLOB
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_reads (
+  id_read INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  str_uid VARCHAR(255) NOT NULL DEFAULT '',
+  tmp TINYINT(1) NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_filters (
+  id_filter INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  field TINYINT NOT NULL DEFAULT 0,
+  `condition` TINYINT NOT NULL DEFAULT 0,
+  filter VARCHAR(255) NOT NULL DEFAULT '',
+  action TINYINT NOT NULL DEFAULT 0,
+  id_folder INT NOT NULL DEFAULT 0,
+  applied TINYINT(1) NOT NULL DEFAULT 1
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_columns (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_column INT NOT NULL,
+  id_user INT NOT NULL,
+  column_value INT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_senders (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  email VARCHAR(255) NOT NULL DEFAULT '',
+  safety TINYINT NOT NULL DEFAULT 0
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_temp (
+  id_temp BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_acct INT NOT NULL,
+  data_val TEXT
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_book (
+  id_addr BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  str_id VARCHAR(255),
+  h_email VARCHAR(255) NOT NULL DEFAULT '',
+  fullname VARCHAR(255) NOT NULL DEFAULT '',
+  notes VARCHAR(255) NOT NULL DEFAULT '',
+  use_friendly_nm TINYINT(1) NOT NULL DEFAULT 1,
+  use_frequency INT NOT NULL DEFAULT 0,
+  auto_create TINYINT(1) NOT NULL DEFAULT 0,
+  deleted TINYINT(1) NOT NULL DEFAULT 0,
+  date_created DATETIME NULL,
+  date_modified DATETIME NULL,
+  KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_groups (
+  id_group INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  group_nm VARCHAR(255) NOT NULL DEFAULT '',
+  email VARCHAR(255) NOT NULL DEFAULT '',
+  company VARCHAR(255) NOT NULL DEFAULT '',
+  street VARCHAR(255) NOT NULL DEFAULT '',
+  city VARCHAR(255) NOT NULL DEFAULT '',
+  state VARCHAR(255) NOT NULL DEFAULT '',
+  zip VARCHAR(10) NOT NULL DEFAULT '',
+  country VARCHAR(255) NOT NULL DEFAULT '',
+  phone VARCHAR(255) NOT NULL DEFAULT '',
+  fax VARCHAR(255) NOT NULL DEFAULT '',
+  web VARCHAR(255) NOT NULL DEFAULT '',
+  organization TINYINT(1) NOT NULL DEFAULT 0,
+  use_frequency INT NOT NULL DEFAULT 0,
+  str_id VARCHAR(255)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_groups_contacts (
+  id_addr BIGINT NOT NULL,
+  id_group INT NOT NULL
+) DEFAULT CHARSET=utf8mb4;
