@@ -102,13 +102,6 @@ namespace WebMail
 		}
 	}
 
-	/// <summary>awm_accounts.mail_protocol</summary>
-	public enum IncomingMailProtocol
-	{
-		Pop3 = 0,
-		Imap4 = 1
-	}
-
 	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>
 	public enum MailMode
 	{

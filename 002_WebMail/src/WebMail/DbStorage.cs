@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using MailBee.Mime;
 using MimeKit;
 
@@ -10,15 +11,19 @@ namespace WebMail
 {
 	/// <summary>
 	/// The folders (awm_folders) and messages (awm_messages, the whole MIME text in awm_messages_body) of
-	/// one account in the database. Connect before the calls and Disconnect after them.
+	/// one account in the database, and the tables themselves (which there are, creating one from its
+	/// statement in the data folder's schema.sql under a table prefix). Connect before the calls and
+	/// Disconnect after them.
 	/// </summary>
 	public class DbStorage : DbManager
 	{
 		private readonly Account _account;
+		private readonly string _dataFolder;
 
-		public DbStorage(Account account, Settings settings) : base(settings)
+		public DbStorage(Account account, string dataFolder) : base(new Settings().CreateInstance(dataFolder))
 		{
 			_account = account;
+			_dataFolder = dataFolder;
 		}
 
 		public Account Account
@@ -151,13 +156,39 @@ namespace WebMail
 			msg.Size = Convert.ToInt64(row["size"]);
 			msg.Seen = Convert.ToBoolean(row["seen"]);
 		}
+
+		public string[] GetTablesNames()
+		{
+			List<string> names = new List<string>();
+			foreach (DataRow row in ExecuteQuery("SHOW TABLES").Rows)
+			{
+				names.Add(row[0].ToString());
+			}
+			return names.ToArray();
+		}
+
+		public void CreateTable(string table, string prefix)
+		{
+			string schema = File.ReadAllText(Path.Combine(_dataFolder, "schema.sql"));
+			Match create = Regex.Match(schema, @"CREATE TABLE IF NOT EXISTS " + table + @" \([^;]*;");
+			if (!create.Success)
+			{
+				throw new WebMailDatabaseException("No table " + table + " in schema.sql");
+			}
+			ExecuteNonQuery("CREATE TABLE " + prefix + create.Value.Substring("CREATE TABLE IF NOT EXISTS ".Length));
+		}
 	}
 
 	public class DbStorageCreator
 	{
 		public static DbStorage CreateDatabaseStorage(Account account)
 		{
-			return new DbStorage(account, new Settings().CreateInstance(Utils.GetDataFolderPath()));
+			return CreateDatabaseStorage(account, Utils.GetDataFolderPath());
+		}
+
+		public static DbStorage CreateDatabaseStorage(Account account, string dataFolder)
+		{
+			return new DbStorage(account, dataFolder);
 		}
 	}
 }

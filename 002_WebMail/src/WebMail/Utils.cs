@@ -6,6 +6,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Web;
 using System.Web.SessionState;
+using CheckKey;
 
 namespace WebMail
 {
@@ -26,9 +27,51 @@ namespace WebMail
 			return path;
 		}
 
+		/// <summary>Days left of a valid trial key, else -1.</summary>
+		public static int GetTrialDaysLeft(string licenseKey)
+		{
+			Key key = new Key(licenseKey);
+			return key.IsValid && key.IsTrial ? key.DaysLeft : -1;
+		}
+
+		/// <summary>The number of users a valid key allows (0: no key, or no limit).</summary>
+		public static int GetLicensesNum(string licenseKey)
+		{
+			Key key = new Key(licenseKey);
+			return key.IsValid ? key.LimitsCount : 0;
+		}
+
 		public static string GetLogFilePath()
 		{
 			return Path.Combine(Path.Combine(GetDataFolderPath(), "logs"), "log.txt");
+		}
+
+		/// <summary>The web mail's folder, as the admin panel sets it.</summary>
+		public static string SettingsPath { get; set; }
+
+		/// <summary>The text of the file ("" when there is none).</summary>
+		public static string LoadFromFile(string path, Encoding encoding)
+		{
+			return File.Exists(path) ? File.ReadAllText(path, encoding) : string.Empty;
+		}
+
+		/// <summary>The text of count bytes of the file from offset on.</summary>
+		public static string LoadFromFile(string path, Encoding encoding, int offset, int count)
+		{
+			using (FileStream stream = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+			{
+				byte[] bytes = new byte[count];
+				stream.Seek(offset, SeekOrigin.Begin);
+				int read = stream.Read(bytes, 0, count);
+				return encoding.GetString(bytes, 0, read);
+			}
+		}
+
+		/// <summary>Empties the log file.</summary>
+		public static void ClearLog()
+		{
+			string path = GetLogFilePath();
+			if (File.Exists(path)) File.WriteAllText(path, string.Empty);
 		}
 
 		/// <summary>
