@@ -40,6 +40,7 @@ schema=002_WebMail/src/WebMail/App_Data/schema.sql
 # Dovecot: IMAP 143, POP3 110 and LMTP 24 on 127.0.0.1, users in a passwd-file.
 id vmail >/dev/null 2>&1 || useradd --system --uid 5000 --user-group --home-dir /var/mail/vhosts --shell /usr/sbin/nologin vmail
 mkdir -p /var/mail/vhosts && chown vmail:vmail /var/mail/vhosts
+conf_before=$(cat /etc/dovecot/local.conf 2>/dev/null)
 cat > /etc/dovecot/local.conf <<'CONF'
 protocols = imap pop3 lmtp
 listen = 127.0.0.1
@@ -80,7 +81,8 @@ for u in alice bob carol dave; do   # the local mail users the tests log in with
 	grep -q "^$u:" /etc/dovecot/local.users || echo "$u:{PLAIN}$u:5000:5000::/var/mail/vhosts/$u" >> /etc/dovecot/local.users
 done
 chown root:dovecot /etc/dovecot/local.users && chmod 640 /etc/dovecot/local.users
-pgrep -x dovecot >/dev/null && doveadm -c /etc/dovecot/local.conf reload || dovecot -c /etc/dovecot/local.conf
+if ! pgrep -x dovecot >/dev/null; then dovecot -c /etc/dovecot/local.conf
+elif [ "$conf_before" != "$(cat /etc/dovecot/local.conf)" ]; then doveadm -c /etc/dovecot/local.conf reload; fi
 
 # Postfix: 127.0.0.1:25, every local recipient handed to Dovecot over LMTP.
 postconf -e 'inet_interfaces = loopback-only' 'inet_protocols = ipv4' \
