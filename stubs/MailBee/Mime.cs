@@ -14,6 +14,9 @@ namespace MailBee.Mime
 
 	public enum NewAttachmentOptions { None }
 
+	/// <summary>Normal: the message carries no priority header.</summary>
+	public enum MailPriority { Normal }
+
 	public class EmailAddress
 	{
 		public string Email = string.Empty;
@@ -36,6 +39,8 @@ namespace MailBee.Mime
 		}
 
 		public override string ToString() { return AsString; }
+
+		public static EmailAddress Parse(string address) { return new EmailAddress(address); }
 
 		internal MailboxAddress ToMailbox() { return new MailboxAddress(DisplayName, Email); }
 	}
@@ -66,6 +71,8 @@ namespace MailBee.Mime
 		}
 
 		public override string ToString() { return AsString; }
+
+		public static EmailAddressCollection Parse(string addresses) { return new EmailAddressCollection(addresses); }
 
 		internal InternetAddressList ToList()
 		{
@@ -115,6 +122,12 @@ namespace MailBee.Mime
 		{
 			Items.Add(new Attachment { Data = data, FilenameOriginal = filename, ContentType = contentType ?? MimeTypes.GetMimeType(filename) });
 		}
+
+		/// <summary>Attaches the file at path under the name targetFilename.</summary>
+		public void Add(string path, string targetFilename)
+		{
+			Add(File.ReadAllBytes(path), targetFilename, null, null, null, NewAttachmentOptions.None, MailTransferEncoding.Base64);
+		}
 	}
 
 	public class MailMessage
@@ -129,6 +142,7 @@ namespace MailBee.Mime
 		public string Subject = string.Empty;
 		public DateTime Date = DateTime.Now;
 		public string Charset = "utf-8";
+		public MailPriority Priority = MailPriority.Normal;
 		public string BodyPlainText = string.Empty;
 		public string BodyHtmlText = string.Empty;
 		public BodyPartCollection BodyParts { get { return _bodyParts; } }

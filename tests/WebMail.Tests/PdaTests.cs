@@ -197,5 +197,170 @@ namespace WebMail.Tests
 				Assert.Empty(imap.Inbox.Search(SearchQuery.SubjectContains(subject)));
 			}
 		}
+
+		/// <summary>Posts the compose screen (its fields as a browser sends them) with the button.</summary>
+		private string Compose(string path, string page, string to, string subject, string body, string button = "ctl00$btnSend")
+		{
+			return site.PostBack(path, page, "ctl00$tbToEmail", to, "ctl00$tbSubject", subject, "ctl00$taMessage", body, button, "x");
+		}
+
+		private static int BobUser()
+		{
+			return Convert.ToInt32(TestData.Scalar("SELECT id_user FROM awm_accounts WHERE email = 'bob@localhost' ORDER BY def_acct DESC, id_acct LIMIT 1"));
+		}
+
+		private static long AddEvent(long calendar, DateTime from, string name, int repeats = 0)
+		{
+			return TestData.Sql(@"INSERT INTO acal_events (calendar_id, event_timefrom, event_timetill, event_name, event_text, event_repeats)
+				VALUES (@c, @f, @t, @n, 'Agenda', @r)", "@c", calendar, "@f", from, "@t", from.AddHours(1), "@n", name, "@r", repeats);
+		}
+
+		private static int Count(string folder, string subject)
+		{
+			using (ImapClient imap = PdaSite.Imap())
+			{
+				IMailFolder f = imap.GetFolder(folder);
+				f.Open(FolderAccess.ReadOnly);
+				return f.Search(SearchQuery.SubjectContains(subject)).Count;
+			}
+		}
+
+		[Fact]
+		public void Compose_RefusesAnEmptyField_SendsToTheOtherUser_AndKeepsACopyInSent()
+		{
+			string subject = tag + " compose";
+			LogIn("bob");
+			site.Get("PDA/pdawebmail.aspx?screen=check_mail");
+			string path = "PDA/pdawebmail.aspx?screen=new";
+			string page = site.Get(path);
+			foreach (string[] f in new[] { new[] { "", subject, "Hi" }, new[] { "alice@localhost", "", "Hi" }, new[] { "alice@localhost", subject, "" } })
+				Assert.Contains("The message could not be sent", Compose(path, page, f[0], f[1], f[2]));
+
+			Assert.Contains("<span id=\"ctl00_lblFolder\">Inbox", Compose(path, page, "alice@localhost", subject, "Hello alice"));
+			Assert.Equal("Hello alice", Assert.Single(TestData.WaitForMail("alice", subject, 1)).TextBody.Trim());
+			Assert.Equal(1, Count("Sent", subject));
+		}
+
+		[Fact]
+		public async System.Threading.Tasks.Task Reply_PrefillsTheSenderAndRe_Forward_CarriesTheBodyAndTheAttachment()
+		{
+			string subject = tag + " fwd";
+			byte[] data = new byte[2000];
+			new Random(9).NextBytes(data);
+			Append("INBOX", subject, true, data);
+			LogIn("bob");
+			string id = Uri.EscapeDataString(MessageId(site.Get("PDA/pdawebmail.aspx?screen=check_mail"), subject));
+
+			string reply = site.Get("PDA/pdawebmail.aspx?screen=new&action=reply&id=" + id);
+			Assert.Contains("ann@localhost", Regex.Match(reply, "name=\"ctl00\\$tbToEmail\"[^>]*").Value);
+			Assert.Contains("value=\"Re: " + subject + "\"", reply);
+
+			string path = "PDA/pdawebmail.aspx?screen=new&action=forward&id=" + id;
+			string forward = site.Get(path);
+			string body = WebUtility.HtmlDecode(Regex.Match(forward, "<textarea[^>]*>([^<]*)</textarea>").Groups[1].Value);
+			Assert.Contains("> Body of " + subject + "\n> second line", body);
+			Compose(path, forward, "alice@localhost", "Fwd: " + subject, body);
+			MimeMessage got = Assert.Single(TestData.WaitForMail("alice", subject, 1));
+			Assert.Contains("> Body of " + subject, got.TextBody);
+			MimePart attachment = (MimePart)Assert.Single(got.Attachments);
+			Assert.Equal("data.bin", attachment.FileName);
+			System.IO.MemoryStream bytes = new System.IO.MemoryStream();
+			await attachment.Content.DecodeToAsync(bytes);
+			Assert.Equal(data, bytes.ToArray());
+		}
+
+		[Fact]
+		public void ASavedDraft_IsListedInDrafts_AndSendsFromThereLeavingDrafts()
+		{
+			string subject = tag + " draft";
+			LogIn("bob");
+			site.Get("PDA/pdawebmail.aspx?screen=check_mail");
+			Compose("PDA/pdawebmail.aspx?screen=new", site.Get("PDA/pdawebmail.aspx?screen=new"), "alice@localhost", subject, "Draft text", "ctl00$btnSave");
+			Assert.Equal(1, Count("Drafts", subject));
+
+			string drafts = "PDA/" + WebUtility.HtmlDecode(Regex.Match(site.Get("PDA/pdawebmail.aspx?screen=allfolders"), "href=\"([^\"]*)\">Drafts<").Groups[1].Value);
+			Match link = Regex.Match(site.Get(drafts), "href=\"(pdawebmail\\.aspx\\?screen=new&amp;action=send_from_drafts[^\"]*)\"[^>]*>" + subject + "<");
+			Assert.True(link.Success, "the draft is not listed");
+			string path = "PDA/" + WebUtility.HtmlDecode(link.Groups[1].Value);
+			string edit = site.Get(path);
+			Assert.Contains("value=\"alice@localhost\"", edit);
+			Assert.Contains(">Draft text</textarea>", edit);
+
+			Compose(path, edit, "alice@localhost", subject, "Draft text, sent");
+			Assert.Equal("Draft text, sent", Assert.Single(TestData.WaitForMail("alice", subject, 1)).TextBody.Trim());
+			Assert.DoesNotContain(subject, site.Get(drafts));
+			Assert.Equal(0, Count("Drafts", subject));
+		}
+
+		[Fact]
+		public void AContactOrAGroupOfTheContactsScreen_PrefillsTo()
+		{
+			int user = BobUser();
+			long carol = TestData.Sql("INSERT INTO awm_addr_book (id_user, fullname, h_email) VALUES (@u, 'Carol Contact', 'carol@localhost')", "@u", user);
+			long dave = TestData.Sql("INSERT INTO awm_addr_book (id_user, fullname, h_email) VALUES (@u, 'Dave Contact', 'dave@localhost')", "@u", user);
+			long group = TestData.Sql("INSERT INTO awm_addr_groups (id_user, group_nm) VALUES (@u, @n)", "@u", user, "@n", tag + "Group");
+			TestData.Sql("INSERT INTO awm_addr_groups_contacts (id_group, id_addr) VALUES (@g, @c), (@g, @d)", "@g", group, "@c", carol, "@d", dave);
+			LogIn("bob");
+
+			string contacts = site.Get("PDA/pdawebmail.aspx?screen=contacts");
+			foreach (string[] item in new[] { new[] { "Carol Contact", "carol@localhost" }, new[] { tag + "Group", "carol@localhost; dave@localhost" } })
+			{
+				Match link = Regex.Match(contacts, "href=\"(pdawebmail\\.aspx\\?screen=new&amp;[a-z]+_id=\\d+)\">" + item[0] + "<");
+				Assert.True(link.Success, item[0] + " is not listed");
+				Assert.Contains("value=\"" + item[1] + "\"", site.Get("PDA/" + WebUtility.HtmlDecode(link.Groups[1].Value)));
+			}
+		}
+
+		[Fact]
+		public void Settings_The24HourClockAndAnInactiveCalendarStickAfterAReload()
+		{
+			int user = BobUser();
+			LogIn("bob");
+			string path = "PDA/pdawebmail.aspx?screen=settings";
+			site.Get(path);
+			long kept = Convert.ToInt64(TestData.Scalar("SELECT MIN(calendar_id) FROM acal_calendars WHERE user_id = @u", "@u", user));
+			long work = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name) VALUES (@u, @n)", "@u", user, "@n", tag + "Work");
+			AddEvent(kept, new DateTime(2031, 3, 3, 14, 0, 0), tag + " kept");
+			AddEvent(work, new DateTime(2031, 3, 3, 16, 0, 0), tag + " work");
+			string page = site.Get(path);
+			Assert.Contains("name=\"ctl00$cbx_for_cal_id_" + work + "\" checked", page);
+			site.PostBack(path, page, "ctl00$btnSave", "Save", "ctl00$cbx_time_format", "on", "ctl00$cbx_for_cal_id_" + kept, "on");
+
+			LogIn("bob");
+			page = site.Get(path);
+			Assert.Matches("name=\"ctl00\\$cbx_time_format\"[^>]*checked", page);
+			Assert.Contains("name=\"ctl00$cbx_for_cal_id_" + kept + "\" checked", page);
+			Assert.Contains("name=\"ctl00$cbx_for_cal_id_" + work + "\" />", page);
+			string day = site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20310303");
+			Assert.Matches("14:00 - 15:00</span> <a [^>]*>" + tag + " kept<", day);
+			Assert.DoesNotContain(tag + " work", day);
+		}
+
+		[Fact]
+		public void TheDayScreenListsTheDaysEvents_WeeklyOnEachMatchingDay_AndTheEventScreenLinksToItsNeighbours()
+		{
+			LogIn("bob");
+			site.Get("PDA/pdawebmail.aspx?screen=calendar");
+			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name) VALUES (@u, @n)", "@u", BobUser(), "@n", tag + "Cal");
+			long once = AddEvent(calendar, new DateTime(2032, 6, 7, 13, 0, 0), tag + " once");
+			long weekly = AddEvent(calendar, new DateTime(2032, 5, 3, 8, 0, 0), tag + " weekly", 1);
+			TestData.Sql("INSERT INTO acal_eventrepeats (id_event, repeat_period, repeat_order, mon) VALUES (@e, 1, 1, 1)", "@e", weekly);
+
+			string day = site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20320607");
+			string weeklyLink = "pdawebmail.aspx?screen=event&amp;event_id=" + weekly + "&amp;occurence=6&amp;from=20320607";
+			string onceLink = "pdawebmail.aspx?screen=event&amp;event_id=" + once + "&amp;occurence=0&amp;from=20320607";
+			Assert.Matches(Regex.Escape(weeklyLink) + "\"[^>]*>" + tag + " weekly<.*" + Regex.Escape(onceLink) + "\"[^>]*>" + tag + " once<", day);
+			string nextWeek = site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20320614");
+			Assert.Contains("occurence=7&amp;from=20320614\" style=\"color:#ef9554;\">" + tag + " weekly<", nextWeek);
+			Assert.DoesNotContain(tag + " once", nextWeek);
+			Assert.Contains("No events on this day.", site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20320608"));
+
+			string view = site.Get("PDA/" + WebUtility.HtmlDecode(weeklyLink));
+			Assert.Contains(">" + tag + " weekly</span>", view);
+			Assert.Contains("<div id=\"ctl00_divMessage\">Agenda</div>", view);
+			Assert.Contains("id=\"ctl00_hlkNextEvent\" href=\"" + onceLink + "\"", view);
+			Assert.DoesNotContain("ctl00_hlkPrevEvent", view);
+			Assert.Contains("id=\"ctl00_hlkPrevEvent\" href=\"" + weeklyLink + "\"", site.Get("PDA/" + WebUtility.HtmlDecode(onceLink)));
+		}
 	}
 }

@@ -401,6 +401,112 @@ namespace Calendar_NET
 
 		#endregion
 
+		#region A user's days (the PDA calendar)
+
+		/// <summary>Events with their repeat rule (repeat columns NULL for a single event).</summary>
+		private const string EventsSql = @"SELECT e.*, r.id_repeat, r.repeat_period, r.repeat_order, r.repeat_num, r.repeat_until, r.week_number,
+			r.repeat_end, r.sun, r.mon, r.tue, r.wed, r.thu, r.fri, r.sat FROM #__acal_events e
+			LEFT JOIN #__acal_eventrepeats r ON r.id_event = e.event_id AND e.event_repeats = 1";
+
+		/// <summary>The calendars @user_id sees: his own and those shared with him, each that he keeps active.</summary>
+		private const string ActiveCalendars = @"(SELECT calendar_id FROM #__acal_calendars WHERE user_id = @user_id AND calendar_active = 1
+			UNION SELECT id_calendar FROM #__acal_sharing WHERE id_to_user = @user_id AND calendar_active = 1)";
+
+		/// <summary>An EventsSql row: a single event, or a Repeatable one with its rule.</summary>
+		private static CalendarEvent ReadEvent(DataRow row)
+		{
+			CalendarEvent ev = new CalendarEvent() {
+				event_id = Convert.ToInt32(row["event_id"]),
+				calendar_id = Convert.ToInt32(row["calendar_id"]),
+				event_timefrom = Convert.ToDateTime(row["event_timefrom"]),
+				event_timetill = Convert.ToDateTime(row["event_timetill"]),
+				event_allday = Convert.ToBoolean(row["event_allday"]),
+				event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
+				event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString())
+			};
+			if (row["id_repeat"] == DBNull.Value) return ev;
+			ev.event_type = CalendarEventType.Repeatable;
+			ev.repeat_period = (CalendarEventRepeatPeriod)Convert.ToInt32(row["repeat_period"]);
+			ev.repeat_order = Convert.ToInt32(row["repeat_order"]);
+			ev.repeats_num = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsAfterNIterations ? Convert.ToInt32(row["repeat_num"]) : 0;
+			ev.is_repeat_until_limit = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsByDate;
+			ev.repeat_until = row["repeat_until"] != DBNull.Value ? Convert.ToDateTime(row["repeat_until"]) : DateTime.MinValue;
+			ev.week_number = row["week_number"] != DBNull.Value ? Convert.ToInt32(row["week_number"]) : -1;
+			ev.sun = Convert.ToBoolean(row["sun"]); ev.mon = Convert.ToBoolean(row["mon"]); ev.tue = Convert.ToBoolean(row["tue"]);
+			ev.wed = Convert.ToBoolean(row["wed"]); ev.thu = Convert.ToBoolean(row["thu"]); ev.fri = Convert.ToBoolean(row["fri"]);
+			ev.sat = Convert.ToBoolean(row["sat"]);
+			return ev;
+		}
+
+		/// <summary>The single events of the user's active calendars that overlap [from, till) (UTC); the last value is unused (null).</summary>
+		public List<CalendarEvent> SelectEventsByPeriod(DateTime from, DateTime till, string userId, string unused)
+		{
+			List<CalendarEvent> events = new List<CalendarEvent>();
+			foreach (DataRow row in ExecuteQuery(EventsSql + " WHERE r.id_repeat IS NULL AND e.calendar_id IN " + ActiveCalendars
+				+ " AND e.event_timefrom < @till AND e.event_timetill >= @from", Pars("@user_id", userId, "@from", from, "@till", till)).Rows)
+			{
+				events.Add(ReadEvent(row));
+			}
+			return events;
+		}
+
+		/// <summary>
+		/// The repeating events of the user's active calendars that begin before till, to be expanded by
+		/// GetEventsSequence; excluded: the event has exclusions. The last value is unused (null).
+		/// </summary>
+		public List<CalendarEvent> SelectRepeatEvents(DateTime from, DateTime till, string userId, string unused)
+		{
+			List<CalendarEvent> events = new List<CalendarEvent>();
+			foreach (DataRow row in ExecuteQuery(EventsSql + " WHERE r.id_repeat IS NOT NULL AND e.calendar_id IN " + ActiveCalendars
+				+ " AND e.event_timefrom < @till", Pars("@user_id", userId, "@till", till)).Rows)
+			{
+				CalendarEvent ev = ReadEvent(row);
+				ev.excluded = SelectExclusion(ev.event_id).Rows.Count > 0;
+				events.Add(ev);
+			}
+			return events;
+		}
+
+		/// <summary>
+		/// The exclusions of these events that overlap [from, till), and all their deleted ones: occurrence
+		/// excluded_occurence (from 0) of the event, replaced by the exclusion's own times or (is_deleted) dropped.
+		/// </summary>
+		public List<CalendarEvent> SelectExcludedEvents(DateTime from, DateTime till, string[] eventIds)
+		{
+			List<CalendarEvent> events = new List<CalendarEvent>();
+			foreach (DataRow row in ExecuteQuery(@"SELECT * FROM #__acal_exclusions WHERE FIND_IN_SET(id_event, @ids)
+				AND (is_deleted = 1 OR (event_timefrom < @till AND event_timetill >= @from))", Pars("@ids", string.Join(",", eventIds), "@from", from, "@till", till)).Rows)
+			{
+				events.Add(new CalendarEvent() {
+					event_id = Convert.ToInt32(row["id_event"]), calendar_id = Convert.ToInt32(row["id_calendar"]), event_type = CalendarEventType.Exclusion,
+					event_timefrom = Convert.ToDateTime(row["event_timefrom"]), event_timetill = Convert.ToDateTime(row["event_timetill"]),
+					event_allday = Convert.ToBoolean(row["event_allday"]), event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
+					event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString()), is_deleted = Convert.ToBoolean(row["is_deleted"]),
+					excluded_occurence = Convert.ToInt32(row["id_repeat"]), current_occurence = Convert.ToInt32(row["id_repeat"]) + 1 });
+			}
+			return events;
+		}
+
+		/// <summary>The calendars shared with the user (with the share's calendar_active); activeOnly: those he keeps active.</summary>
+		public DataTable SelectSharedCalendars(string userId, bool activeOnly)
+		{
+			return ExecuteQuery(@"SELECT c.calendar_id, c.calendar_name, c.calendar_color, s.calendar_active FROM #__acal_sharing s
+				INNER JOIN #__acal_calendars c ON c.calendar_id = s.id_calendar WHERE s.id_to_user = @user_id AND (@active_only = 0 OR s.calendar_active = 1)",
+				Pars("@user_id", userId, "@active_only", activeOnly));
+		}
+
+		public DataTable SelectCalendarsByCalId3(string calendar_id)
+		{
+			return SelectCalendar(Convert.ToInt32(calendar_id, CultureInfo.InvariantCulture));
+		}
+
+		public void UpdateCalendarActive(string calendar_id, bool active)
+		{
+			ExecuteNonQuery("UPDATE #__acal_calendars SET calendar_active = @active WHERE calendar_id = @calendar_id", Pars("@calendar_id", calendar_id, "@active", active));
+		}
+
+		#endregion
+
 		#region Appointments
 
 		public int CreateAppoinment(int id_event, int id_user, string email, byte access_type, byte status, string hash)
@@ -524,37 +630,16 @@ namespace Calendar_NET
 			DateTime dtFrom = DateTime.Parse(from, CultureInfo.InvariantCulture);
 			DateTime dtTill = DateTime.Parse(till, CultureInfo.InvariantCulture);
 			List<CalendarEvent> events = new List<CalendarEvent>();
-			DataTable dt = ExecuteQuery(@"SELECT e.*, r.repeat_period, r.repeat_order, r.repeat_num, r.repeat_until, r.week_number, r.repeat_end,
-				r.sun, r.mon, r.tue, r.wed, r.thu, r.fri, r.sat FROM #__acal_events e
-				LEFT JOIN #__acal_eventrepeats r ON r.id_event = e.event_id AND e.event_repeats = 1
-				WHERE e.calendar_id = @calendar_id AND e.event_timefrom < @till AND (r.id_repeat IS NOT NULL OR e.event_timetill >= @from)",
+			DataTable dt = ExecuteQuery(EventsSql + " WHERE e.calendar_id = @calendar_id AND e.event_timefrom < @till AND (r.id_repeat IS NOT NULL OR e.event_timetill >= @from)",
 				Pars("@calendar_id", calendar_id, "@from", dtFrom, "@till", dtTill));
 			foreach (DataRow row in dt.Rows)
 			{
-				CalendarEvent ev = new CalendarEvent() {
-					event_id = Convert.ToInt32(row["event_id"]),
-					calendar_id = Convert.ToInt32(row["calendar_id"]),
-					event_timefrom = Convert.ToDateTime(row["event_timefrom"]),
-					event_timetill = Convert.ToDateTime(row["event_timetill"]),
-					event_allday = Convert.ToBoolean(row["event_allday"]),
-					event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
-					event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString())
-				};
-				if (row["repeat_period"] == DBNull.Value)
+				CalendarEvent ev = ReadEvent(row);
+				if (ev.event_type != CalendarEventType.Repeatable)
 				{
 					events.Add(ev);
 					continue;
 				}
-				ev.event_type = CalendarEventType.Repeatable;
-				ev.repeat_period = (CalendarEventRepeatPeriod)Convert.ToInt32(row["repeat_period"]);
-				ev.repeat_order = Convert.ToInt32(row["repeat_order"]);
-				ev.repeats_num = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsAfterNIterations ? Convert.ToInt32(row["repeat_num"]) : 0;
-				ev.is_repeat_until_limit = Convert.ToInt32(row["repeat_end"]) == (int)RepeatEndEnum.EndsByDate;
-				ev.repeat_until = row["repeat_until"] != DBNull.Value ? Convert.ToDateTime(row["repeat_until"]) : DateTime.MinValue;
-				ev.week_number = row["week_number"] != DBNull.Value ? Convert.ToInt32(row["week_number"]) : -1;
-				ev.sun = Convert.ToBoolean(row["sun"]); ev.mon = Convert.ToBoolean(row["mon"]); ev.tue = Convert.ToBoolean(row["tue"]);
-				ev.wed = Convert.ToBoolean(row["wed"]); ev.thu = Convert.ToBoolean(row["thu"]); ev.fri = Convert.ToBoolean(row["fri"]);
-				ev.sat = Convert.ToBoolean(row["sat"]);
 				// An exclusion replaces occurrence id_repeat + 1 (id_repeat counts from 0) by its own times, or drops it.
 				foreach (DataRow exc in SelectExclusion(ev.event_id).Rows)
 				{

@@ -28,6 +28,8 @@ namespace WebMail
 		public int IDDomain { get; set; }
 		public IncomingMailProtocol MailIncomingProtocol { get; set; } = IncomingMailProtocol.Imap4;
 		public MailMode MailMode { get; set; }
+		/// <summary>The text the account puts under the mail it writes.</summary>
+		public string Signature { get; set; } = string.Empty;
 		public User UserOfAccount { get; set; }
 
 		/// <summary>
@@ -98,6 +100,7 @@ namespace WebMail
 			acct.IDDomain = Convert.ToInt32(row["id_domain"]);
 			acct.MailIncomingProtocol = (IncomingMailProtocol)Convert.ToInt32(row["mail_protocol"]);
 			acct.MailMode = (MailMode)Convert.ToInt32(row["mail_mode"]);
+			acct.Signature = row["signature"].ToString();
 			return acct;
 		}
 	}

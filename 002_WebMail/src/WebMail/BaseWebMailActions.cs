@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Web.UI;
 using MailBee.Mime;
@@ -113,6 +114,98 @@ namespace WebMail
 			{
 				mp.Disconnect();
 			}
+		}
+
+		/// <summary>
+		/// Sends the message over the account's outgoing server, then keeps it in the account's Sent Items
+		/// folder (when it has one); a message edited from a draft (IDMsg set) leaves Drafts. The second value
+		/// is false on every caller and changes nothing.
+		/// </summary>
+		public void SendMessage(WebMailMessage message, bool unused)
+		{
+			Smtp.SendMail(_account, message);
+			Store(message, GetFolder(FolderType.SentItems));
+		}
+
+		/// <summary>Keeps the message in the account's Drafts folder, in place of the draft it was edited from (IDMsg set).</summary>
+		public void SaveMessageToDrafts(WebMailMessage message)
+		{
+			Folder drafts = GetFolder(FolderType.Drafts);
+			if (drafts.ID == -1) throw new WebMailException("The account has no Drafts folder; check its mail first.");
+			Store(message, drafts);
+		}
+
+		private void Store(WebMailMessage message, Folder folder)
+		{
+			MailProcessor mp = new MailProcessor(DbStorageCreator.CreateDatabaseStorage(_account));
+			try
+			{
+				mp.Connect();
+				if (folder.ID != -1) mp.SaveMessage(folder, message);
+				if (message.IDMsg != -1) mp.DeleteMessage(message.IDMsg, false);
+			}
+			finally
+			{
+				mp.Disconnect();
+			}
+		}
+
+		/// <summary>The user's contact, null when there is none.</summary>
+		public AddressBookContact GetContact(long idAddr)
+		{
+			return Db(dbm => dbm.SelectAddressBookContact(idAddr, _account.IDUser));
+		}
+
+		/// <summary>The user's group with its contacts, null when there is none.</summary>
+		public AddressBookGroup GetGroup(int idGroup)
+		{
+			return Db(dbm => dbm.SelectAddressBookGroup(idGroup, _account.IDUser));
+		}
+
+		/// <summary>The user's address book: groups, then contacts, each by name.</summary>
+		public AddressBookGroupContact[] GetContactsGroups()
+		{
+			return Db(dbm => dbm.SelectAddressBookContactsGroups(_account.IDUser));
+		}
+
+		/// <summary>Counts one more use of each of the user's contacts that has one of these addresses.</summary>
+		public void IncrementContactsFrequency(EmailAddressCollection addresses)
+		{
+			Db(dbm => { foreach (EmailAddress address in addresses) dbm.UpdateContactFrequency(_account.IDUser, address.Email); return 0; });
+		}
+
+		private T Db<T>(Func<DbManager, T> work)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				return work(dbm);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		/// <summary>Stores the user's settings, in the database and in the account's user (the session's).</summary>
+		public void UpdateSettings(bool allowDhtmlEditor, int defaultCharsetInc, int defaultCharsetOut, byte defaultDateFormat, string defaultLanguage,
+			string defaultSkin, short defaultTimeZone, short msgsPerPage, int contactsPerPage, byte viewMode, TimeFormats defaultTimeFormat, int autoCheckmailInterval)
+		{
+			UserSettings settings = _account.UserOfAccount.Settings;
+			settings.AllowDhtmlEditor = allowDhtmlEditor;
+			settings.DefaultCharsetInc = defaultCharsetInc;
+			settings.DefaultCharsetOut = defaultCharsetOut;
+			settings.DefaultDateFormat = defaultDateFormat;
+			settings.DefaultLanguage = defaultLanguage;
+			settings.DefaultSkin = defaultSkin;
+			settings.DefaultTimeZone = defaultTimeZone;
+			settings.MsgsPerPage = msgsPerPage;
+			settings.ContactsPerPage = contactsPerPage;
+			settings.ViewMode = viewMode;
+			settings.DefaultTimeFormat = defaultTimeFormat;
+			settings.AutoCheckmailInterval = autoCheckmailInterval;
+			Db(dbm => { dbm.UpdateSettings(_account.IDUser, settings); return 0; });
 		}
 	}
 }

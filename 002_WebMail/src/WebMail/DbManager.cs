@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using MySql.Data.MySqlClient;
 
@@ -144,7 +145,80 @@ namespace WebMail
 			user.Deleted = Convert.ToBoolean(table.Rows[0]["deleted"]);
 			user.Settings.MsgsPerPage = Convert.ToInt16(table.Rows[0]["msgs_per_page"]);
 			user.Settings.DefaultTimeZone = Convert.ToInt16(table.Rows[0]["def_timezone"]);
+			foreach (DataRow row in ExecuteQuery("SELECT * FROM #__awm_settings WHERE id_user = @id_user", "@id_user", id_user).Rows)
+			{
+				user.Settings.AllowDhtmlEditor = Convert.ToBoolean(row["allow_dhtml_editor"]);
+				user.Settings.DefaultCharsetInc = Convert.ToInt32(row["def_charset_inc"]);
+				user.Settings.DefaultCharsetOut = Convert.ToInt32(row["def_charset_out"]);
+				user.Settings.DefaultDateFormat = Convert.ToByte(row["def_date_fmt"]);
+				user.Settings.DefaultLanguage = row["def_lang"].ToString();
+				user.Settings.DefaultSkin = row["def_skin"].ToString();
+				user.Settings.ContactsPerPage = Convert.ToInt32(row["contacts_per_page"]);
+				user.Settings.ViewMode = Convert.ToByte(row["view_mode"]);
+				user.Settings.DefaultTimeFormat = (TimeFormats)Convert.ToInt32(row["def_time_fmt"]);
+				user.Settings.AutoCheckmailInterval = Convert.ToInt32(row["auto_checkmail_interval"]);
+			}
 			return user;
+		}
+
+		/// <summary>Writes the user's settings into the user's awm_settings row (made when there is none).</summary>
+		public void UpdateSettings(int id_user, UserSettings settings)
+		{
+			ExecuteNonQuery(@"INSERT INTO #__awm_settings (id_user, msgs_per_page, def_timezone, allow_dhtml_editor, def_charset_inc, def_charset_out,
+				def_date_fmt, def_lang, def_skin, contacts_per_page, view_mode, def_time_fmt, auto_checkmail_interval) VALUES (@id_user, @msgs_per_page,
+				@def_timezone, @allow_dhtml_editor, @def_charset_inc, @def_charset_out, @def_date_fmt, @def_lang, @def_skin, @contacts_per_page,
+				@view_mode, @def_time_fmt, @auto_checkmail_interval) ON DUPLICATE KEY UPDATE msgs_per_page = VALUES(msgs_per_page),
+				def_timezone = VALUES(def_timezone), allow_dhtml_editor = VALUES(allow_dhtml_editor), def_charset_inc = VALUES(def_charset_inc),
+				def_charset_out = VALUES(def_charset_out), def_date_fmt = VALUES(def_date_fmt), def_lang = VALUES(def_lang), def_skin = VALUES(def_skin),
+				contacts_per_page = VALUES(contacts_per_page), view_mode = VALUES(view_mode), def_time_fmt = VALUES(def_time_fmt),
+				auto_checkmail_interval = VALUES(auto_checkmail_interval)",
+				"@id_user", id_user, "@msgs_per_page", settings.MsgsPerPage, "@def_timezone", settings.DefaultTimeZone,
+				"@allow_dhtml_editor", settings.AllowDhtmlEditor, "@def_charset_inc", settings.DefaultCharsetInc, "@def_charset_out", settings.DefaultCharsetOut,
+				"@def_date_fmt", settings.DefaultDateFormat, "@def_lang", settings.DefaultLanguage, "@def_skin", settings.DefaultSkin,
+				"@contacts_per_page", settings.ContactsPerPage, "@view_mode", settings.ViewMode, "@def_time_fmt", (int)settings.DefaultTimeFormat,
+				"@auto_checkmail_interval", settings.AutoCheckmailInterval);
+		}
+
+		/// <summary>The user's contact, null when there is none.</summary>
+		public AddressBookContact SelectAddressBookContact(long id_addr, int id_user)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_addr_book WHERE id_addr = @id_addr AND id_user = @id_user", "@id_addr", id_addr, "@id_user", id_user);
+			return table.Rows.Count > 0 ? AddressBookContact.Parse(table.Rows[0]) : null;
+		}
+
+		/// <summary>The user's group with its contacts, null when there is none.</summary>
+		public AddressBookGroup SelectAddressBookGroup(int id_group, int id_user)
+		{
+			DataTable table = ExecuteQuery("SELECT * FROM #__awm_addr_groups WHERE id_group = @id_group AND id_user = @id_user", "@id_group", id_group, "@id_user", id_user);
+			if (table.Rows.Count == 0) return null;
+			AddressBookGroup group = new AddressBookGroup { IDGroup = id_group, IDUser = id_user, GroupName = table.Rows[0]["group_nm"].ToString() };
+			List<AddressBookContact> contacts = new List<AddressBookContact>();
+			foreach (DataRow row in ExecuteQuery(@"SELECT b.* FROM #__awm_addr_book b INNER JOIN #__awm_addr_groups_contacts gc ON gc.id_addr = b.id_addr
+				WHERE gc.id_group = @id_group ORDER BY b.fullname, b.h_email", "@id_group", id_group).Rows)
+			{
+				contacts.Add(AddressBookContact.Parse(row));
+			}
+			group.Contacts = contacts.ToArray();
+			return group;
+		}
+
+		/// <summary>The user's groups, then contacts, each by name.</summary>
+		public AddressBookGroupContact[] SelectAddressBookContactsGroups(int id_user)
+		{
+			List<AddressBookGroupContact> list = new List<AddressBookGroupContact>();
+			foreach (DataRow row in ExecuteQuery(@"SELECT id_group AS id, 1 AS is_group, group_nm AS fullname, '' AS email FROM #__awm_addr_groups WHERE id_user = @id_user
+				UNION ALL SELECT id_addr, 0, fullname, h_email FROM #__awm_addr_book WHERE id_user = @id_user ORDER BY is_group DESC, fullname, email", "@id_user", id_user).Rows)
+			{
+				list.Add(new AddressBookGroupContact { id = row["id"].ToString(), isGroup = Convert.ToInt32(row["is_group"]) == 1,
+					fullname = row["fullname"].ToString(), email = row["email"].ToString() });
+			}
+			return list.ToArray();
+		}
+
+		/// <summary>Counts one more use of the user's contacts with this address.</summary>
+		public void UpdateContactFrequency(int id_user, string email)
+		{
+			ExecuteNonQuery("UPDATE #__awm_addr_book SET use_frequency = use_frequency + 1 WHERE id_user = @id_user AND h_email = @email", "@id_user", id_user, "@email", email);
 		}
 	}
 

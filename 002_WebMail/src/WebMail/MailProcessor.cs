@@ -90,6 +90,12 @@ namespace WebMail
 		/// </summary>
 		public void DeleteMessage(int idMsg)
 		{
+			DeleteMessage(idMsg, true);
+		}
+
+		/// <summary>useTrash false: from the server and the storage at once, wherever the message is.</summary>
+		public void DeleteMessage(int idMsg, bool useTrash)
+		{
 			Run(() =>
 			{
 				WebMailMessage msg = _db.GetMessage(idMsg);
@@ -100,7 +106,7 @@ namespace WebMail
 					if (f.ID == msg.IDFolderDB) folder = f;
 					if (f.Type == FolderType.Trash && trash == null) trash = f;
 				}
-				bool toTrash = trash != null && folder.Type != FolderType.Trash;
+				bool toTrash = useTrash && trash != null && folder.Type != FolderType.Trash;
 				ImapClient imap = _client as ImapClient;
 				if (imap != null)
 				{
@@ -129,6 +135,26 @@ namespace WebMail
 					if (index >= 0) ((Pop3Client)_client).DeleteMessage(index);
 					_db.DeleteMessage(msg.IDMsg);
 				}
+			});
+		}
+
+		/// <summary>
+		/// Stores the message (read) in the account's folder: IMAP: on the server (a draft flagged so) and,
+		/// when the server tells its uid, in the storage at once (else the next check brings it); POP3: in the storage.
+		/// </summary>
+		public void SaveMessage(Folder folder, WebMailMessage message)
+		{
+			Run(() =>
+			{
+				MimeMessage msg = message.MailBeeMessage.ToMimeMessage();
+				ImapClient imap = _client as ImapClient;
+				if (imap == null)
+				{
+					_db.SaveMessage(folder, string.Empty, 0, true, msg);
+					return;
+				}
+				UniqueId? uid = imap.GetFolder(folder.FullPath).Append(msg, MessageFlags.Seen | ((folder.Type == FolderType.Drafts) ? MessageFlags.Draft : MessageFlags.None));
+				if (uid.HasValue) _db.SaveMessage(folder, uid.Value.Id.ToString(), uid.Value.Id, true, msg);
 			});
 		}
 

@@ -36,6 +36,25 @@ namespace WebMail
 		public short MsgsPerPage { get; set; } = 20;
 		/// <summary>An id of WebMail.Constants.TimeZones.</summary>
 		public short DefaultTimeZone { get; set; }
+		public bool AllowDhtmlEditor { get; set; } = true;
+		/// <summary>Code pages of the charsets of incoming mail and of the mail the user writes.</summary>
+		public int DefaultCharsetInc { get; set; } = 65001;
+		public int DefaultCharsetOut { get; set; } = 65001;
+		public byte DefaultDateFormat { get; set; }
+		public string DefaultLanguage { get; set; } = "English";
+		public string DefaultSkin { get; set; } = "AllaVo";
+		public int ContactsPerPage { get; set; } = 20;
+		public byte ViewMode { get; set; }
+		/// <summary>The clock of the calendar's times.</summary>
+		public TimeFormats DefaultTimeFormat { get; set; }
+		public int AutoCheckmailInterval { get; set; }
+	}
+
+	/// <summary>awm_settings.def_time_fmt</summary>
+	public enum TimeFormats
+	{
+		F12 = 0,
+		F24 = 1
 	}
 
 	public class AccountCollection : List<Account>

@@ -95,6 +95,22 @@ namespace WebMail
 			return new WebmailResourceManagerCreator().CreateResourceManager().GetString("Folder" + folder.Type);
 		}
 
+		public static Encoding GetEncodingByCodePage(int codePage)
+		{
+			return Encoding.GetEncoding(codePage);
+		}
+
+		/// <summary>
+		/// The message's text (its plain body, else its HTML body as text) under a line with its sender and
+		/// date in the account's time zone, each of its lines quoted with "&gt; ".
+		/// </summary>
+		public static string GetMessagePlainReplyToBody(Account account, MailBee.Mime.MailMessage msg)
+		{
+			string body = (msg.BodyPlainText.Length > 0) ? msg.BodyPlainText : ConvertHtmlToPlain(msg.BodyHtmlText);
+			return msg.From.AsString + " wrote on " + new DateFormatting(account, msg.Date).FullDate + ":\n"
+				+ Regex.Replace(body.Replace("\r\n", "\n").TrimEnd(), "^", "> ", RegexOptions.Multiline);
+		}
+
 		/// <summary>The folder of the session's temporary files (attachments of the messages it opened).</summary>
 		public static string GetTempFolderName(HttpSessionState session)
 		{

@@ -46,7 +46,39 @@ CREATE TABLE IF NOT EXISTS awm_settings (
   id_user INT NOT NULL,
   msgs_per_page SMALLINT NOT NULL DEFAULT 20,
   def_timezone SMALLINT NOT NULL DEFAULT 13,
+  allow_dhtml_editor TINYINT(1) NOT NULL DEFAULT 1,
+  def_charset_inc INT NOT NULL DEFAULT 65001,
+  def_charset_out INT NOT NULL DEFAULT 65001,
+  def_date_fmt TINYINT NOT NULL DEFAULT 0,
+  def_lang VARCHAR(50) NOT NULL DEFAULT 'English',
+  def_skin VARCHAR(50) NOT NULL DEFAULT 'AllaVo',
+  contacts_per_page SMALLINT NOT NULL DEFAULT 20,
+  view_mode TINYINT NOT NULL DEFAULT 0,
+  def_time_fmt TINYINT NOT NULL DEFAULT 0,
+  auto_checkmail_interval INT NOT NULL DEFAULT 0,
   UNIQUE KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_book (
+  id_addr INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  fullname VARCHAR(255) NOT NULL DEFAULT '',
+  h_email VARCHAR(255) NOT NULL DEFAULT '',
+  use_frequency INT NOT NULL DEFAULT 0,
+  KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_groups (
+  id_group INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  id_user INT NOT NULL,
+  group_nm VARCHAR(255) NOT NULL DEFAULT '',
+  KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_groups_contacts (
+  id_group INT NOT NULL,
+  id_addr INT NOT NULL,
+  PRIMARY KEY (id_group, id_addr)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_folders (

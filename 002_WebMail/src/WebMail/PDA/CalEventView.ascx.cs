@@ -106,7 +106,7 @@ namespace WebMail.PDA
                         {
                             if (_exc.event_id == _evt.event_id)
                             {
-                                _evt.excluded_occurences_numbers.Add(_exc.excluded_occurence);
+                                _evt.excluded_occurences_numbers.Add(_exc.excluded_occurence + 1);
                                 if (!_exc.is_deleted)
                                     excluded_.Add(_exc);
                             }

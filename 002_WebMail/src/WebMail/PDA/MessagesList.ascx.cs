@@ -63,7 +63,7 @@ namespace WebMail.PDA
 					+ "---" + msg.FolderFullName.Replace("#", "") + "---" + msg.OverrideCharset;
 				HyperLink hlkMsg = new HyperLink();
 				hlkMsg.Text = Server.HtmlEncode(msg.Subject.Length > 0 ? msg.Subject : "(no subject)");
-				hlkMsg.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + Server.UrlEncode(id) + "&page=" + page;
+				hlkMsg.NavigateUrl = "../pdawebmail.aspx?screen=" + ((folder.Type == FolderType.Drafts) ? "new&action=send_from_drafts" : "content") + "&id=" + Server.UrlEncode(id) + "&page=" + page;
 				hlkMsg.Font.Bold = !msg.Seen;
 				HtmlGenericControl row = new HtmlGenericControl("div");
 				row.Controls.Add(hlkMsg);

@@ -229,7 +229,7 @@ namespace WebMail.PDA
                 {
                     BaseWebMailActions actions = new BaseWebMailActions(this.acct, this.Page);
 
-                    int idMsg = -1;
+                    int idMsg = (Request["action"] == "send_from_drafts") ? Convert.ToInt32(Regex.Split(Request["id"], "---")[0]) : -1;
                     string from = acct.Email;
                     string to = this.tbToEmail.Value;
                     string subj = this.tbSubject.Value;

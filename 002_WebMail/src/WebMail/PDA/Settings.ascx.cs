@@ -52,7 +52,7 @@ namespace WebMail.PDA
                 {
                     int calendar_id = Convert.ToInt32(_row["calendar_id"]);
                     bool calendar_active = Convert.ToBoolean(_row["calendar_active"]);
-                    string checkbox_value = this.UniqueID + ":" + "cbx_for_cal_id_" + calendar_id.ToString();
+                    string checkbox_value = this.UniqueID + "$" + "cbx_for_cal_id_" + calendar_id.ToString();
                     if (Request[checkbox_value] != null && (!calendar_active))
                     {
                         dbh.UpdateCalendarActive(calendar_id.ToString(), true);

@@ -121,14 +121,14 @@ namespace WebMail.PDA
 		{
  			changeTitle(_resMan.GetString("TitleCalendar")); 
 			this.checkCalendarUserExist();
-			Calendar_NET.CalEventList ctrl = this.LoadControl("Controls\\CalEventList.ascx") as Calendar_NET.CalEventList;
+			CalEventList ctrl = this.LoadControl("Controls\\CalEventList.ascx") as CalEventList;
 			screenContainer.Controls.Add(ctrl);
 		}
 
 		private void ShowEventContent()
 		{
 			changeTitle(_resMan.GetString("TitleEvent")); 
-			Calendar_NET.CalEventView ctrl = this.LoadControl("Controls\\CalEventView.ascx") as Calendar_NET.CalEventView;
+			CalEventView ctrl = this.LoadControl("Controls\\CalEventView.ascx") as CalEventView;
 			screenContainer.Controls.Add(ctrl);
 		}
 
