@@ -55,7 +55,8 @@ CREATE TABLE IF NOT EXISTS awm_settings (
   def_charset_inc INT NOT NULL DEFAULT 65001,
   def_charset_out INT NOT NULL DEFAULT 65001,
   def_timezone SMALLINT NOT NULL DEFAULT 13,
-  def_date_fmt VARCHAR(20) NOT NULL DEFAULT '',
+  def_date_fmt TINYINT NOT NULL DEFAULT 0,
+  contacts_per_page SMALLINT NOT NULL DEFAULT 20,
   def_time_fmt TINYINT NOT NULL DEFAULT 0,
   def_editor TINYINT(1) NOT NULL DEFAULT 1,
   allow_dhtml_editor TINYINT(1) NOT NULL DEFAULT 1,
@@ -73,6 +74,12 @@ CREATE TABLE IF NOT EXISTS awm_settings (
   reply TINYINT NOT NULL DEFAULT 0,
   mailbox_limit BIGINT NOT NULL DEFAULT 0,
   UNIQUE KEY id_user_index (id_user)
+) DEFAULT CHARSET=utf8mb4;
+
+CREATE TABLE IF NOT EXISTS awm_addr_groups_contacts (
+  id_group INT NOT NULL,
+  id_addr INT NOT NULL,
+  PRIMARY KEY (id_group, id_addr)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_folders (
@@ -374,10 +381,7 @@ CREATE TABLE IF NOT EXISTS awm_addr_groups (
   web VARCHAR(255) NOT NULL DEFAULT '',
   organization TINYINT(1) NOT NULL DEFAULT 0,
   use_frequency INT NOT NULL DEFAULT 0,
-  str_id VARCHAR(255)
+  str_id VARCHAR(255),
+  KEY id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
-CREATE TABLE IF NOT EXISTS awm_addr_groups_contacts (
-  id_addr BIGINT NOT NULL,
-  id_group INT NOT NULL
-) DEFAULT CHARSET=utf8mb4;
