@@ -23,6 +23,8 @@ namespace MailBee.Mime
 		public EmailAddress(string email) { AsString = email; }
 		public EmailAddress(string email, string displayName) { Email = email ?? string.Empty; DisplayName = displayName ?? string.Empty; }
 
+		public static EmailAddress Parse(string address) { return new EmailAddress(address); }
+
 		/// <summary>"Name" &lt;address&gt;, or the address alone; setting it parses such text.</summary>
 		public string AsString
 		{
@@ -46,6 +48,8 @@ namespace MailBee.Mime
 
 		public EmailAddressCollection() { }
 		public EmailAddressCollection(string addresses) { AsString = addresses; }
+
+		public static EmailAddressCollection Parse(string addresses) { return new EmailAddressCollection(addresses); }
 
 		public int Count { get { return _items.Count; } }
 		public EmailAddress this[int index] { get { return _items[index]; } }
@@ -117,6 +121,13 @@ namespace MailBee.Mime
 		}
 	}
 
+	/// <summary>How LoadMessage reads a message.</summary>
+	public class MessageParserConfig
+	{
+		/// <summary>Take the header fields only: no bodies, no attachments.</summary>
+		public bool ParseHeaderOnly;
+	}
+
 	public class MailMessage
 	{
 		private EmailAddress _from = new EmailAddress();
@@ -133,6 +144,27 @@ namespace MailBee.Mime
 		public string BodyHtmlText = string.Empty;
 		public BodyPartCollection BodyParts { get { return _bodyParts; } }
 		public AttachmentCollection Attachments { get { return _attachments; } }
+		public MessageParserConfig Parser { get; } = new MessageParserConfig();
+		/// <summary>Whether the loaded message has attachments (known from a header-only load too).</summary>
+		public bool HasAttachments;
+		/// <summary>When the receiving server got it (its top Received field), else Date.</summary>
+		public DateTime DateReceived = DateTime.Now;
+		/// <summary>The size in bytes of the loaded message.</summary>
+		public int Size;
+
+		public void LoadMessage(string filename)
+		{
+			LoadMessage(File.ReadAllBytes(filename));
+		}
+
+		/// <summary>Fills the plain body from the HTML body; false when there is no HTML body.</summary>
+		public bool MakePlainBodyFromHtmlBody()
+		{
+			if (string.IsNullOrEmpty(BodyHtmlText)) return false;
+			string text = System.Text.RegularExpressions.Regex.Replace(BodyHtmlText, "<(br|/p|/div)[^>]*>", "\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+			BodyPlainText = System.Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", string.Empty));
+			return true;
+		}
 
 		/// <summary>Takes the fields, bodies and attachments of the MIME message in data (as a server gave it).</summary>
 		public void LoadMessage(byte[] data)
@@ -144,9 +176,19 @@ namespace MailBee.Mime
 			foreach (MailboxAddress box in msg.To.Mailboxes) _to.Add(new EmailAddress(box.Address, box.Name));
 			Subject = msg.Subject ?? string.Empty;
 			Date = msg.Date.UtcDateTime;
+			Size = data.Length;
+			string received = msg.Headers[HeaderId.Received];
+			DateTimeOffset receivedDate;
+			DateReceived = received != null && MimeKit.Utils.DateUtils.TryParse(received.Substring(received.LastIndexOf(';') + 1), out receivedDate) ? receivedDate.UtcDateTime : Date;
+			HasAttachments = msg.Attachments.Any();
+			_attachments.Items.Clear();
+			if (Parser.ParseHeaderOnly)
+			{
+				BodyPlainText = BodyHtmlText = string.Empty;
+				return;
+			}
 			BodyPlainText = msg.TextBody ?? string.Empty;
 			BodyHtmlText = msg.HtmlBody ?? string.Empty;
-			_attachments.Items.Clear();
 			foreach (MimePart part in msg.Attachments.OfType<MimePart>())
 			{
 				MemoryStream content = new MemoryStream();
@@ -194,5 +236,13 @@ namespace MailBee.Mime
 			part.SetText(string.IsNullOrEmpty(charset) ? "utf-8" : charset, text ?? string.Empty);
 			return part;
 		}
+	}
+}
+
+namespace MailBee.ImapMail
+{
+	/// <summary>An IMAP folder: the project names the type only (unused parameters).</summary>
+	public class Folder
+	{
 	}
 }

@@ -29,6 +29,14 @@ namespace WebMail
 		public IncomingMailProtocol MailIncomingProtocol { get; set; } = IncomingMailProtocol.Imap4;
 		public MailMode MailMode { get; set; }
 		public User UserOfAccount { get; set; }
+		/// <summary>The separator of the account's folder names on its server.</summary>
+		public string Delimiter { get; set; } = ".";
+		public long MailboxSize { get; set; }
+		public bool MailingList { get; set; }
+		public int MailsOnServerDays { get; set; }
+		public string Signature { get; set; } = string.Empty;
+		public SignatureType SignatureType { get; set; }
+		public SignatureOptions SignatureOptions { get; set; }
 
 		/// <summary>
 		/// The account id (of the user idUser; -1: of any user) whose deleted (disabled) flag is deleted, with its
@@ -106,7 +114,21 @@ namespace WebMail
 	public enum IncomingMailProtocol
 	{
 		Pop3 = 0,
-		Imap4 = 1
+		Imap4 = 1,
+		/// <summary>The mail server's own storage (the archive viewer's account).</summary>
+		WMServer = 2
+	}
+
+	/// <summary>awm_accounts.signature_type</summary>
+	public enum SignatureType
+	{
+		Plain = 0
+	}
+
+	/// <summary>awm_accounts.signature_opt</summary>
+	public enum SignatureOptions
+	{
+		DontAddSignature = 0
 	}
 
 	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>

@@ -5,7 +5,8 @@ using WebMail.Constants;
 namespace WebMail
 {
 	/// <summary>
-	/// A date (UTC, or local when its Kind says so) as the account's user sees it: in the user's time zone.
+	/// A date (UTC, or local when its Kind says so) as the account's user sees it: in the user's time zone
+	/// (UTC without an account, as in the archive viewer).
 	/// </summary>
 	public class DateFormatting
 	{
@@ -14,7 +15,7 @@ namespace WebMail
 		public DateFormatting(Account account, DateTime date)
 		{
 			_date = date.Kind == DateTimeKind.Local ? date.ToUniversalTime() : date;
-			TimeZoneItem zone = new TimeZones()[account.UserOfAccount.Settings.DefaultTimeZone];
+			TimeZoneItem zone = account == null ? null : new TimeZones()[account.UserOfAccount.Settings.DefaultTimeZone];
 			if (zone != null && _date > DateTime.MinValue.AddDays(1))
 			{
 				TimeSpan offset = TimeSpan.Parse(zone.Offset.TrimStart('+'), CultureInfo.InvariantCulture);

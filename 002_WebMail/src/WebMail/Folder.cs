@@ -17,6 +17,7 @@ namespace WebMail
 		public string FullPath { get; set; } = string.Empty;
 		public int MessageCount { get; set; }
 		public int UnreadMessageCount { get; set; }
+		public FolderCollection SubFolders { get; } = new FolderCollection();
 
 		public Folder() { }
 

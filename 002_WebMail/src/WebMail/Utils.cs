@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using System.Configuration;
 using System.IO;
 using System.Security.Cryptography;
@@ -99,6 +100,54 @@ namespace WebMail
 		public static string GetTempFolderName(HttpSessionState session)
 		{
 			return Path.Combine(Path.Combine(GetDataFolderPath(), "temp"), session.SessionID);
+		}
+
+		/// <summary>The parts of text between the separators.</summary>
+		public static ArrayList Split(string text, string separator)
+		{
+			return new ArrayList(text.Split(new string[] { separator }, StringSplitOptions.None));
+		}
+
+		public static void ReverseCollection(ref CollectionBase collection)
+		{
+			IList list = collection;
+			for (int i = 0, j = list.Count - 1; i < j; i++, j--)
+			{
+				object item = list[i];
+				list[i] = list[j];
+				list[j] = item;
+			}
+		}
+
+		/// <summary>The display names of the addresses (the address where there is none), comma separated.</summary>
+		public static string GetAddressesFriendlyName(MailBee.Mime.EmailAddressCollection addresses)
+		{
+			ArrayList names = new ArrayList();
+			foreach (MailBee.Mime.EmailAddress address in addresses)
+			{
+				names.Add(string.IsNullOrEmpty(address.DisplayName) ? address.Email : address.DisplayName);
+			}
+			return string.Join(", ", (string[])names.ToArray(typeof(string)));
+		}
+
+		/// <summary>e.g. "512B", "3KB", "2MB"</summary>
+		public static string GetFriendlySize(long size)
+		{
+			if (size < 1024) return size + "B";
+			if (size < 1024 * 1024) return Math.Round(size / 1024.0) + "KB";
+			return Math.Round(size / (1024.0 * 1024.0)) + "MB";
+		}
+
+		/// <summary>The text as the value of an HTML attribute in double quotes.</summary>
+		public static string AttributeQuote(string text)
+		{
+			return HttpUtility.HtmlAttributeEncode(text);
+		}
+
+		/// <summary>The text inside a JavaScript string in double quotes.</summary>
+		public static string EncodeJsSaveString(string text)
+		{
+			return HttpUtility.JavaScriptStringEncode(text);
 		}
 	}
 }

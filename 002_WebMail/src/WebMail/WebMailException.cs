@@ -17,4 +17,10 @@ namespace WebMail
 		public WebMailDatabaseException(string message, Exception inner) : base(message, inner) { }
 		public WebMailDatabaseException(Exception inner) : base(inner) { }
 	}
+
+	/// <summary>An error of the mail server's own storage (the archive).</summary>
+	public class WebMailWMServerException : WebMailException
+	{
+		public WebMailWMServerException(string message) : base(message) { }
+	}
 }

@@ -29,6 +29,7 @@ namespace WebMail
 		public string OutgoingMailServer { get; set; } = string.Empty;
 		public int OutgoingMailPort { get; set; }
 		public bool ReqSmtpAuth { get; set; }
+		public short MailsPerPage { get; set; } = 20;
 		// a new user's calendar settings (acal_users_data)
 		public byte DefaultTimeFormat { get; set; } = 1;
 		public byte DefaultDateFormat { get; set; } = 1;

@@ -43,9 +43,9 @@ namespace WebMailPro
 		{
 			AdminPanelArchiveSettings archiveSettings = new AdminPanelArchiveSettings();
             archiveSettings.LoadArchiveSettings();            
-			maildirPath = archiveSettings.PathToArchive;
-			if(!maildirPath.EndsWith("\\"))
-				maildirPath += "\\";
+			maildirPath = Path.Combine(Utils.GetDataFolderPath(), archiveSettings.PathToArchive);
+			if(!maildirPath.EndsWith("/"))
+				maildirPath += "/";
 
 			
 			this._account = new Account();
@@ -169,9 +169,9 @@ namespace WebMailPro
 				search.Save();
 				foreach(string curDom in arrDom)
 				{
-					folder = maildirPath + curDom + @"\";
-					folder += date.ToString("yyyy-MM", CultureInfo.InvariantCulture) + @"\";
-					folder += date.ToString("dd", CultureInfo.InvariantCulture) + @"\";
+					folder = maildirPath + curDom + "/";
+					folder += date.ToString("yyyy-MM", CultureInfo.InvariantCulture) + "/";
+					folder += date.ToString("dd", CultureInfo.InvariantCulture) + "/";
 
 					foldersList = GetMailBoxFolders(folder);
 
@@ -179,15 +179,15 @@ namespace WebMailPro
 					{
 						foreach(string curUser in foldersList)
 						{
-							if(Directory.Exists(curUser + @"\IN"))
+							if(Directory.Exists(curUser + "/IN"))
 							{
-								DirectoryInfo inf = new DirectoryInfo(curUser + @"\IN");
+								DirectoryInfo inf = new DirectoryInfo(curUser + "/IN");
 								FileInfo[] files = inf.GetFiles();
 								foreach(FileInfo file in files)
 								{
 									if(sc.usesearchcriteria)
 									{
-										wmm = GetMessageArch(curUser + @"\IN", file.Name, headersonly, file.Length);
+										wmm = GetMessageArch(curUser + "/IN", file.Name, headersonly, file.Length);
 
 										if(SearchInMessage(ref wmm, sc))
 										{
@@ -211,7 +211,7 @@ namespace WebMailPro
 									}
 									else
 									{
-										wmm = GetMessageArch(curUser + @"\IN", file.Name, headersonly, file.Length);
+										wmm = GetMessageArch(curUser + "/IN", file.Name, headersonly, file.Length);
 
 										search.AddResult(file.Name, new SearchResult(wmm.StrUid,
 											wmm.MailBeeMessage.HasAttachments,
@@ -232,15 +232,15 @@ namespace WebMailPro
 									}
 								}
 							}
-							if(Directory.Exists(curUser + @"\OUT"))
+							if(Directory.Exists(curUser + "/OUT"))
 							{
-								DirectoryInfo inf = new DirectoryInfo(curUser + @"\OUT");
+								DirectoryInfo inf = new DirectoryInfo(curUser + "/OUT");
 								FileInfo[] files = inf.GetFiles();
 								foreach(FileInfo file in files)
 								{
 									if(sc.usesearchcriteria)
 									{
-										wmm = GetMessageArch(curUser + @"\OUT", file.Name, headersonly, file.Length);
+										wmm = GetMessageArch(curUser + "/OUT", file.Name, headersonly, file.Length);
 
 										if(SearchInMessage(ref wmm, sc))
 										{
@@ -265,7 +265,7 @@ namespace WebMailPro
 									}
 									else
 									{
-										wmm = GetMessageArch(curUser + @"\OUT", file.Name, headersonly, file.Length);
+										wmm = GetMessageArch(curUser + "/OUT", file.Name, headersonly, file.Length);
 
 										search.AddResult(file.Name, new SearchResult(wmm.StrUid,
 											wmm.MailBeeMessage.HasAttachments,
@@ -324,13 +324,13 @@ namespace WebMailPro
 		{
 			MailBee.Mime.MailMessage aMessage = new MailBee.Mime.MailMessage();
 			aMessage.Parser.ParseHeaderOnly = headersonly;
-			aMessage.LoadMessage(filePath + @"\" + fileName);
+			aMessage.LoadMessage(filePath + "/" + fileName);
             
 			WebMailMessage wmm = new WebMailMessage(_account);
 			if(headersonly==true) wmm.Size = fileLength;
             wmm.Init(aMessage, true, new Folder());
 			wmm.Seen = true;
-			wmm.StrUid = filePath + @"\" + fileName;
+			wmm.StrUid = filePath + "/" + fileName;
             
 			return wmm;
 		}

@@ -44,6 +44,7 @@ namespace WebMailPro
                         Response.AddHeader("Content-Transfer-Encoding", "binary");
                         Response.BinaryWrite(fStream);
                         Response.Flush();
+                        Response.End();
                     }
                 }
             }

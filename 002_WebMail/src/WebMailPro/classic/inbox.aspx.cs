@@ -9,7 +9,6 @@ namespace WebMailPro.classic
 	using WebMailPro.classic;
 	
 	using MailBee.Mime;
-	using MailBee.Global;
 	
 	public class Inbox : System.Web.UI.UserControl
 	{
