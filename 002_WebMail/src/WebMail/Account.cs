@@ -31,6 +31,13 @@ namespace WebMail
 		/// <summary>The text the account puts under the mail it writes.</summary>
 		public string Signature { get; set; } = string.Empty;
 		public User UserOfAccount { get; set; }
+		/// <summary>The separator of the account's folder names on its server.</summary>
+		public string Delimiter { get; set; } = ".";
+		public long MailboxSize { get; set; }
+		public bool MailingList { get; set; }
+		public int MailsOnServerDays { get; set; }
+		public SignatureType SignatureType { get; set; }
+		public SignatureOptions SignatureOptions { get; set; }
 
 		/// <summary>
 		/// The account id (of the user idUser; -1: of any user) whose deleted (disabled) flag is deleted, with its
@@ -103,6 +110,18 @@ namespace WebMail
 			acct.Signature = row["signature"].ToString();
 			return acct;
 		}
+	}
+
+	/// <summary>awm_accounts.signature_type</summary>
+	public enum SignatureType
+	{
+		Plain = 0
+	}
+
+	/// <summary>awm_accounts.signature_opt</summary>
+	public enum SignatureOptions
+	{
+		DontAddSignature = 0
 	}
 
 	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>
