@@ -113,6 +113,17 @@ namespace WebMail
 			}
 		}
 
+		/// <summary>Splits "type_name" at its first underscore.</summary>
+		public static SelectedValueStruct ParseSelectedValue(string value)
+		{
+			SelectedValueStruct selected = new SelectedValueStruct();
+			value = value ?? string.Empty;
+			int split = value.IndexOf('_');
+			selected.Type = split < 0 ? string.Empty : value.Substring(0, split);
+			selected.Name = value.Substring(split + 1);
+			return selected;
+		}
+
 		public static void SaveState(string key, object value, HttpSessionState session)
 		{
 			session[key] = value;

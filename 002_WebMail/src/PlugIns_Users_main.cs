@@ -18,7 +18,7 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 	public override bool CanLoadPlugin()
 	{
 		bool bLoad = false;
-		if(Plugin.IsPluginExist(MapPath(""), "WebMailLite"))
+		if(Plugin.IsPluginExist(MapPath("."), "WebMailLite"))
 		{
 			bLoad = true;
 		}
@@ -307,7 +307,7 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 		{
 			case "xm":
 			case "xmc":
-				XMUser.DeleteUser(name, domain);
+				XMUser.DeleteUser(domain, name);
 				break;
 			case "wm":
 				DeleteWebMailUser(name);
@@ -322,7 +322,7 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 					mailboxName = acct.MailIncomingLogin;
 				}
 				
-				XMUser.DeleteUser(mailboxName, domain);
+				XMUser.DeleteUser(domain, mailboxName);
 				DeleteWebMailUser(name);
 				break;
 		}

@@ -16,7 +16,7 @@ public partial class PlugIns_Subadmins_main : AdminPanelMainPlugin
 	public override bool CanLoadPlugin()
 	{
 		bool retVal = false;
-		if (Plugin.IsPluginExist(this.MapPath(""), "WebMailLite"))
+		if (Plugin.IsPluginExist(this.MapPath("."), "WebMailLite"))
 		{
 			retVal = true;
 		}

@@ -149,7 +149,7 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
                             _selected.Add(_item.Value);
                         }
                     }
-                    WebMail.Subadmin.Update(_uidSearch, this.textSubAdminLogin.Value, AdminPanelUtils.EncryptPassword(_pass),
+                    WebMail.Subadmin.Update(_uidSearch, this.textSubAdminLogin.Value, _pass == this.textSubAdminPassword.Text ? AdminPanelUtils.EncryptPassword(_pass) : _pass,
                         this.textDescription.Value, _selected);
                 }
                 else
@@ -168,8 +168,9 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
         {
             WebMail.Log.WriteException(ex);
             AdminPanelUtils.SetPageErrorMessage(this.Page, ex.InnerException != null ? ex.InnerException.Message : ex.Message);
+            return;
         }
-        AdminPanelUtils.SetPageReportMessage(this.Page, "Subadmin saved successfully.");
+        AdminPanelUtils.SaveState("SessPageReportMessage", "Subadmin saved successfully.", Session);
         Response.Redirect(String.Format("default.aspx?mode=subadmins", this.pluginID), false);
     }
 
@@ -211,8 +212,9 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
         {
             WebMail.Log.WriteException(ex);
             AdminPanelUtils.SetPageErrorMessage(this.Page, ex.InnerException != null ? ex.InnerException.Message : ex.Message);
+            return;
         }
-        AdminPanelUtils.SetPageReportMessage(this.Page, "Subadmin saved successfully.");
+        AdminPanelUtils.SaveState("SessPageReportMessage", "Subadmin saved successfully.", Session);
         Response.Redirect(String.Format("default.aspx?mode=subadmins", this.pluginID), false);
     }
 }

@@ -205,8 +205,14 @@ public partial class subadmins_management : UserControl
         string rowsHtml = String.Empty;
         try
         {
-            _subadmins = WebMail.Subadmin.GetSubadmins(page, pageSize, orderBy, asc, condition);
             _domainsCount = WebMail.Subadmin.Count(this.SearchCondition.Trim());
+            if (page > (_domainsCount + _pageSize - 1) / _pageSize && this.SearchCondition.Trim() != "")
+            {
+                page = 1;
+                AdminPanelUtils.SaveState("Page", page, this.Page.Session);
+                this.HFPageInfo.Value = page.ToString();
+            }
+            _subadmins = WebMail.Subadmin.GetSubadmins(page, pageSize, orderBy, asc, condition);
         }
         catch (Exception e)
         {
@@ -215,11 +221,6 @@ public partial class subadmins_management : UserControl
         }
         try
         {
-            if (page > _domainsCount / _pageSize && this.SearchCondition.Trim() != "")
-            {
-                page = 1;
-                AdminPanelUtils.SaveState("Page", page, this.Page.Session);
-            }
 			this.HFMaxSize.Value = _domainsCount.ToString();
 
             if (_subadmins != null)

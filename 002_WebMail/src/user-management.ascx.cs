@@ -18,7 +18,6 @@ using System.IO;
 using System.Data;
 using System.Collections.Generic;
 
-using MailServerDb;
 using WebMail;
 using XMailAdminProxy;
 
@@ -373,6 +372,14 @@ public class user_management : System.Web.UI.UserControl
 					// The count and the page query take the same condition and domain ID, so the
 					// count covers the same set that paging runs over.
 					_accountsCount = dbm.GetAccountsCountNotDel(condition, domain.ID);
+					// With a search active, a page beyond the result count jumps back to page 1
+					// before the page is read. The reset is saved as "UsersPage" and sent to the client.
+					if (page > (_accountsCount + _pageSize - 1) / _pageSize && SearchCondition.Trim() != string.Empty)
+					{
+						page = 1;
+						AdminPanelUtils.SaveState("UsersPage", page, Page.Session);
+						HFPageInfo.Value = page.ToString();
+					}
 					accounts = dbm.SelectAccountsAdminReader(page, pageSize, orderBy, asc, condition, domain.ID);
 					tableHeader = string.Format(@"
 		            <tr id=""contact_list_headers"" class=""wm_inbox_headers"">
@@ -380,7 +387,7 @@ public class user_management : System.Web.UI.UserControl
 		                    <input type=""checkbox"" id=""allcheck"" onclick=""Selection.CheckAllBox(this);"" />	
 			            </td>
 			            <td class=""wm_inbox_headers_separate_noresize"" width=""1""></td>
-                        <td id=""type"" class=""wm_inbox_headers_from_subject wm_control"" width=""40"" onclick=""javascript:Sort(this);"">
+                        <td id=""mailing_list"" class=""wm_inbox_headers_from_subject wm_control"" width=""40"" onclick=""javascript:Sort(this);"">
                             Type{0}
                         </td>
 		                <td class=""wm_inbox_headers_separate_noresize"" width=""1""></td>
@@ -388,7 +395,7 @@ public class user_management : System.Web.UI.UserControl
                             Email{1}
 			            </td>
 			            <td class=""wm_inbox_headers_separate_noresize"" width=""1""></td>
-                        <td id=""llogin"" class=""wm_inbox_headers_from_subject wm_control"" width=""115"" onclick=""javascript:Sort(this);"">
+                        <td id=""last_login"" class=""wm_inbox_headers_from_subject wm_control"" width=""115"" onclick=""javascript:Sort(this);"">
                             Last Login{2}
 		                </td>
 			            <td class=""wm_inbox_headers_separate_noresize"" width=""1""></td>
@@ -469,15 +476,6 @@ public class user_management : System.Web.UI.UserControl
 				// Runs whether or not Connect or the queries threw.
 				dbm.Disconnect();
 			}
-		}
-		// With a search active, a page beyond the result count jumps back to page 1. Integer
-		// division gives whole pages: 45 matches at 20 per page gives 2, so page 3 resets. The
-		// reset is saved as "UsersPage" and sent to the client.
-		if (page > _accountsCount / _pageSize && SearchCondition.Trim() != string.Empty)
-		{
-			page = 1;
-			AdminPanelUtils.SaveState("UsersPage", page, Page.Session);
-			HFPageInfo.Value = page.ToString();
 		}
 
 	    // With nothing listed, the message row depends on whether a search is active.

@@ -36,6 +36,11 @@ namespace WebMail.Tests
 		/// </summary>
 		private string Submit(string path, string html, string buttonId, params string[] idsAndValues)
 		{
+			return Submit(_site, path, html, buttonId, idsAndValues);
+		}
+
+		public static string Submit(TestSite site, string path, string html, string buttonId, params string[] idsAndValues)
+		{
 			Dictionary<string, string> form = new Dictionary<string, string>();
 			foreach (Match m in Regex.Matches(html, "<input [^>]*>"))
 			{
@@ -57,7 +62,7 @@ namespace WebMail.Tests
 				form[find(idsAndValues[i])] = idsAndValues[i + 1];
 			}
 			form[find(buttonId)] = "1";
-			return _site.Post(path, form);
+			return site.Post(path, form);
 		}
 
 		private static string Message(string html)

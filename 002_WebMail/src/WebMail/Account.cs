@@ -28,6 +28,8 @@ namespace WebMail
 		public int IDDomain { get; set; }
 		public IncomingMailProtocol MailIncomingProtocol { get; set; } = IncomingMailProtocol.Imap4;
 		public MailMode MailMode { get; set; }
+		public long MailboxSize { get; set; }
+		public bool MailingList { get; set; }
 		public User UserOfAccount { get; set; }
 
 		/// <summary>
@@ -36,12 +38,19 @@ namespace WebMail
 		/// </summary>
 		public static Account LoadFromDb(int id, int idUser, bool deleted)
 		{
+			Account acct = LoadFromDb(id, idUser);
+			return (acct != null && acct.Deleted == deleted) ? acct : null;
+		}
+
+		/// <summary>The account id (of the user idUser; -1: of any user), enabled or not; null when there is none.</summary>
+		public static Account LoadFromDb(int id, int idUser)
+		{
 			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
 			try
 			{
 				dbm.Connect();
 				Account acct = dbm.SelectAccountData(id);
-				if (acct == null || acct.Deleted != deleted || (idUser != -1 && acct.IDUser != idUser)) return null;
+				if (acct == null || (idUser != -1 && acct.IDUser != idUser)) return null;
 				acct.UserOfAccount = dbm.SelectUser(acct.IDUser);
 				return acct;
 			}
@@ -51,9 +60,35 @@ namespace WebMail
 			}
 		}
 
-		public static Account LoadFromDb(int id, int idUser)
+		/// <summary>Saves the account's fields, and with updateSettings its user's settings.</summary>
+		public void Update(bool updateSettings)
 		{
-			return LoadFromDb(id, idUser, false);
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				dbm.UpdateAccount(this);
+				if (updateSettings && UserOfAccount != null) dbm.UpdateUserSettings(UserOfAccount);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		/// <summary>Deletes the account with its folders and messages.</summary>
+		public static void DeleteFromDb(Account acct)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				dbm.DeleteAccount(acct.ID);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
 		}
 
 		/// <summary>
@@ -98,6 +133,8 @@ namespace WebMail
 			acct.IDDomain = Convert.ToInt32(row["id_domain"]);
 			acct.MailIncomingProtocol = (IncomingMailProtocol)Convert.ToInt32(row["mail_protocol"]);
 			acct.MailMode = (MailMode)Convert.ToInt32(row["mail_mode"]);
+			acct.MailboxSize = Convert.ToInt64(row["mailbox_size"]);
+			acct.MailingList = Convert.ToBoolean(row["mailing_list"]);
 			return acct;
 		}
 	}
@@ -107,5 +144,25 @@ namespace WebMail
 	{
 		DeleteMessagesFromServer = 0,
 		LeaveMessagesOnServer = 1
+	}
+
+	public enum DefaultOrder
+	{
+		DateDesc = 0
+	}
+
+	public enum SignatureType
+	{
+		Plain = 1
+	}
+
+	public enum SignatureOptions
+	{
+		DontAddSignature = 0
+	}
+
+	public enum FolderSyncType
+	{
+		DontSync = 0
 	}
 }

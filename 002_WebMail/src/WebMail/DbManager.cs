@@ -10,7 +10,7 @@ namespace WebMail
 	/// The web mail's tables on the database of the settings (MySQL/MariaDB). Connect before the
 	/// Select/Update calls and Disconnect after them; every table name takes the settings' DbPrefix.
 	/// </summary>
-	public class DbManager
+	public partial class DbManager
 	{
 		protected readonly string _connectionString;
 		protected readonly string _prefix;

@@ -8,7 +8,7 @@ namespace WebMail
 {
 	/// <summary>
 	/// A mail domain's own web mail settings (a row of awm_domains). Each property is the column of
-	/// its name in lower case, except those of Columns.
+	/// its name in lower case, except those of Columns; the read-only ones name others.
 	/// </summary>
 	public class Domain
 	{
@@ -19,6 +19,7 @@ namespace WebMail
 		};
 
 		public int ID { get; set; }
+		public string Name { get; set; } = string.Empty;
 		public string Url { get; set; } = string.Empty;
 		public string Site_name { get; set; } = string.Empty;
 		public string Settings_mail_inc_host { get; set; } = string.Empty;
@@ -60,6 +61,21 @@ namespace WebMail
 		public bool Allow_auto_detect_and_correct { get; set; }
 		public bool Allow_choosing_lang { get; set; }
 
+		public IncomingMailProtocol MailIncomingProtocol
+		{
+			get { return Settings_mail_protocol; }
+		}
+
+		public string MailIncomingHost
+		{
+			get { return Settings_mail_inc_host; }
+		}
+
+		public string MailOutgoingHost
+		{
+			get { return Settings_mail_out_host; }
+		}
+
 		/// <summary>The domain of that id, or null.</summary>
 		public static Domain GetDomain(int id)
 		{
@@ -68,6 +84,41 @@ namespace WebMail
 			{
 				dbm.Connect();
 				return dbm.SelectDomainData(id);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		/// <summary>The domain of that name, or null.</summary>
+		public static Domain LoadFromDb(string name)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				return dbm.SelectDomainByName(name);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		public static DomainCollection GetDomains()
+		{
+			return GetDomains(null);
+		}
+
+		/// <summary>The domains (by name) whose incoming mail protocol is one of protocols (null: all).</summary>
+		public static DomainCollection GetDomains(short[] protocols)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				return dbm.SelectDomains(protocols);
 			}
 			finally
 			{
@@ -95,6 +146,7 @@ namespace WebMail
 			List<KeyValuePair<string, object>> values = new List<KeyValuePair<string, object>>();
 			foreach (PropertyInfo prop in typeof(Domain).GetProperties())
 			{
+				if (!prop.CanWrite) continue;
 				object value = prop.GetValue(this, null);
 				if (prop.PropertyType.IsEnum) value = Convert.ToInt32(value);
 				values.Add(new KeyValuePair<string, object>(Column(prop), value));
@@ -107,6 +159,7 @@ namespace WebMail
 			Domain domain = new Domain();
 			foreach (PropertyInfo prop in typeof(Domain).GetProperties())
 			{
+				if (!prop.CanWrite) continue;
 				object value = row[Column(prop)];
 				if (value == DBNull.Value) continue;
 				prop.SetValue(domain, prop.PropertyType.IsEnum
@@ -120,5 +173,9 @@ namespace WebMail
 		{
 			return Columns.ContainsKey(prop.Name) ? Columns[prop.Name] : prop.Name.ToLowerInvariant();
 		}
+	}
+
+	public class DomainCollection : List<Domain>
+	{
 	}
 }

@@ -98,6 +98,8 @@ namespace WebMail
 			public short DefaultTimeZone { get; set; }
 			public string DefaultLanguage { get; set; } = "English";
 			public bool EnableLogging { get; set; }
+			/// <summary>The mail server's configuration folder (relative: in the data folder).</summary>
+			public string XMailConfigFolder { get; set; } = "xmail";
 		}
 
 		public class WebmailSection

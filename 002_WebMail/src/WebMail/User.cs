@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 
 namespace WebMail
@@ -25,6 +26,61 @@ namespace WebMail
 			{
 				dbm.Disconnect();
 			}
+		}
+
+		/// <summary>A new user (with its settings row); deleted: counted out of the users.</summary>
+		public static User CreateUser(bool deleted)
+		{
+			return DbManager.Use(dbm => dbm.InsertUser(deleted));
+		}
+
+		/// <summary>
+		/// Adds an account to the user; the folder sync type and the internal flag are not kept (the
+		/// account's folders come with its first mail check).
+		/// </summary>
+		public Account CreateAccount(bool defAcct, bool deleted, string email, IncomingMailProtocol mailIncProtocol, string mailIncHost,
+			string mailIncLogin, string mailIncPassword, int mailIncPort, string mailOutHost, string mailOutLogin, string mailOutPassword,
+			int mailOutPort, bool mailOutAuth, string friendlyName, bool useFriendlyName, DefaultOrder defaultOrder, bool getMailAtLogin,
+			MailMode mailMode, short mailsOnServerDays, string signature, SignatureType signatureType, SignatureOptions signatureOptions,
+			string delimiter, int mailboxSize, FolderSyncType syncType, bool isInternal, int idDomain, bool mailingList, int imapQuota, string nameSpace)
+		{
+			int id = DbManager.Use(dbm => dbm.InsertAccount(ID, defAcct, deleted, email, mailIncProtocol, mailIncHost, mailIncLogin, mailIncPassword,
+				mailIncPort, mailOutHost, mailOutLogin, mailOutPassword, mailOutPort, mailOutAuth, friendlyName, useFriendlyName,
+				defaultOrder, getMailAtLogin, mailMode, mailsOnServerDays, signature, signatureType, signatureOptions, delimiter,
+				mailboxSize, idDomain, mailingList, imapQuota, nameSpace));
+			Account acct = Account.LoadFromDb(id, ID);
+			acct.UserOfAccount = this;
+			return acct;
+		}
+
+		/// <summary>Deletes the user with its accounts.</summary>
+		public void Delete()
+		{
+			foreach (Account acct in GetUserAccounts()) Account.DeleteFromDb(acct);
+			DeleteUser(ID);
+		}
+
+		/// <summary>Deletes the user and its settings.</summary>
+		public static void DeleteUser(int idUser)
+		{
+			DbManager.Use(dbm => dbm.DeleteUser(idUser));
+		}
+
+		public static int GetAllUsersCount()
+		{
+			return DbManager.Use(dbm => dbm.SelectUsersCount(false));
+		}
+
+		/// <summary>The users not deleted.</summary>
+		public static int GetUsersCountNotDel()
+		{
+			return DbManager.Use(dbm => dbm.SelectUsersCount(true));
+		}
+
+		/// <summary>The size of the user's mailboxes (-1: of all users).</summary>
+		public static long GetUserMailboxsSize(int idUser)
+		{
+			return DbManager.Use(dbm => dbm.SelectMailboxesSize(idUser));
 		}
 
 		/// <summary>
@@ -58,6 +114,9 @@ namespace WebMail
 		public short MsgsPerPage { get; set; } = 20;
 		/// <summary>An id of WebMail.Constants.TimeZones.</summary>
 		public short DefaultTimeZone { get; set; }
+		public DateTime LastLogin { get; set; }
+		/// <summary>The user's mailbox size limit.</summary>
+		public long MailboxLimit { get; set; }
 	}
 
 	public class AccountCollection : List<Account>
