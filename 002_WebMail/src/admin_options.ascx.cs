@@ -56,7 +56,7 @@ public partial class PlugIns_Server_Controls_admin_options : System.Web.UI.UserC
         xmRow = xmSettings.GetXMSettingsRow("EnableCTRL-TLS");
         if (xmRow != null)
         {
-            box_EnableCTRL_TLS.Checked = (xmRow.Value == "0");
+            box_EnableCTRL_TLS.Checked = (xmRow.Value == "1");
         }
 
         LoadAccountsData();
@@ -68,7 +68,7 @@ public partial class PlugIns_Server_Controls_admin_options : System.Web.UI.UserC
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "ControlProto", (box_ControlProto.Checked) ? "0" : "1"));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "ControlPort", var_ControlPort.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "ControlPortSSL", var_ControlPortSSL.Value));
-        xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "EnableCTRL-TLS", (box_EnableCTRL_TLS.Checked) ? "0" : "1"));
+        xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "EnableCTRL-TLS", (box_EnableCTRL_TLS.Checked) ? "1" : "0"));
 
         AdminPanelSettings adminSettings = ((DefaultPage)this.Page).Settings;
         adminSettings.AdvancedOptions = check_DisplayAdvancedOptions.Checked;
@@ -123,7 +123,7 @@ public partial class PlugIns_Server_Controls_admin_options : System.Web.UI.UserC
         try
         {
             AdminPanelControlAccounts.SetControlAccountPassword(AccountsListDDL.SelectedValue, txtNewPassword.Value);
-            if (apSettings.User == AccountsListDDL.SelectedValue)
+            if (((DefaultPage)this.Page).Settings.User == AccountsListDDL.SelectedValue)
             {
                 AdminPanelUtils.SaveState("Password", txtNewPassword.Value, this.Page.Session);
                 AdminPanelUtils.SetPageReportMessage(this.Page, "Pasword Save!");

@@ -108,6 +108,17 @@ public class DefaultPage : Page
 		}
 	}
 
+	/// <summary>A page that redirects keeps its messages for the next one.</summary>
+	protected override void OnPreRender(EventArgs e)
+	{
+		base.OnPreRender(e);
+		if (Response.RedirectLocation != null)
+		{
+			if (PageErrorMessage != null) AdminPanelUtils.SaveState("SessPageErrorMessage", PageErrorMessage, Session);
+			if (PageReportMessage != null) AdminPanelUtils.SaveState("SessPageReportMessage", PageReportMessage, Session);
+		}
+	}
+
 	protected void LoginButton_Click(object sender, EventArgs e)
 	{
 		string login = txtLogin.Value;

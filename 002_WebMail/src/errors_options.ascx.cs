@@ -91,6 +91,7 @@ public partial class PlugIns_Server_Controls_errors_options : System.Web.UI.User
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "NotifySendLogToSender", box_NotifySendLogToSender.Checked ? "1" : "0"));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "SMTP-MaxErrors", var_SMTP_MaxErrors.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(!check_CustomSMTPMessage.Checked, "CustomSMTPMessage", var_CustomSMTPMessage.Value));
+        xmSettings.SetXMSettingsRow(new XMSettingsRow(!check_CustMapsList.Checked, "CustMapsList", var_CustMapsList.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(!check_NotifyTryPattern.Checked, "NotifyTryPattern", var_NotifyTryPattern.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(!check_Pop3SyncErrorAccount.Checked, "Pop3SyncErrorAccount", var_Pop3SyncErrorAccount.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "RemoveSpoolErrors", box_RemoveSpoolErrors.Checked ? "1" : "0"));

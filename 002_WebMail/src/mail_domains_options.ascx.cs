@@ -15,7 +15,7 @@ public partial class PlugIns_Server_Controls_mail_domains_options : System.Web.U
 
         if (!adminSettings.AdvancedOptions)
         {
-            divAdvanced.Attributes.Add("class", "hide");
+            divAdvanced.Attributes.Add("class", "wm_hide");
         }
 
         XMSettingsRow xmRow = xmSettings.GetXMSettingsRow("RootDomain");

@@ -29,7 +29,7 @@ public partial class PlugIns_Server_Controls_pop3_options : System.Web.UI.UserCo
         xmRow = xmSettings.GetXMSettingsRow("EnablePOP3-TLS");
         if (xmRow != null)
         {
-            box_EnablePOP3_TLS.Checked = (xmRow.Value == "0");
+            box_EnablePOP3_TLS.Checked = (xmRow.Value == "1");
         }
 
     }
@@ -39,7 +39,7 @@ public partial class PlugIns_Server_Controls_pop3_options : System.Web.UI.UserCo
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "Pop3Proto", box_Pop3Proto.Checked ? "0" : "1"));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "Pop3Port", var_Pop3Port.Value));
         xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "Pop3PortSSL", var_Pop3PortSSL.Value));
-        xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "EnablePOP3-TLS", box_EnablePOP3_TLS.Checked ? "0" : "1"));
+        xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "EnablePOP3-TLS", box_EnablePOP3_TLS.Checked ? "1" : "0"));
         this.Context.Application.Remove("XMServerSettings");
     }
 }

@@ -170,7 +170,7 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
             AdminPanelUtils.SetPageErrorMessage(this.Page, ex.InnerException != null ? ex.InnerException.Message : ex.Message);
             return;
         }
-        AdminPanelUtils.SaveState("SessPageReportMessage", "Subadmin saved successfully.", Session);
+        AdminPanelUtils.SetPageReportMessage(this.Page, "Subadmin saved successfully.");
         Response.Redirect(String.Format("default.aspx?mode=subadmins", this.pluginID), false);
     }
 
@@ -214,7 +214,7 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
             AdminPanelUtils.SetPageErrorMessage(this.Page, ex.InnerException != null ? ex.InnerException.Message : ex.Message);
             return;
         }
-        AdminPanelUtils.SaveState("SessPageReportMessage", "Subadmin saved successfully.", Session);
+        AdminPanelUtils.SetPageReportMessage(this.Page, "Subadmin saved successfully.");
         Response.Redirect(String.Format("default.aspx?mode=subadmins", this.pluginID), false);
     }
 }

@@ -1,9 +1,11 @@
 // Stand-in for the mail server's control interface (see XMailAdminProxy.csproj). Where the real
 // client sends commands to the server's control port, an XMLayer does their work on the server's
-// configuration folder, laid out as XMail keeps it: ctrlaccounts.tab (the control accounts),
-// domains.tab (the mail domains), mailusers.tab (the users of the domains) and
-// domains/<domain>/<user>/ (a user's folder, with its variables in user.tab). The lines of a table
-// are tab-separated quoted fields; passwords are kept encoded (each byte XOR 101, in hex).
+// configuration folder, laid out as XMail keeps it: server.tab (the server's variables),
+// ctrlaccounts.tab (the control accounts), domains.tab (the mail domains), mailusers.tab (the users
+// of the domains), domains/<domain>/<user>/ (a user's folder, with its variables in user.tab),
+// filters.in.tab (the filters of incoming mail), filters/axav.ini (the antivirus filter's settings)
+// and logs/ (the services' logs). The lines of a table are tab-separated quoted fields; passwords
+// are kept encoded (each byte XOR 101, in hex).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -127,6 +129,63 @@ namespace XMailAdminProxy
 			vars.RemoveAll(v => v[0] == name);
 			vars.Add(new string[] { name, value });
 			WriteTab(file, vars);
+		}
+
+		/// <summary>The text of a file of the folder (a path relative to it).</summary>
+		public string GetConfigFile(string file)
+		{
+			CheckLogin();
+			return File.ReadAllText(ConfigPath(file));
+		}
+
+		public void SetConfigFile(string file, string text)
+		{
+			CheckLogin();
+			File.WriteAllText(ConfigPath(file), text);
+		}
+
+		/// <summary>The files of a folder of the folder that match the pattern (* and ?), by name: a quoted name and the size a line, ended by a line ".".</summary>
+		public string ListFiles(string folder, string pattern)
+		{
+			CheckLogin();
+			StringBuilder list = new StringBuilder();
+			string path = ConfigPath(folder);
+			if (Directory.Exists(path))
+			{
+				string[] files = Directory.GetFiles(path, pattern);
+				Array.Sort(files, StringComparer.Ordinal);
+				foreach (string file in files)
+				{
+					list.Append('"').Append(Path.GetFileName(file)).Append("\"\t\"").Append(new FileInfo(file).Length).Append("\"\r\n");
+				}
+			}
+			return list.Append(".\r\n").ToString();
+		}
+
+		public string GetFilterTab()
+		{
+			return GetConfigFile("filters.in.tab");
+		}
+
+		public void SetFilterTab(string text)
+		{
+			SetConfigFile("filters.in.tab", text);
+		}
+
+		public string GetAxavIni()
+		{
+			return GetConfigFile("filters/axav.ini");
+		}
+
+		public void SetAxavIni(string text)
+		{
+			SetConfigFile("filters/axav.ini", text);
+		}
+
+		private string ConfigPath(string file)
+		{
+			if (Path.IsPathRooted(file) || Array.IndexOf(file.Split('/', '\\'), "..") >= 0) throw new Exception("Invalid path: " + file);
+			return Path.Combine(_folder, file);
 		}
 
 		private void CheckLogin()

@@ -7,9 +7,9 @@ namespace WebMail.Tests
 {
 	/// <summary>
 	/// The Users and Subadmins plugins, behind the licence check: a throwaway copy of the site with an
-	/// empty WebMailLite plugin folder (the code's own branch) and the Server plugin's folder, logged in
-	/// as the super admin. The mail server is the stand-in on the copy's configuration folder, whose
-	/// domain localhost is in the database as a mail server domain.
+	/// empty WebMailLite plugin folder (the code's own branch), logged in as the super admin. The mail
+	/// server is the stand-in on the copy's configuration folder, whose domain localhost is in the
+	/// database as a mail server domain.
 	/// </summary>
 	public class AdminUsersTests : IClassFixture<AdminUsersTests.Site>
 	{
@@ -17,11 +17,7 @@ namespace WebMail.Tests
 		{
 			public readonly long LocalhostId;
 
-			public Site() : base(root =>
-			{
-				Directory.CreateDirectory(Path.Combine(root, "adminpanel", "plugins", "WebMailLite"));
-				Directory.CreateDirectory(Path.Combine(root, "adminpanel", "plugins", "Server"));
-			})
+			public Site() : base(root => Directory.CreateDirectory(Path.Combine(root, "adminpanel", "plugins", "WebMailLite")))
 			{
 				LocalhostId = TestData.Sql("INSERT INTO awm_domains (name, settings_mail_protocol, settings_mail_inc_host) VALUES ('localhost', 2, '127.0.0.1')");
 			}
