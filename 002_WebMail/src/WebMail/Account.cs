@@ -45,12 +45,19 @@ namespace WebMail
 		/// </summary>
 		public static Account LoadFromDb(int id, int idUser, bool deleted)
 		{
+			Account acct = LoadFromDb(id, idUser);
+			return (acct != null && acct.Deleted == deleted) ? acct : null;
+		}
+
+		/// <summary>The account id (of the user idUser; -1: of any user), enabled or not; null when there is none.</summary>
+		public static Account LoadFromDb(int id, int idUser)
+		{
 			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
 			try
 			{
 				dbm.Connect();
 				Account acct = dbm.SelectAccountData(id);
-				if (acct == null || acct.Deleted != deleted || (idUser != -1 && acct.IDUser != idUser)) return null;
+				if (acct == null || (idUser != -1 && acct.IDUser != idUser)) return null;
 				acct.UserOfAccount = dbm.SelectUser(acct.IDUser);
 				return acct;
 			}
@@ -60,9 +67,35 @@ namespace WebMail
 			}
 		}
 
-		public static Account LoadFromDb(int id, int idUser)
+		/// <summary>Saves the account's fields, and with updateSettings its user's settings.</summary>
+		public void Update(bool updateSettings)
 		{
-			return LoadFromDb(id, idUser, false);
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				dbm.UpdateAccount(this);
+				if (updateSettings && UserOfAccount != null) dbm.UpdateUserSettings(UserOfAccount);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		/// <summary>Deletes the account with its folders and messages.</summary>
+		public static void DeleteFromDb(Account acct)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				dbm.DeleteAccount(acct.ID);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
 		}
 
 		/// <summary>
@@ -108,14 +141,28 @@ namespace WebMail
 			acct.MailIncomingProtocol = (IncomingMailProtocol)Convert.ToInt32(row["mail_protocol"]);
 			acct.MailMode = (MailMode)Convert.ToInt32(row["mail_mode"]);
 			acct.Signature = row["signature"].ToString();
+			acct.MailboxSize = Convert.ToInt64(row["mailbox_size"]);
+			acct.MailingList = Convert.ToBoolean(row["mailing_list"]);
 			return acct;
 		}
+	}
+
+	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>
+	public enum MailMode
+	{
+		DeleteMessagesFromServer = 0,
+		LeaveMessagesOnServer = 1
+	}
+
+	public enum DefaultOrder
+	{
+		DateDesc = 0
 	}
 
 	/// <summary>awm_accounts.signature_type</summary>
 	public enum SignatureType
 	{
-		Plain = 0
+		Plain = 1
 	}
 
 	/// <summary>awm_accounts.signature_opt</summary>
@@ -124,10 +171,8 @@ namespace WebMail
 		DontAddSignature = 0
 	}
 
-	/// <summary>awm_accounts.mail_mode: what a POP3 check does with the messages it downloaded.</summary>
-	public enum MailMode
+	public enum FolderSyncType
 	{
-		DeleteMessagesFromServer = 0,
-		LeaveMessagesOnServer = 1
+		DontSync = 0
 	}
 }
