@@ -94,6 +94,29 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void TheSettingsSaveThePath_AndSwitchTheArchivingFilterLine()
+		{
+			const string Settings = "WebMailPro/settings.aspx", Prefix = "_Control_SettingsCommon$";
+			string archiveXml = Path.Combine(site.Root, "App_Data", "adminpanel", "archive.xml");
+			string filters = Path.Combine(site.Root, "App_Data", "xmail", "filters.in.tab");
+			const string Line = "\"*\"\t\"*\"\t\"0.0.0.0/0\"\t\"0.0.0.0/0\"\t\"archiving.tab\"";
+			LogIn("12345");
+			string html = site.Get(Settings);
+			Assert.Contains("type=\"text\" value=\"archive\"", html);
+			Assert.DoesNotContain("checked=\"checked\"", html);
+
+			html = site.PostBack(Settings, html, Prefix + "checkBoxEnableArchiving", "on", Prefix + "textBoxPathToArchive", "archive2", Prefix + "saveButton", "Save");
+			Assert.Contains("<pathtoarchive>archive2</pathtoarchive>", File.ReadAllText(archiveXml));
+			Assert.Contains("\n" + Line, File.ReadAllText(filters));
+			Assert.Contains("checked=\"checked\"", site.Get(Settings));
+
+			// off again, and back to the archive the other tests search
+			site.PostBack(Settings, html, Prefix + "textBoxPathToArchive", "archive", Prefix + "saveButton", "Save");
+			Assert.Contains("<pathtoarchive>archive</pathtoarchive>", File.ReadAllText(archiveXml));
+			Assert.Contains("\n#" + Line, File.ReadAllText(filters));
+		}
+
+		[Fact]
 		public void AFoundMessageDownloadsAsTheArchivedBytes_AndNothingAfter()
 		{
 			LogIn("12345");

@@ -4,7 +4,8 @@ using System.Web.UI.WebControls;
 namespace WebMailPro
 {
 	/// <summary>
-	/// The archive viewer's login (Login.aspx at the site's root): the user and password of archive.xml.
+	/// The archive viewer's login (Login.aspx at the site's root): the user and password of archive.xml,
+	/// which are also the mail-server control account the archive settings switch archiving through.
 	/// </summary>
 	public class Login : System.Web.UI.Page
 	{
@@ -22,6 +23,7 @@ namespace WebMailPro
 				return;
 			}
 			Session["AUTH"] = settings.User;
+			Session["Password"] = settings.Pass;
 			Response.Redirect("WebMailPro/webmail.aspx");
 		}
 	}

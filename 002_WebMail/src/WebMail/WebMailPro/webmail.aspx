@@ -20,6 +20,7 @@ function CheckThisLine(e, tr) { location.href = "download_message.aspx?id=" + en
 <div class="wm_report"><%= Server.HtmlEncode(reportText) %></div>
 <wm:Inbox id="_Control_Inbox" runat="server" />
 </form>
+<a href="settings.aspx">Archive settings</a>
 <wm:Copyright runat="server" />
 <script type="text/javascript"><%= js %></script>
 </body>

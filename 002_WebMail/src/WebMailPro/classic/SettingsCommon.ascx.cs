@@ -16,7 +16,6 @@ using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 using WebMail;
 using System.IO;
-using WebMail.SquirrelMail;
 
 namespace WebMailPro.classic
 {
@@ -181,9 +180,9 @@ namespace WebMailPro.classic
 							// str is in filter
 							if((State)&&(CurrentLine[0]=='#'))
 							{
-								// Enabling strips one leading '#', for example "#archiving x"
+								// Enabling strips every leading '#', for example "##archiving x"
 								// becomes "archiving x".
-								CurrentLine=CurrentLine.Substring(1);
+								CurrentLine=CurrentLine.TrimStart('#');
 							}
 							if((!State)&&(CurrentLine[0]!='#'))
 							{
