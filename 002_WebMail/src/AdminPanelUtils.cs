@@ -70,6 +70,33 @@ namespace WebMail
 			return session["AUTH"] != null && session["AdminID"] == null && (string)session["AUTH"] == settings.User;
 		}
 
+		/// <summary>Whether the super admin of the admin panel's saved settings is logged in.</summary>
+		public static bool IsSuperAdmin(HttpSessionState session)
+		{
+			AdminPanelSettings settings = new AdminPanelSettings();
+			settings.Load();
+			return IsSuperAdmin(session, settings);
+		}
+
+		/// <summary>Whether the web mail's database of the settings can be reached.</summary>
+		public static bool CheckDB()
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(GetWebMailDataFolder());
+			try
+			{
+				dbm.Connect();
+				return true;
+			}
+			catch (WebMailDatabaseException)
+			{
+				return false;
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
 		/// <summary>The form in which admin passwords are stored: the hex MD5 of the password.</summary>
 		public static string EncryptPassword(string password)
 		{

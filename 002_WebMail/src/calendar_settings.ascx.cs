@@ -1,9 +1,9 @@
 using System;
 
 /// <summary>
-/// The calendar screen of the WebMail plugin (plugins/WebMail/Controls/calendar.ascx): its slot,
-/// with no settings of its own.
+/// The calendar screen of the WebMail plugin (plugins/WebMail/Controls/calendar.ascx): the Outlook
+/// synchronisation switch of ServicesSync.
 /// </summary>
-public class calendar_settings : System.Web.UI.UserControl
+public class calendar_settings : ServicesSync
 {
 }

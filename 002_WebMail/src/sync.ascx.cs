@@ -5,10 +5,7 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 
 using WebMail;
-using MailBee.SmartDiagnostics;
 
-using MailBee.ConfigProps;
-using MailBee.Global;
 
 /// <summary>
 ///		Summary description for ServicesSync.

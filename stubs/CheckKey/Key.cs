@@ -29,5 +29,34 @@ namespace CheckKey
 		{
 			get { return 0; }
 		}
+
+		/// <summary>How the key limits the users: it grants none.</summary>
+		public LimitType LimitType
+		{
+			get { return LimitType.None; }
+		}
+
+		public LicenseStatus Status
+		{
+			get { return LicenseStatus.Invalid; }
+		}
+
+		/// <summary>Whether the key is for this version: no key is.</summary>
+		public bool IsVersionValid()
+		{
+			return false;
+		}
+	}
+
+	public enum LimitType
+	{
+		None,
+		Unlimited
+	}
+
+	public enum LicenseStatus
+	{
+		Invalid,
+		Expired
 	}
 }

@@ -98,6 +98,33 @@ namespace WebMail
 			}
 		}
 
+		/// <summary>Deletes the account with its folders and messages.</summary>
+		public void Delete()
+		{
+			DeleteFromDb(this);
+		}
+
+		/// <summary>Deletes the account's user and its settings.</summary>
+		public void DeleteUser()
+		{
+			User.DeleteUser(IDUser);
+		}
+
+		/// <summary>The account (of any user), enabled or not; null when there is none.</summary>
+		public static Account GetAccount(int idAcct)
+		{
+			return LoadFromDb(idAcct, -1);
+		}
+
+		/// <summary>
+		/// Moves the accounts whose addresses are of the domain domainName (of the user idUser; -1: of
+		/// any user) from the domain id oldIdDomain to newIdDomain.
+		/// </summary>
+		public static void UpdateAccountsByDomain(string domainName, int oldIdDomain, int newIdDomain, int idUser)
+		{
+			DbManager.Use(dbm => dbm.UpdateAccountsDomain(domainName, oldIdDomain, newIdDomain, idUser));
+		}
+
 		/// <summary>
 		/// Loads the account from the database of the settings in dataFolder (for programs outside the
 		/// web site); null when there is no such account of that user.
@@ -173,6 +200,7 @@ namespace WebMail
 
 	public enum FolderSyncType
 	{
-		DontSync = 0
+		DontSync = 0,
+		DirectMode = 1
 	}
 }

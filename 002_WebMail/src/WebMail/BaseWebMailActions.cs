@@ -207,5 +207,15 @@ namespace WebMail
 			settings.AutoCheckmailInterval = autoCheckmailInterval;
 			Db(dbm => { dbm.UpdateSettings(_account.IDUser, settings); return 0; });
 		}
+
+		/// <summary>The user's settings in the form of another version: the layout in place of the editor, charsets and view mode.</summary>
+		public void UpdateSettings(byte defaultDateFormat, string defaultLanguage, string defaultSkin, short defaultTimeZone, short msgsPerPage,
+			int contactsPerPage, byte layout, TimeFormats defaultTimeFormat, int autoCheckmailInterval)
+		{
+			UserSettings settings = _account.UserOfAccount.Settings;
+			settings.Layout = (Layout)layout;
+			UpdateSettings(settings.AllowDhtmlEditor, settings.DefaultCharsetInc, settings.DefaultCharsetOut, defaultDateFormat, defaultLanguage,
+				defaultSkin, defaultTimeZone, msgsPerPage, contactsPerPage, settings.ViewMode, defaultTimeFormat, autoCheckmailInterval);
+		}
 	}
 }

@@ -195,6 +195,7 @@ namespace WebMail
 				user.Settings.ViewMode = Convert.ToByte(row["view_mode"]);
 				user.Settings.DefaultTimeFormat = (TimeFormats)Convert.ToInt32(row["def_time_fmt"]);
 				user.Settings.AutoCheckmailInterval = Convert.ToInt32(row["auto_checkmail_interval"]);
+				user.Settings.Layout = (Layout)Convert.ToInt32(row["layout"]);
 			}
 			return user;
 		}
@@ -218,6 +219,12 @@ namespace WebMail
 			ExecuteNonQuery("UPDATE #__awm_domains SET " + string.Join(", ", sets) + " WHERE id_domain = @id_domain", pars.ToArray());
 		}
 
+		/// <summary>A new row of awm_domains; its id.</summary>
+		public int InsertDomain(string name)
+		{
+			return Convert.ToInt32(ExecuteScalar("INSERT INTO #__awm_domains (name) VALUES (@name); SELECT LAST_INSERT_ID()", "@name", name));
+		}
+
 		public Subadmin SelectSubadmin(string login)
 		{
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_subadmins WHERE login = @login", "@login", login);
@@ -235,18 +242,18 @@ namespace WebMail
 		public void UpdateSettings(int id_user, UserSettings settings)
 		{
 			ExecuteNonQuery(@"INSERT INTO #__awm_settings (id_user, msgs_per_page, def_timezone, allow_dhtml_editor, def_charset_inc, def_charset_out,
-				def_date_fmt, def_lang, def_skin, contacts_per_page, view_mode, def_time_fmt, auto_checkmail_interval) VALUES (@id_user, @msgs_per_page,
+				def_date_fmt, def_lang, def_skin, contacts_per_page, view_mode, def_time_fmt, auto_checkmail_interval, layout) VALUES (@id_user, @msgs_per_page,
 				@def_timezone, @allow_dhtml_editor, @def_charset_inc, @def_charset_out, @def_date_fmt, @def_lang, @def_skin, @contacts_per_page,
-				@view_mode, @def_time_fmt, @auto_checkmail_interval) ON DUPLICATE KEY UPDATE msgs_per_page = VALUES(msgs_per_page),
+				@view_mode, @def_time_fmt, @auto_checkmail_interval, @layout) ON DUPLICATE KEY UPDATE msgs_per_page = VALUES(msgs_per_page),
 				def_timezone = VALUES(def_timezone), allow_dhtml_editor = VALUES(allow_dhtml_editor), def_charset_inc = VALUES(def_charset_inc),
 				def_charset_out = VALUES(def_charset_out), def_date_fmt = VALUES(def_date_fmt), def_lang = VALUES(def_lang), def_skin = VALUES(def_skin),
 				contacts_per_page = VALUES(contacts_per_page), view_mode = VALUES(view_mode), def_time_fmt = VALUES(def_time_fmt),
-				auto_checkmail_interval = VALUES(auto_checkmail_interval)",
+				auto_checkmail_interval = VALUES(auto_checkmail_interval), layout = VALUES(layout)",
 				"@id_user", id_user, "@msgs_per_page", settings.MsgsPerPage, "@def_timezone", settings.DefaultTimeZone,
 				"@allow_dhtml_editor", settings.AllowDhtmlEditor, "@def_charset_inc", settings.DefaultCharsetInc, "@def_charset_out", settings.DefaultCharsetOut,
 				"@def_date_fmt", settings.DefaultDateFormat, "@def_lang", settings.DefaultLanguage, "@def_skin", settings.DefaultSkin,
 				"@contacts_per_page", settings.ContactsPerPage, "@view_mode", settings.ViewMode, "@def_time_fmt", (int)settings.DefaultTimeFormat,
-				"@auto_checkmail_interval", settings.AutoCheckmailInterval);
+				"@auto_checkmail_interval", settings.AutoCheckmailInterval, "@layout", (int)settings.Layout);
 		}
 
 		/// <summary>The user's contact, null when there is none.</summary>

@@ -90,8 +90,8 @@ namespace WebMail
 
 		public void UpdateUserSettings(User user)
 		{
-			ExecuteNonQuery("UPDATE #__awm_settings SET mailbox_limit = @mailbox_limit WHERE id_user = @id_user",
-				"@mailbox_limit", user.Settings.MailboxLimit, "@id_user", user.ID);
+			ExecuteNonQuery("UPDATE #__awm_settings SET mailbox_limit = @mailbox_limit, layout = @layout WHERE id_user = @id_user",
+				"@mailbox_limit", user.Settings.MailboxLimit, "@layout", (int)user.Settings.Layout, "@id_user", user.ID);
 		}
 
 		public int InsertAccount(int idUser, bool defAcct, bool deleted, string email, IncomingMailProtocol protocol, string incHost,
@@ -139,6 +139,13 @@ namespace WebMail
 			ExecuteNonQuery(@"DELETE b FROM #__awm_messages_body b INNER JOIN #__awm_messages m ON m.id_msg = b.id_msg WHERE m.id_acct = @id_acct;
 				DELETE FROM #__awm_messages WHERE id_acct = @id_acct; DELETE FROM #__awm_folders WHERE id_acct = @id_acct;
 				DELETE FROM #__awm_accounts WHERE id_acct = @id_acct", "@id_acct", idAcct);
+		}
+
+		public int UpdateAccountsDomain(string domainName, int oldIdDomain, int newIdDomain, int idUser)
+		{
+			return ExecuteNonQuery(@"UPDATE #__awm_accounts SET id_domain = @new_id_domain WHERE id_domain = @old_id_domain
+				AND email LIKE @email AND (@id_user = -1 OR id_user = @id_user)", "@new_id_domain", newIdDomain, "@old_id_domain", oldIdDomain,
+				"@email", "%@" + domainName.Replace("\\", "\\\\").Replace("%", "\\%").Replace("_", "\\_"), "@id_user", idUser);
 		}
 
 		public Domain SelectDomainByName(string name)

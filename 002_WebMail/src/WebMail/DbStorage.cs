@@ -175,7 +175,41 @@ namespace WebMail
 			{
 				throw new WebMailDatabaseException("No table " + table + " in schema.sql");
 			}
-			ExecuteNonQuery("CREATE TABLE " + prefix + create.Value.Substring("CREATE TABLE IF NOT EXISTS ".Length));
+			ExecuteNonQuery("CREATE TABLE IF NOT EXISTS " + prefix + create.Value.Substring("CREATE TABLE IF NOT EXISTS ".Length));
+		}
+
+		/// <summary>
+		/// Adds the column field to the table when it lacks it, as schema.sql defines it there; a field
+		/// that schema.sql does not give the table is none of this version's and is left alone.
+		/// </summary>
+		public void AlterTable(string table, string field, string prefix)
+		{
+			string schema = File.ReadAllText(Path.Combine(_dataFolder, "schema.sql"));
+			Match column = Regex.Match(Regex.Match(schema, @"CREATE TABLE IF NOT EXISTS " + table + @" \([^;]*;").Value,
+				@"^\s*(`?" + field + @"`?\s[^\r\n]*?),?\r?$", RegexOptions.Multiline);
+			if (!column.Success)
+			{
+				return;
+			}
+			object count = ExecuteScalar(@"SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()
+				AND TABLE_NAME = @table AND COLUMN_NAME = @field", "@table", prefix + table, "@field", field);
+			if (Convert.ToInt32(count) == 0)
+			{
+				ExecuteNonQuery("ALTER TABLE " + prefix + table + " ADD COLUMN " + column.Groups[1].Value);
+			}
+		}
+
+		/// <summary>Indexes the column of the table (its whole name) under the name table + suffix, unless it has that index.</summary>
+		public void CreateIndex(string table, string suffix, string column)
+		{
+			ExecuteNonQuery("CREATE INDEX IF NOT EXISTS " + table + suffix + " ON " + table + " (" + column + ")");
+		}
+
+		/// <summary>A user none of whose calendars is active gets them all active.</summary>
+		public void UpdateActiveCalendars()
+		{
+			ExecuteNonQuery(@"UPDATE #__acal_calendars c LEFT JOIN (SELECT DISTINCT user_id FROM #__acal_calendars WHERE calendar_active = 1) a
+				ON a.user_id = c.user_id SET c.calendar_active = 1 WHERE a.user_id IS NULL");
 		}
 	}
 

@@ -34,6 +34,30 @@ namespace WebMail
 			return DbManager.Use(dbm => dbm.InsertUser(deleted));
 		}
 
+		/// <summary>A new user, counted among the users.</summary>
+		public static User CreateUser()
+		{
+			return CreateUser(false);
+		}
+
+		/// <summary>
+		/// Adds the user's default account (the form of another version): the values that no column of
+		/// awm_accounts keeps (updateToExisting, serverSideSieveSupport, the description, messages per
+		/// page, the folder sync options and the mailing list's limits) are not kept.
+		/// </summary>
+		public Account CreateAccount(bool updateToExisting, bool serverSideSieveSupport, string email, IncomingMailProtocol mailIncProtocol,
+			string mailIncHost, string mailIncLogin, string mailIncPassword, int mailIncPort, string mailOutHost, string mailOutLogin,
+			string mailOutPassword, int mailOutPort, SMTPAuthType mailOutAuth, string accountDesc, DefaultOrder defaultOrder, bool getMailAtLogin,
+			MailMode mailMode, int msgsPerPage, string friendlyName, SignatureType signatureType, SignatureOptions signatureOptions,
+			string delimiter, int mailboxSize, FolderSyncType syncType, int folderSyncAllOnDemand, bool mailingList, int mailingListMaxMsgSize,
+			string mailingListSubject)
+		{
+			return CreateAccount(true, false, email, mailIncProtocol, mailIncHost, mailIncLogin, mailIncPassword, mailIncPort, mailOutHost,
+				mailOutLogin, mailOutPassword, mailOutPort, mailOutAuth != SMTPAuthType.NoAuth, friendlyName, friendlyName.Length > 0,
+				defaultOrder, getMailAtLogin, mailMode, 0, string.Empty, signatureType, signatureOptions, delimiter, mailboxSize, syncType,
+				false, 0, mailingList, 0, string.Empty);
+		}
+
 		/// <summary>
 		/// Adds an account to the user; the folder sync type and the internal flag are not kept (the
 		/// account's folders come with its first mail check).
@@ -129,6 +153,8 @@ namespace WebMail
 		public DateTime LastLogin { get; set; }
 		/// <summary>The user's mailbox size limit.</summary>
 		public long MailboxLimit { get; set; }
+		/// <summary>Where the message pane is (awm_settings.layout).</summary>
+		public Layout Layout { get; set; }
 	}
 
 	/// <summary>awm_settings.def_time_fmt</summary>

@@ -3,7 +3,6 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 
 using MailBee.Mime;
-using MailBee.SmartDiagnostics;
 
 using WebMail;
 

@@ -1,0 +1,8 @@
+/*
+ * The admin panel modules that Module.GetModules found and may load.
+ */
+using System.Collections.Generic;
+
+public class ModuleCollection : List<Module>
+{
+}
