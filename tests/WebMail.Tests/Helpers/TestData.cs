@@ -39,16 +39,6 @@ namespace WebMail.Tests
 			return dir;
 		}
 
-		/// <summary>Copies the site's App_Data to a temporary folder whose settings name the test database.</summary>
-		public static string CopyDataFolder(string db)
-		{
-			string folder = Path.Combine(Path.GetTempPath(), "webmail-test-" + Guid.NewGuid().ToString("N"));
-			CopyTree(Path.Combine(SiteRoot, "App_Data"), folder);
-			string settings = Path.Combine(folder, "settings.xml");
-			File.WriteAllText(settings, File.ReadAllText(settings).Replace("<DbName>webmail</DbName>", "<DbName>" + db + "</DbName>"));
-			return folder;
-		}
-
 		public static void CopyTree(string from, string to)
 		{
 			Directory.CreateDirectory(to);
@@ -67,7 +57,12 @@ namespace WebMail.Tests
 				connection.ChangeDatabase(DbName);
 				new MySqlScript(connection, File.ReadAllText(Path.Combine(SiteRoot, "App_Data", "schema.sql"))).Execute();
 			}
-			return CopyDataFolder(DbName);
+			// the site's App_Data, in a temporary folder whose settings name the test database
+			string folder = Path.Combine(Path.GetTempPath(), "webmail-test-" + Guid.NewGuid().ToString("N"));
+			CopyTree(Path.Combine(SiteRoot, "App_Data"), folder);
+			string settings = Path.Combine(folder, "settings.xml");
+			File.WriteAllText(settings, File.ReadAllText(settings).Replace("<DbName>webmail</DbName>", "<DbName>" + DbName + "</DbName>"));
+			return folder;
 		}
 
 		/// <summary>Runs sql on the test database; parameters as name, value, ... Returns the last insert id.</summary>
