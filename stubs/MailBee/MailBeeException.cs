@@ -5,7 +5,6 @@ namespace MailBee
 {
 	public class MailBeeException : Exception
 	{
-		public MailBeeException(string message) : base(message) { }
 		public MailBeeException(string message, Exception inner) : base(message, inner) { }
 	}
 }

@@ -5,12 +5,11 @@ using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Text;
 using MimeKit;
 
 namespace MailBee.Mime
 {
-	public enum MailTransferEncoding { None, Raw7bit, Raw8bit, QuotedPrintable, Base64 }
+	public enum MailTransferEncoding { Raw7bit, Base64 }
 
 	public enum NewAttachmentOptions { None }
 
@@ -47,28 +46,25 @@ namespace MailBee.Mime
 
 	public class EmailAddressCollection : IEnumerable
 	{
-		private readonly List<EmailAddress> _items = new List<EmailAddress>();
+		internal readonly List<EmailAddress> Items = new List<EmailAddress>();
 
 		public EmailAddressCollection() { }
 		public EmailAddressCollection(string addresses) { AsString = addresses; }
 
 		public static EmailAddressCollection Parse(string addresses) { return new EmailAddressCollection(addresses); }
 
-		public int Count { get { return _items.Count; } }
-		public EmailAddress this[int index] { get { return _items[index]; } }
-		public void Add(EmailAddress address) { _items.Add(address); }
-		public IEnumerator GetEnumerator() { return _items.GetEnumerator(); }
+		public IEnumerator GetEnumerator() { return Items.GetEnumerator(); }
 
 		/// <summary>The addresses joined by ", "; setting it parses a comma or semicolon separated list.</summary>
 		public string AsString
 		{
-			get { return string.Join(", ", _items.ConvertAll(a => a.AsString).ToArray()); }
+			get { return string.Join(", ", Items.ConvertAll(a => a.AsString).ToArray()); }
 			set
 			{
-				_items.Clear();
+				Items.Clear();
 				InternetAddressList list;
 				if (string.IsNullOrEmpty(value) || !InternetAddressList.TryParse(value.Replace(';', ','), out list)) return;
-				foreach (MailboxAddress box in list.Mailboxes) _items.Add(new EmailAddress(box.Address, box.Name));
+				foreach (MailboxAddress box in list.Mailboxes) Items.Add(new EmailAddress(box.Address, box.Name));
 			}
 		}
 
@@ -77,7 +73,7 @@ namespace MailBee.Mime
 		internal InternetAddressList ToList()
 		{
 			InternetAddressList list = new InternetAddressList();
-			foreach (EmailAddress a in _items) list.Add(a.ToMailbox());
+			foreach (EmailAddress a in Items) list.Add(a.ToMailbox());
 			return list;
 		}
 	}
@@ -86,7 +82,7 @@ namespace MailBee.Mime
 	{
 		public string ContentType = "text/plain";
 		public string Charset = "utf-8";
-		public MailTransferEncoding TransferEncoding = MailTransferEncoding.None;
+		public MailTransferEncoding TransferEncoding;
 		public string Text = string.Empty;
 	}
 
@@ -183,7 +179,7 @@ namespace MailBee.Mime
 			MailboxAddress from = msg.From.Mailboxes.FirstOrDefault();
 			_from = from != null ? new EmailAddress(from.Address, from.Name) : new EmailAddress();
 			_to = new EmailAddressCollection();
-			foreach (MailboxAddress box in msg.To.Mailboxes) _to.Add(new EmailAddress(box.Address, box.Name));
+			foreach (MailboxAddress box in msg.To.Mailboxes) _to.Items.Add(new EmailAddress(box.Address, box.Name));
 			Subject = msg.Subject ?? string.Empty;
 			Date = msg.Date.UtcDateTime;
 			Size = data.Length;
