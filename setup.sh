@@ -34,8 +34,7 @@ mariadb -e "CREATE DATABASE IF NOT EXISTS webmail;
 CREATE USER IF NOT EXISTS 'webmail'@'localhost' IDENTIFIED BY 'webmail';
 CREATE USER IF NOT EXISTS 'webmail'@'127.0.0.1' IDENTIFIED BY 'webmail';
 GRANT ALL ON *.* TO 'webmail'@'localhost'; GRANT ALL ON *.* TO 'webmail'@'127.0.0.1'; FLUSH PRIVILEGES;"
-schema=002_WebMail/src/WebMail/App_Data/schema.sql
-[ -f "$schema" ] && mariadb webmail < "$schema"
+mariadb webmail < 002_WebMail/src/WebMail/App_Data/schema.sql
 
 # Dovecot: IMAP 143, POP3 110 and LMTP 24 on 127.0.0.1, users in a passwd-file.
 id vmail >/dev/null 2>&1 || useradd --system --uid 5000 --user-group --home-dir /var/mail/vhosts --shell /usr/sbin/nologin vmail
