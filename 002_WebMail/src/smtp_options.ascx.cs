@@ -165,6 +165,8 @@ public class PlugIns_Server_Controls_smtp_options : System.Web.UI.UserControl, I
             xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "AllowSmtpVRFY", "0"));
         }
 
+        xmSettings.SetXMSettingsRow(new XMSettingsRow(false, "AllowSmtpETRN", "1"));
+
         xmSettings.SetXMSettingsRow(new XMSettingsRow(!check_MaxMessageSize.Checked, "MaxMessageSize", var_MaxMessageSize.Value));
 
         Context.Application.Remove("XMServerSettings");
