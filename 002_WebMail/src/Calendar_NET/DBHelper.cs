@@ -107,12 +107,17 @@ namespace Calendar_NET
 				object value = namesAndValues[i + 1];
 				string text;
 				if (value == null) text = null;
-				else if (value is DateTime) text = ((DateTime)value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
+				else if (value is DateTime) text = DbDate((DateTime)value);
 				else if (value is bool) text = (bool)value ? "1" : "0";
 				else text = Convert.ToString(value, CultureInfo.InvariantCulture);
 				pars.Add((string)namesAndValues[i], text);
 			}
 			return pars;
+		}
+
+		private static string DbDate(DateTime date)
+		{
+			return date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
 		}
 
 		#endregion
@@ -299,14 +304,11 @@ namespace Calendar_NET
 		/// <summary>Removes the user's calendar with its events and everything hanging on them.</summary>
 		public void DeleteCalendar(string calendar_id, string user_id)
 		{
-			NameValueCollection pars = Pars("@calendar_id", calendar_id, "@user_id", user_id);
-			const string events = "(SELECT e.event_id FROM #__acal_events e INNER JOIN #__acal_calendars c ON c.calendar_id = e.calendar_id WHERE c.calendar_id = @calendar_id AND c.user_id = @user_id)";
-			foreach (string child in new string[] { "acal_reminders", "acal_eventrepeats", "acal_exclusions", "acal_appointments" })
+			foreach (DataRow row in SelectEvents(-1, Convert.ToInt32(calendar_id, CultureInfo.InvariantCulture), null).Rows)
 			{
-				ExecuteNonQuery("DELETE FROM #__" + child + " WHERE id_event IN " + events, pars);
+				if (row["user_id"].ToString() == user_id) DeleteEvent(null, Convert.ToInt32(row["event_id"]));
 			}
-			ExecuteNonQuery("DELETE FROM #__acal_events WHERE event_id IN " + events, pars);
-			ExecuteNonQuery("DELETE FROM #__acal_calendars WHERE calendar_id = @calendar_id AND user_id = @user_id", pars);
+			ExecuteNonQuery("DELETE FROM #__acal_calendars WHERE calendar_id = @calendar_id AND user_id = @user_id", Pars("@calendar_id", calendar_id, "@user_id", user_id));
 		}
 
 		#endregion
@@ -477,14 +479,20 @@ namespace Calendar_NET
 			foreach (DataRow row in ExecuteQuery(@"SELECT * FROM #__acal_exclusions WHERE FIND_IN_SET(id_event, @ids)
 				AND (is_deleted = 1 OR (event_timefrom < @till AND event_timetill >= @from))", Pars("@ids", string.Join(",", eventIds), "@from", from, "@till", till)).Rows)
 			{
-				events.Add(new CalendarEvent() {
-					event_id = Convert.ToInt32(row["id_event"]), calendar_id = Convert.ToInt32(row["id_calendar"]), event_type = CalendarEventType.Exclusion,
-					event_timefrom = Convert.ToDateTime(row["event_timefrom"]), event_timetill = Convert.ToDateTime(row["event_timetill"]),
-					event_allday = Convert.ToBoolean(row["event_allday"]), event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
-					event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString()), is_deleted = Convert.ToBoolean(row["is_deleted"]),
-					excluded_occurence = Convert.ToInt32(row["id_repeat"]), current_occurence = Convert.ToInt32(row["id_repeat"]) + 1 });
+				events.Add(ReadExclusion(row));
 			}
 			return events;
+		}
+
+		/// <summary>An acal_exclusions row: it replaces occurrence id_repeat + 1 (id_repeat counts from 0) by its own times, or (is_deleted) drops it.</summary>
+		private static CalendarEvent ReadExclusion(DataRow row)
+		{
+			return new CalendarEvent() {
+				event_id = Convert.ToInt32(row["id_event"]), calendar_id = Convert.ToInt32(row["id_calendar"]), event_type = CalendarEventType.Exclusion,
+				event_timefrom = Convert.ToDateTime(row["event_timefrom"]), event_timetill = Convert.ToDateTime(row["event_timetill"]),
+				event_allday = Convert.ToBoolean(row["event_allday"]), event_name = Utils.ConvertFromDBString(null, row["event_name"].ToString()),
+				event_text = Utils.ConvertFromDBString(null, row["event_text"].ToString()), is_deleted = Convert.ToBoolean(row["is_deleted"]),
+				excluded_occurence = Convert.ToInt32(row["id_repeat"]), current_occurence = Convert.ToInt32(row["id_repeat"]) + 1 };
 		}
 
 		/// <summary>The calendars shared with the user (with the share's calendar_active); activeOnly: those he keeps active.</summary>
@@ -640,17 +648,11 @@ namespace Calendar_NET
 					events.Add(ev);
 					continue;
 				}
-				// An exclusion replaces occurrence id_repeat + 1 (id_repeat counts from 0) by its own times, or drops it.
 				foreach (DataRow exc in SelectExclusion(ev.event_id).Rows)
 				{
-					ev.excluded_occurences_numbers.Add(Convert.ToInt32(exc["id_repeat"]) + 1);
-					if (Convert.ToBoolean(exc["is_deleted"]) || Convert.ToDateTime(exc["event_timefrom"]) >= dtTill || Convert.ToDateTime(exc["event_timetill"]) < dtFrom) continue;
-					events.Add(new CalendarEvent() {
-						event_id = ev.event_id, calendar_id = ev.calendar_id, event_allday = Convert.ToBoolean(exc["event_allday"]),
-						event_timefrom = Convert.ToDateTime(exc["event_timefrom"]), event_timetill = Convert.ToDateTime(exc["event_timetill"]),
-						event_name = Utils.ConvertFromDBString(null, exc["event_name"].ToString()),
-						event_text = Utils.ConvertFromDBString(null, exc["event_text"].ToString()),
-						current_occurence = Convert.ToInt32(exc["id_repeat"]) + 1 });
+					CalendarEvent exclusion = ReadExclusion(exc);
+					ev.excluded_occurences_numbers.Add(exclusion.current_occurence);
+					if (!exclusion.is_deleted && exclusion.event_timefrom < dtTill && exclusion.event_timetill >= dtFrom) events.Add(exclusion);
 				}
 				foreach (CalendarEvent occurrence in ev.GetEventsSequence(dtFrom, dtTill))
 				{
@@ -703,11 +705,6 @@ namespace Calendar_NET
 		{
 			OrderedDictionary error = new OrderedDictionary { { "code", code }, { "message", message } };
 			return JsonMapper.ToJson(new OrderedDictionary { { "error", error } });
-		}
-
-		private static string DbDate(DateTime date)
-		{
-			return date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
 		}
 
 		#endregion
