@@ -228,9 +228,7 @@ namespace Calendar_NET
 			DataTable dt = SelectUserData(_userid);
 			object zone = dt.Rows.Count > 0 ? dt.Rows[0]["timezone"] : DBNull.Value;
 			TimeZoneItem item = new TimeZones()[zone == DBNull.Value ? GetSettings().Common.DefaultTimeZone : Convert.ToInt32(zone)];
-			if (item == null) return 0;
-			string[] parts = item.Offset.Split(':');
-			return int.Parse(parts[0], CultureInfo.InvariantCulture) * 60 + (item.Offset.StartsWith("-") ? -1 : 1) * int.Parse(parts[1], CultureInfo.InvariantCulture);
+			return item == null ? 0 : (int)TimeSpan.Parse(item.Offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalMinutes;
 		}
 
 		public bool IsUserDataExists(int user_id)
