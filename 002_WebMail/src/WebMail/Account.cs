@@ -52,50 +52,29 @@ namespace WebMail
 		/// <summary>The account id (of the user idUser; -1: of any user), enabled or not; null when there is none.</summary>
 		public static Account LoadFromDb(int id, int idUser)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
+			return DbManager.Use(dbm =>
 			{
-				dbm.Connect();
 				Account acct = dbm.SelectAccountData(id);
 				if (acct == null || (idUser != -1 && acct.IDUser != idUser)) return null;
 				acct.UserOfAccount = dbm.SelectUser(acct.IDUser);
 				return acct;
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			});
 		}
 
 		/// <summary>Saves the account's fields, and with updateSettings its user's settings.</summary>
 		public void Update(bool updateSettings)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
+			DbManager.Use(dbm =>
 			{
-				dbm.Connect();
 				dbm.UpdateAccount(this);
 				if (updateSettings && UserOfAccount != null) dbm.UpdateUserSettings(UserOfAccount);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			});
 		}
 
 		/// <summary>Deletes the account with its folders and messages.</summary>
 		public static void DeleteFromDb(Account acct)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				dbm.DeleteAccount(acct.ID);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			DbManager.Use(dbm => dbm.DeleteAccount(acct.ID));
 		}
 
 		/// <summary>Deletes the account with its folders and messages.</summary>

@@ -153,39 +153,25 @@ namespace WebMail
 		/// <summary>The user's contact, null when there is none.</summary>
 		public AddressBookContact GetContact(long idAddr)
 		{
-			return Db(dbm => dbm.SelectAddressBookContact(idAddr, _account.IDUser));
+			return DbManager.Use(dbm => dbm.SelectAddressBookContact(idAddr, _account.IDUser));
 		}
 
 		/// <summary>The user's group with its contacts, null when there is none.</summary>
 		public AddressBookGroup GetGroup(int idGroup)
 		{
-			return Db(dbm => dbm.SelectAddressBookGroup(idGroup, _account.IDUser));
+			return DbManager.Use(dbm => dbm.SelectAddressBookGroup(idGroup, _account.IDUser));
 		}
 
 		/// <summary>The user's address book: groups, then contacts, each by name.</summary>
 		public AddressBookGroupContact[] GetContactsGroups()
 		{
-			return Db(dbm => dbm.SelectAddressBookContactsGroups(_account.IDUser));
+			return DbManager.Use(dbm => dbm.SelectAddressBookContactsGroups(_account.IDUser));
 		}
 
 		/// <summary>Counts one more use of each of the user's contacts that has one of these addresses.</summary>
 		public void IncrementContactsFrequency(EmailAddressCollection addresses)
 		{
-			Db(dbm => { foreach (EmailAddress address in addresses) dbm.UpdateContactFrequency(_account.IDUser, address.Email); return 0; });
-		}
-
-		private T Db<T>(Func<DbManager, T> work)
-		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return work(dbm);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			DbManager.Use(dbm => { foreach (EmailAddress address in addresses) dbm.UpdateContactFrequency(_account.IDUser, address.Email); });
 		}
 
 		/// <summary>Stores the user's settings, in the database and in the account's user (the session's).</summary>
@@ -205,7 +191,7 @@ namespace WebMail
 			settings.ViewMode = viewMode;
 			settings.DefaultTimeFormat = defaultTimeFormat;
 			settings.AutoCheckmailInterval = autoCheckmailInterval;
-			Db(dbm => { dbm.UpdateSettings(_account.IDUser, settings); return 0; });
+			DbManager.Use(dbm => dbm.UpdateSettings(_account.IDUser, settings));
 		}
 
 		/// <summary>The user's settings in the form of another version: the layout in place of the editor, charsets and view mode.</summary>

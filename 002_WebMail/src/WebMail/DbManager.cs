@@ -29,6 +29,26 @@ namespace WebMail
 		{
 		}
 
+		/// <summary>Connects a manager of the site's database, runs query on it and disconnects.</summary>
+		internal static T Use<T>(Func<DbManager, T> query)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				return query(dbm);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		internal static void Use(Action<DbManager> work)
+		{
+			Use(dbm => { work(dbm); return 0; });
+		}
+
 		public static string GetConnectionString(Settings settings)
 		{
 			MySqlConnectionStringBuilder builder = new MySqlConnectionStringBuilder();

@@ -11,21 +11,6 @@ namespace WebMail
 	{
 		private static readonly string[] AccountOrders = { "email", "mailing_list", "last_login", "logins_count", "mailbox_size" };
 
-		/// <summary>Connects a manager of the site's database, runs query on it and disconnects.</summary>
-		internal static T Use<T>(Func<DbManager, T> query)
-		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return query(dbm);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
-		}
-
 		private const string AdminAccounts = @"FROM #__awm_accounts a INNER JOIN #__a_users u ON u.id_user = a.id_user
 			LEFT JOIN #__awm_settings s ON s.id_user = a.id_user
 			WHERE u.deleted = 0 AND a.id_domain = @id_domain AND a.email LIKE @condition";

@@ -201,31 +201,13 @@ namespace WebMail
 		/// <summary>The domain of that id, or null.</summary>
 		public static Domain GetDomain(int id)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return dbm.SelectDomainData(id);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			return DbManager.Use(dbm => dbm.SelectDomainData(id));
 		}
 
 		/// <summary>The domain of that name, or null.</summary>
 		public static Domain LoadFromDb(string name)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return dbm.SelectDomainByName(name);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			return DbManager.Use(dbm => dbm.SelectDomainByName(name));
 		}
 
 		public static DomainCollection GetDomains()
@@ -236,16 +218,7 @@ namespace WebMail
 		/// <summary>The domains (by name) whose incoming mail protocol is one of protocols (null: all).</summary>
 		public static DomainCollection GetDomains(short[] protocols)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return dbm.SelectDomains(protocols);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			return DbManager.Use(dbm => dbm.SelectDomains(protocols));
 		}
 
 		/// <summary>The domain of that url (awm_domains.url), or null.</summary>
@@ -261,18 +234,12 @@ namespace WebMail
 		/// <summary>Saves the domain; a new one (id 0) gets its row and id.</summary>
 		public Domain Save()
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
+			DbManager.Use(dbm =>
 			{
-				dbm.Connect();
 				if (ID == 0) ID = dbm.InsertDomain(Name);
 				dbm.UpdateDomainData(this);
-				return this;
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			});
+			return this;
 		}
 
 		/// <summary>The columns and their values.</summary>

@@ -14,18 +14,9 @@ namespace WebMail
 
 		public AccountCollection GetUserAccounts()
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				AccountCollection accounts = dbm.SelectUserAccounts(ID);
-				foreach (Account acct in accounts) acct.UserOfAccount = this;
-				return accounts;
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			AccountCollection accounts = DbManager.Use(dbm => dbm.SelectUserAccounts(ID));
+			foreach (Account acct in accounts) acct.UserOfAccount = this;
+			return accounts;
 		}
 
 		/// <summary>A new user (with its settings row); deleted: counted out of the users.</summary>
@@ -117,16 +108,7 @@ namespace WebMail
 			{
 				return;
 			}
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				dbm.DisableAccountsPastUsers(licensesNum);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			DbManager.Use(dbm => dbm.DisableAccountsPastUsers(licensesNum));
 		}
 	}
 

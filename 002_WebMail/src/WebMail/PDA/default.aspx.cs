@@ -23,17 +23,7 @@ namespace WebMail.PDA
 
 		protected void login_OnClick(object sender, EventArgs e)
 		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			Account found;
-			try
-			{
-				dbm.Connect();
-				found = dbm.SelectAccountByEmail(email.Text.Trim());
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
+			Account found = DbManager.Use(dbm => dbm.SelectAccountByEmail(email.Text.Trim()));
 
 			Account acct = (found == null) ? null : Account.LoadFromDb(found.ID, found.IDUser);
 			if (acct != null)
