@@ -1,4 +1,3 @@
-using System;
 using System.Data;
 
 namespace WebMail
@@ -8,18 +7,12 @@ namespace WebMail
 	/// </summary>
 	public class AddressBookContact
 	{
-		public long IDAddr { get; set; }
-		public int IDUser { get; set; }
-		public string FullName { get; set; } = string.Empty;
 		/// <summary>The contact's (home) e-mail address.</summary>
 		public string HEmail { get; set; } = string.Empty;
 
 		internal static AddressBookContact Parse(DataRow row)
 		{
 			AddressBookContact contact = new AddressBookContact();
-			contact.IDAddr = Convert.ToInt64(row["id_addr"]);
-			contact.IDUser = Convert.ToInt32(row["id_user"]);
-			contact.FullName = row["fullname"].ToString();
 			contact.HEmail = row["h_email"].ToString();
 			return contact;
 		}
@@ -30,9 +23,6 @@ namespace WebMail
 	/// </summary>
 	public class AddressBookGroup
 	{
-		public int IDGroup { get; set; }
-		public int IDUser { get; set; }
-		public string GroupName { get; set; } = string.Empty;
 		public AddressBookContact[] Contacts { get; set; } = new AddressBookContact[0];
 	}
 

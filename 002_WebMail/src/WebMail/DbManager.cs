@@ -288,7 +288,7 @@ namespace WebMail
 		{
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_addr_groups WHERE id_group = @id_group AND id_user = @id_user", "@id_group", id_group, "@id_user", id_user);
 			if (table.Rows.Count == 0) return null;
-			AddressBookGroup group = new AddressBookGroup { IDGroup = id_group, IDUser = id_user, GroupName = table.Rows[0]["group_nm"].ToString() };
+			AddressBookGroup group = new AddressBookGroup();
 			List<AddressBookContact> contacts = new List<AddressBookContact>();
 			foreach (DataRow row in ExecuteQuery(@"SELECT b.* FROM #__awm_addr_book b INNER JOIN #__awm_addr_groups_contacts gc ON gc.id_addr = b.id_addr
 				WHERE gc.id_group = @id_group ORDER BY b.fullname, b.h_email", "@id_group", id_group).Rows)

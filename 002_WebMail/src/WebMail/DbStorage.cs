@@ -42,7 +42,6 @@ namespace WebMail
 			{
 				Folder folder = new Folder();
 				folder.ID = Convert.ToInt64(row["id_folder"]);
-				folder.IDAcct = _account.ID;
 				folder.Type = (FolderType)Convert.ToInt32(row["type"]);
 				folder.Name = row["name"].ToString();
 				folder.FullPath = row["full_path"].ToString();
@@ -115,7 +114,7 @@ namespace WebMail
 			unread = Convert.ToInt32(ExecuteScalar("SELECT COUNT(*) FROM #__awm_messages WHERE id_folder_db = @id_folder AND seen = 0", "@id_folder", idFolder));
 			DataTable table = ExecuteQuery("SELECT m.*, f.full_path FROM #__awm_messages m JOIN #__awm_folders f ON f.id_folder = m.id_folder_db"
 				+ where + " ORDER BY m.msg_date DESC, m.id_msg DESC LIMIT @skip, @take",
-				"@id_acct", _account.ID, "@id_folder", idFolder, "@like", like, "@skip", (Math.Max(page, 1) - 1) * perPage, "@take", (int)perPage);
+				"@id_acct", _account.ID, "@id_folder", idFolder, "@like", like, "@skip", (Math.Max(page, 1) - 1) * perPage, "@take", perPage);
 			WebMailMessageCollection messages = new WebMailMessageCollection();
 			foreach (DataRow row in table.Rows)
 			{

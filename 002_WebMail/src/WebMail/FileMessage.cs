@@ -42,11 +42,8 @@ namespace WebMail
 	/// <summary>The mail server's file storage of an account.</summary>
 	public class WmServerFS
 	{
-		protected Account _account;
-
 		public WmServerFS(Account account)
 		{
-			_account = account;
 		}
 	}
 }

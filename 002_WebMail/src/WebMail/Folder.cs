@@ -10,8 +10,6 @@ namespace WebMail
 	public class Folder
 	{
 		public long ID { get; set; } = -1;
-		public int IDAcct { get; set; }
-		public int IDParent { get; set; } = -1;
 		public FolderType Type { get; set; } = FolderType.Custom;
 		public string Name { get; set; } = string.Empty;
 		public string FullPath { get; set; } = string.Empty;
@@ -26,8 +24,6 @@ namespace WebMail
 		/// </summary>
 		public Folder(int idAcct, int idParent, string fullPath, string name)
 		{
-			IDAcct = idAcct;
-			IDParent = idParent;
 			FullPath = fullPath;
 			Name = name;
 			switch (name.ToLowerInvariant())

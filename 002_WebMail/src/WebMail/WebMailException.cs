@@ -15,7 +15,6 @@ namespace WebMail
 		public WebMailDatabaseException() { }
 		public WebMailDatabaseException(string message) : base(message) { }
 		public WebMailDatabaseException(string message, Exception inner) : base(message, inner) { }
-		public WebMailDatabaseException(Exception inner) : base(inner) { }
 	}
 
 	/// <summary>An error of the mail server's own storage (the archive).</summary>

@@ -10,10 +10,6 @@ namespace WebMail
 	/// </summary>
 	public class WebMailMessage
 	{
-		protected Account _account;
-		protected string _dataFolder;
-		protected MailMessage _mailBeeMessage;
-
 		/// <summary>The message's id in the database (awm_messages.id_msg).</summary>
 		public int IDMsg { get; set; } = -1;
 		/// <summary>The server's uid: the POP3 UIDL, or the IMAP UID as text.</summary>
@@ -33,28 +29,21 @@ namespace WebMail
 		public long Size { get; set; }
 		public bool Seen { get; set; }
 
-		public WebMailMessage(Account account) : this(account, null) { }
+		public WebMailMessage(Account account) { }
 
 		/// <summary>
 		/// dataFolder: the data folder of a program outside the web site.
 		/// </summary>
-		public WebMailMessage(Account account, string dataFolder)
-		{
-			_account = account;
-			_dataFolder = dataFolder;
-		}
+		public WebMailMessage(Account account, string dataFolder) { }
 
-		public MailMessage MailBeeMessage
-		{
-			get { return _mailBeeMessage; }
-		}
+		public MailMessage MailBeeMessage { get; private set; }
 
 		/// <summary>
 		/// Takes msg as this message's MIME content; folder is where it is stored (null for a new one).
 		/// </summary>
 		public void Init(MailMessage msg, bool fromStorage, Folder folder)
 		{
-			_mailBeeMessage = msg;
+			MailBeeMessage = msg;
 			FromMsg = msg.From;
 			ToMsg = msg.To;
 			Subject = msg.Subject;

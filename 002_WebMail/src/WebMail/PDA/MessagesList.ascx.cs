@@ -13,8 +13,6 @@ namespace WebMail.PDA
 	/// </summary>
 	public class MessagesList : System.Web.UI.UserControl
 	{
-		protected HyperLink hlkCheckMail;
-		protected HyperLink hlkFolders;
 		protected Label lblReport;
 		protected Label lblFolder;
 		protected HtmlInputText tbLookFor;

@@ -1,6 +1,6 @@
 <%@ Control Language="C#" AutoEventWireup="true" Inherits="WebMail.PDA.MessagesList" %>
-<div><asp:HyperLink id="hlkCheckMail" runat="server" NavigateUrl="../pdawebmail.aspx?screen=check_mail" Text="Check mail" />
- <asp:HyperLink id="hlkFolders" runat="server" NavigateUrl="../pdawebmail.aspx?screen=allfolders" Text="Folders" />
+<div><asp:HyperLink runat="server" NavigateUrl="../pdawebmail.aspx?screen=check_mail" Text="Check mail" />
+ <asp:HyperLink runat="server" NavigateUrl="../pdawebmail.aspx?screen=allfolders" Text="Folders" />
  <asp:HyperLink runat="server" NavigateUrl="../pdawebmail.aspx?screen=new" Text="New message" />
  <asp:HyperLink runat="server" NavigateUrl="../pdawebmail.aspx?screen=contacts" Text="Contacts" />
  <asp:HyperLink runat="server" NavigateUrl="../pdawebmail.aspx?screen=calendar" Text="Calendar" />
