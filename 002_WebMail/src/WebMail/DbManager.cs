@@ -51,14 +51,8 @@ namespace WebMail
 
 		public static string GetConnectionString(Settings settings)
 		{
-			MySqlConnectionStringBuilder builder = new MySqlConnectionStringBuilder();
-			builder.Server = settings.Common.DbHost;
-			builder.Database = settings.Common.DbName;
-			builder.UserID = settings.Common.DbLogin;
-			builder.Password = settings.Common.DbPassword;
-			builder.SslMode = MySqlSslMode.None;
-			builder.CharacterSet = "utf8mb4";
-			return builder.ConnectionString;
+			return CreateConnectionString(false, string.Empty, string.Empty, SupportedDatabase.MySql, string.Empty,
+				settings.Common.DbLogin, settings.Common.DbPassword, settings.Common.DbName, settings.Common.DbHost);
 		}
 
 		public void Connect()

@@ -13,26 +13,20 @@ namespace WebMail
 	/// <summary>Connection test of an MS SQL Server database (SqlClient).</summary>
 	public class MsSqlDbManager : DbManager
 	{
-		private DbConnection _other;
-
 		public override void Connect(string connectionString)
 		{
-			_other = Open(() => new SqlConnection(connectionString));
+			Open(() => new SqlConnection(connectionString));
 		}
 
-		public override void Disconnect()
-		{
-			if (_other != null) _other.Close();
-			_other = null;
-		}
-
-		internal static DbConnection Open(Func<DbConnection> create)
+		/// <summary>Opens and closes the connection that create makes.</summary>
+		internal static void Open(Func<DbConnection> create)
 		{
 			try
 			{
-				DbConnection connection = create();
-				connection.Open();
-				return connection;
+				using (DbConnection connection = create())
+				{
+					connection.Open();
+				}
 			}
 			catch (Exception ex)
 			{
@@ -46,7 +40,7 @@ namespace WebMail
 	{
 		public override void Connect(string connectionString)
 		{
-			MsSqlDbManager.Open(() => new OleDbConnection(connectionString)).Close();
+			MsSqlDbManager.Open(() => new OleDbConnection(connectionString));
 		}
 	}
 }
