@@ -1,6 +1,7 @@
 -- The tables of the web mail and its calendar (MySQL/MariaDB). setup.sh loads this file into the
 -- database of App_Data/settings.xml; the admin panel creates each table from its statement here,
--- with the settings' table prefix before its name.
+-- with the settings' table prefix before its name. An index is named as the admin panel's update
+-- names it (table_column_index), so that the update finds it.
 
 CREATE TABLE IF NOT EXISTS a_users (
   id_user INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -38,7 +39,7 @@ CREATE TABLE IF NOT EXISTS awm_accounts (
   mailing_list TINYINT(1) NOT NULL DEFAULT 0,
   imap_quota INT NOT NULL DEFAULT 0,
   namespace VARCHAR(255) NOT NULL DEFAULT '',
-  KEY id_user_index (id_user)
+  KEY awm_accounts_id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_settings (
@@ -73,7 +74,7 @@ CREATE TABLE IF NOT EXISTS awm_settings (
   mark TINYINT NOT NULL DEFAULT 0,
   reply TINYINT NOT NULL DEFAULT 0,
   mailbox_limit BIGINT NOT NULL DEFAULT 0,
-  UNIQUE KEY id_user_index (id_user)
+  UNIQUE KEY awm_settings_id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_addr_groups_contacts (
@@ -93,7 +94,7 @@ CREATE TABLE IF NOT EXISTS awm_folders (
   hide TINYINT(1) NOT NULL DEFAULT 0,
   fld_order SMALLINT NOT NULL DEFAULT 1,
   flags VARCHAR(255) NOT NULL DEFAULT '',
-  KEY id_acct_index (id_acct)
+  KEY awm_folders_id_acct_index (id_acct)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_messages (
@@ -113,7 +114,7 @@ CREATE TABLE IF NOT EXISTS awm_messages (
   sensitivity TINYINT NOT NULL DEFAULT 0,
   flags INT NOT NULL DEFAULT 0,
   deleted TINYINT(1) NOT NULL DEFAULT 0,
-  KEY id_folder_index (id_folder_db)
+  KEY awm_messages_id_folder_db_index (id_folder_db)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_messages_body (
@@ -385,7 +386,7 @@ CREATE TABLE IF NOT EXISTS awm_addr_book (
   deleted TINYINT(1) NOT NULL DEFAULT 0,
   date_created DATETIME NULL,
   date_modified DATETIME NULL,
-  KEY id_user_index (id_user)
+  KEY awm_addr_book_id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS awm_addr_groups (
@@ -405,6 +406,6 @@ CREATE TABLE IF NOT EXISTS awm_addr_groups (
   organization TINYINT(1) NOT NULL DEFAULT 0,
   use_frequency INT NOT NULL DEFAULT 0,
   str_id VARCHAR(255),
-  KEY id_user_index (id_user)
+  KEY awm_addr_groups_id_user_index (id_user)
 ) DEFAULT CHARSET=utf8mb4;
 
