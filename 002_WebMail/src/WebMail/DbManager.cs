@@ -188,17 +188,18 @@ namespace WebMail
 		/// <summary>The user with the settings of its awm_settings row, or the site's defaults; null when there is no such user.</summary>
 		public User SelectUser(int id_user)
 		{
-			DataTable table = ExecuteQuery(@"SELECT u.id_user, u.deleted, COALESCE(s.msgs_per_page, 20) AS msgs_per_page, COALESCE(s.def_timezone, @def_timezone) AS def_timezone
-				FROM #__a_users u LEFT JOIN #__awm_settings s ON s.id_user = u.id_user WHERE u.id_user = @id_user",
-				"@id_user", id_user, "@def_timezone", _settings.Common.DefaultTimeZone);
+			DataTable table = ExecuteQuery("SELECT u.deleted, s.* FROM #__a_users u LEFT JOIN #__awm_settings s ON s.id_user = u.id_user WHERE u.id_user = @id_user",
+				"@id_user", id_user);
 			if (table.Rows.Count == 0) return null;
+			DataRow row = table.Rows[0];
 			User user = new User();
 			user.ID = id_user;
-			user.Deleted = Convert.ToBoolean(table.Rows[0]["deleted"]);
-			user.Settings.MsgsPerPage = Convert.ToInt16(table.Rows[0]["msgs_per_page"]);
-			user.Settings.DefaultTimeZone = Convert.ToInt16(table.Rows[0]["def_timezone"]);
-			foreach (DataRow row in ExecuteQuery("SELECT * FROM #__awm_settings WHERE id_user = @id_user", "@id_user", id_user).Rows)
+			user.Deleted = Convert.ToBoolean(row["deleted"]);
+			user.Settings.DefaultTimeZone = _settings.Common.DefaultTimeZone;
+			if (row["id_setting"] != DBNull.Value)
 			{
+				user.Settings.MsgsPerPage = Convert.ToInt16(row["msgs_per_page"]);
+				user.Settings.DefaultTimeZone = Convert.ToInt16(row["def_timezone"]);
 				user.Settings.AllowDhtmlEditor = Convert.ToBoolean(row["allow_dhtml_editor"]);
 				user.Settings.DefaultCharsetInc = Convert.ToInt32(row["def_charset_inc"]);
 				user.Settings.DefaultCharsetOut = Convert.ToInt32(row["def_charset_out"]);
