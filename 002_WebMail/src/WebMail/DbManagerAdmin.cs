@@ -183,21 +183,19 @@ namespace WebMail
 				"@login", login, "@password", password, "@description", description));
 		}
 
-		public int UpdateSubadmin(int id, string login, string password, string description)
+		public void UpdateSubadmin(int id, string login, string password, string description)
 		{
 			ExecuteNonQuery("UPDATE #__awm_subadmins SET login = @login, password = @password, description = @description WHERE id_admin = @id_admin",
 				"@login", login, "@password", password, "@description", description, "@id_admin", id);
-			return id;
 		}
 
-		public int DeleteSubadmin(int id)
+		public void DeleteSubadmin(int id)
 		{
 			ExecuteNonQuery("DELETE FROM #__awm_subadmins WHERE id_admin = @id_admin", "@id_admin", id);
-			return id;
 		}
 
 		/// <summary>Sets the subadmin's domains to those of the ids (null: none).</summary>
-		public int SaveSubadmin(int id, List<string> domainIds)
+		public void SaveSubadmin(int id, List<string> domainIds)
 		{
 			ExecuteNonQuery("DELETE FROM #__awm_subadmin_domains WHERE id_admin = @id_admin", "@id_admin", id);
 			foreach (string idDomain in domainIds ?? new List<string>())
@@ -205,7 +203,6 @@ namespace WebMail
 				ExecuteNonQuery("INSERT INTO #__awm_subadmin_domains (id_admin, id_domain) VALUES (@id_admin, @id_domain)",
 					"@id_admin", id, "@id_domain", int.Parse(idDomain));
 			}
-			return id;
 		}
 
 		public List<int> SelectSubadminDomainIds(int id)

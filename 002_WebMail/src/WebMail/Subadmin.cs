@@ -52,12 +52,20 @@ namespace WebMail
 		public static void Update(int id, string login, string password, string description, List<string> domainIds)
 		{
 			CheckLogin(login);
-			DbManager.Use(dbm => dbm.SaveSubadmin(dbm.UpdateSubadmin(id, login, password, description), domainIds));
+			DbManager.Use(dbm =>
+			{
+				dbm.UpdateSubadmin(id, login, password, description);
+				dbm.SaveSubadmin(id, domainIds);
+			});
 		}
 
 		public static void Delete(int id)
 		{
-			DbManager.Use(dbm => dbm.SaveSubadmin(dbm.DeleteSubadmin(id), null));
+			DbManager.Use(dbm =>
+			{
+				dbm.DeleteSubadmin(id);
+				dbm.SaveSubadmin(id, null);
+			});
 		}
 
 		/// <summary>The ids of the subadmin's domains (0: the users not in a domain).</summary>
