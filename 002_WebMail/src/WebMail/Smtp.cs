@@ -16,8 +16,8 @@ namespace WebMail
 		}
 
 		/// <summary>
-		/// dataFolder: the data folder of a program outside the web site. Throws MailBeeException
-		/// when the server refuses the message or can't be reached.
+		/// dataFolder (the reminder sender's) changes nothing: the account names its server. Throws
+		/// MailBeeException when the server refuses the message or can't be reached.
 		/// </summary>
 		public static void SendMail(Account account, WebMailMessage message, string dataFolder)
 		{

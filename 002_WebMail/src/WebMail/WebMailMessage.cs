@@ -31,9 +31,7 @@ namespace WebMail
 
 		public WebMailMessage(Account account) { }
 
-		/// <summary>
-		/// dataFolder: the data folder of a program outside the web site.
-		/// </summary>
+		/// <summary>The reminder sender's form: the data folder changes nothing.</summary>
 		public WebMailMessage(Account account, string dataFolder) { }
 
 		public MailMessage MailBeeMessage { get; private set; }
