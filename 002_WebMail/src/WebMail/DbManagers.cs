@@ -40,7 +40,13 @@ namespace WebMail
 	{
 		public override void Connect(string connectionString)
 		{
-			MsSqlDbManager.Open(() => new OleDbConnection(connectionString));
+			MsSqlDbManager.Open(() =>
+			{
+				// Mono has no OleDb: a connection's constructor throws, and then the finalizer of the half-made
+				// object throws too, which ends the process. ReleaseObjectPool throws alike and leaves nothing behind.
+				OleDbConnection.ReleaseObjectPool();
+				return new OleDbConnection(connectionString);
+			});
 		}
 	}
 }
