@@ -29,16 +29,30 @@ namespace WebMail
 		{
 		}
 
+		/// <summary>Connects a manager of the site's database, runs query on it and disconnects.</summary>
+		internal static T Use<T>(Func<DbManager, T> query)
+		{
+			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
+			try
+			{
+				dbm.Connect();
+				return query(dbm);
+			}
+			finally
+			{
+				dbm.Disconnect();
+			}
+		}
+
+		internal static void Use(Action<DbManager> work)
+		{
+			Use(dbm => { work(dbm); return 0; });
+		}
+
 		public static string GetConnectionString(Settings settings)
 		{
-			MySqlConnectionStringBuilder builder = new MySqlConnectionStringBuilder();
-			builder.Server = settings.Common.DbHost;
-			builder.Database = settings.Common.DbName;
-			builder.UserID = settings.Common.DbLogin;
-			builder.Password = settings.Common.DbPassword;
-			builder.SslMode = MySqlSslMode.None;
-			builder.CharacterSet = "utf8mb4";
-			return builder.ConnectionString;
+			return CreateConnectionString(false, string.Empty, string.Empty, SupportedDatabase.MySql, string.Empty,
+				settings.Common.DbLogin, settings.Common.DbPassword, settings.Common.DbName, settings.Common.DbHost);
 		}
 
 		public void Connect()
@@ -174,17 +188,18 @@ namespace WebMail
 		/// <summary>The user with the settings of its awm_settings row, or the site's defaults; null when there is no such user.</summary>
 		public User SelectUser(int id_user)
 		{
-			DataTable table = ExecuteQuery(@"SELECT u.id_user, u.deleted, COALESCE(s.msgs_per_page, 20) AS msgs_per_page, COALESCE(s.def_timezone, @def_timezone) AS def_timezone
-				FROM #__a_users u LEFT JOIN #__awm_settings s ON s.id_user = u.id_user WHERE u.id_user = @id_user",
-				"@id_user", id_user, "@def_timezone", _settings.Common.DefaultTimeZone);
+			DataTable table = ExecuteQuery("SELECT u.deleted, s.* FROM #__a_users u LEFT JOIN #__awm_settings s ON s.id_user = u.id_user WHERE u.id_user = @id_user",
+				"@id_user", id_user);
 			if (table.Rows.Count == 0) return null;
+			DataRow row = table.Rows[0];
 			User user = new User();
 			user.ID = id_user;
-			user.Deleted = Convert.ToBoolean(table.Rows[0]["deleted"]);
-			user.Settings.MsgsPerPage = Convert.ToInt16(table.Rows[0]["msgs_per_page"]);
-			user.Settings.DefaultTimeZone = Convert.ToInt16(table.Rows[0]["def_timezone"]);
-			foreach (DataRow row in ExecuteQuery("SELECT * FROM #__awm_settings WHERE id_user = @id_user", "@id_user", id_user).Rows)
+			user.Deleted = Convert.ToBoolean(row["deleted"]);
+			user.Settings.DefaultTimeZone = _settings.Common.DefaultTimeZone;
+			if (row["id_setting"] != DBNull.Value)
 			{
+				user.Settings.MsgsPerPage = Convert.ToInt16(row["msgs_per_page"]);
+				user.Settings.DefaultTimeZone = Convert.ToInt16(row["def_timezone"]);
 				user.Settings.AllowDhtmlEditor = Convert.ToBoolean(row["allow_dhtml_editor"]);
 				user.Settings.DefaultCharsetInc = Convert.ToInt32(row["def_charset_inc"]);
 				user.Settings.DefaultCharsetOut = Convert.ToInt32(row["def_charset_out"]);
@@ -268,7 +283,7 @@ namespace WebMail
 		{
 			DataTable table = ExecuteQuery("SELECT * FROM #__awm_addr_groups WHERE id_group = @id_group AND id_user = @id_user", "@id_group", id_group, "@id_user", id_user);
 			if (table.Rows.Count == 0) return null;
-			AddressBookGroup group = new AddressBookGroup { IDGroup = id_group, IDUser = id_user, GroupName = table.Rows[0]["group_nm"].ToString() };
+			AddressBookGroup group = new AddressBookGroup();
 			List<AddressBookContact> contacts = new List<AddressBookContact>();
 			foreach (DataRow row in ExecuteQuery(@"SELECT b.* FROM #__awm_addr_book b INNER JOIN #__awm_addr_groups_contacts gc ON gc.id_addr = b.id_addr
 				WHERE gc.id_group = @id_group ORDER BY b.fullname, b.h_email", "@id_group", id_group).Rows)

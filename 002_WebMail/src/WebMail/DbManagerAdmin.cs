@@ -11,21 +11,6 @@ namespace WebMail
 	{
 		private static readonly string[] AccountOrders = { "email", "mailing_list", "last_login", "logins_count", "mailbox_size" };
 
-		/// <summary>Connects a manager of the site's database, runs query on it and disconnects.</summary>
-		internal static T Use<T>(Func<DbManager, T> query)
-		{
-			DbManager dbm = new DbManagerCreator().CreateDbManager(Utils.GetDataFolderPath());
-			try
-			{
-				dbm.Connect();
-				return query(dbm);
-			}
-			finally
-			{
-				dbm.Disconnect();
-			}
-		}
-
 		private const string AdminAccounts = @"FROM #__awm_accounts a INNER JOIN #__a_users u ON u.id_user = a.id_user
 			LEFT JOIN #__awm_settings s ON s.id_user = a.id_user
 			WHERE u.deleted = 0 AND a.id_domain = @id_domain AND a.email LIKE @condition";
@@ -198,21 +183,19 @@ namespace WebMail
 				"@login", login, "@password", password, "@description", description));
 		}
 
-		public int UpdateSubadmin(int id, string login, string password, string description)
+		public void UpdateSubadmin(int id, string login, string password, string description)
 		{
 			ExecuteNonQuery("UPDATE #__awm_subadmins SET login = @login, password = @password, description = @description WHERE id_admin = @id_admin",
 				"@login", login, "@password", password, "@description", description, "@id_admin", id);
-			return id;
 		}
 
-		public int DeleteSubadmin(int id)
+		public void DeleteSubadmin(int id)
 		{
 			ExecuteNonQuery("DELETE FROM #__awm_subadmins WHERE id_admin = @id_admin", "@id_admin", id);
-			return id;
 		}
 
 		/// <summary>Sets the subadmin's domains to those of the ids (null: none).</summary>
-		public int SaveSubadmin(int id, List<string> domainIds)
+		public void SaveSubadmin(int id, List<string> domainIds)
 		{
 			ExecuteNonQuery("DELETE FROM #__awm_subadmin_domains WHERE id_admin = @id_admin", "@id_admin", id);
 			foreach (string idDomain in domainIds ?? new List<string>())
@@ -220,7 +203,6 @@ namespace WebMail
 				ExecuteNonQuery("INSERT INTO #__awm_subadmin_domains (id_admin, id_domain) VALUES (@id_admin, @id_domain)",
 					"@id_admin", id, "@id_domain", int.Parse(idDomain));
 			}
-			return id;
 		}
 
 		public List<int> SelectSubadminDomainIds(int id)
