@@ -4,8 +4,6 @@
  */
 using System;
 using System.IO;
-using System.Security.Cryptography;
-using System.Text;
 using System.Web;
 using System.Web.SessionState;
 using System.Web.UI;
@@ -100,15 +98,7 @@ namespace WebMail
 		/// <summary>The form in which admin passwords are stored: the hex MD5 of the password.</summary>
 		public static string EncryptPassword(string password)
 		{
-			using (MD5 md5 = MD5.Create())
-			{
-				StringBuilder hex = new StringBuilder();
-				foreach (byte b in md5.ComputeHash(Encoding.UTF8.GetBytes(password)))
-				{
-					hex.Append(b.ToString("x2"));
-				}
-				return hex.ToString();
-			}
+			return Utils.GetMD5DigestHexString(password);
 		}
 
 		public static void SetPageErrorMessage(Page page, string message)

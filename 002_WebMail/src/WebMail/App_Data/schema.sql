@@ -100,6 +100,7 @@ CREATE TABLE IF NOT EXISTS awm_folders (
 CREATE TABLE IF NOT EXISTS awm_messages (
   id_msg INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   id_acct INT NOT NULL,
+  id_folder_srv INT NOT NULL DEFAULT 0,
   id_folder_db INT NOT NULL,
   str_uid VARCHAR(255) NOT NULL DEFAULT '',
   int_uid BIGINT NOT NULL DEFAULT 0,
@@ -114,6 +115,7 @@ CREATE TABLE IF NOT EXISTS awm_messages (
   sensitivity TINYINT NOT NULL DEFAULT 0,
   flags INT NOT NULL DEFAULT 0,
   deleted TINYINT(1) NOT NULL DEFAULT 0,
+  KEY awm_messages_id_folder_srv_index (id_folder_srv),
   KEY awm_messages_id_folder_db_index (id_folder_db)
 ) DEFAULT CHARSET=utf8mb4;
 
