@@ -39,7 +39,7 @@ mariadb webmail < 002_WebMail/src/WebMail/App_Data/schema.sql
 # Dovecot: IMAP 143, POP3 110 and LMTP 24 on 127.0.0.1, users in a passwd-file.
 id vmail >/dev/null 2>&1 || useradd --system --uid 5000 --user-group --home-dir /var/mail/vhosts --shell /usr/sbin/nologin vmail
 mkdir -p /var/mail/vhosts && chown vmail:vmail /var/mail/vhosts
-conf_before=$(cat /etc/dovecot/local.conf 2>/dev/null)
+conf_before=$(cat /etc/dovecot/local.conf 2>/dev/null || true)
 cat > /etc/dovecot/local.conf <<'CONF'
 protocols = imap pop3 lmtp
 listen = 127.0.0.1
