@@ -7,6 +7,7 @@ using MailBee;
 using MailBee.Mime;
 using WebMail.Constants;
 using System.Collections;
+using System.Globalization;
 using System.IO;
 
 namespace ReminderSender
@@ -133,7 +134,7 @@ namespace ReminderSender
 						name = timeZones[timezone].Name;
 						string[] offsetParts = offset.Split(':');
 						if (offsetParts.Length > 1)
-							offSetMinutes = 60 * (int.Parse(offsetParts[1]) + 60 * (int.Parse(offsetParts[0])));
+							offSetMinutes = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
 						else offSetMinutes = 0;
 					}
 				}
@@ -145,7 +146,7 @@ namespace ReminderSender
 					name = timeZones[(int)settings.Common.DefaultTimeZone].Name;
 					string[] offsetParts = offset.Split(':');
 					if (offsetParts.Length > 1)
-						offSetMinutes = 60 * (int.Parse(offsetParts[1]) + 60 * (int.Parse(offsetParts[0])));
+						offSetMinutes = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
 					else offSetMinutes = 0;
 				}
 			    
@@ -178,9 +179,10 @@ namespace ReminderSender
 					foreach (DataRow exlusion in exclusions.Rows)
 					{
 						DateTime timeFromExclusion = Convert.ToDateTime(exlusion["event_timefrom"]).AddSeconds(-remindOffset);
-						if (intervalStart <= timeFromExclusion && timeFromExclusion <= intervalEnd)
+						if (!Convert.ToBoolean(exlusion["is_deleted"]) && intervalStart <= timeFromExclusion && timeFromExclusion <= intervalEnd)
 						{
 							reminderTime = timeFromExclusion;
+							eventTimeFrom = Convert.ToDateTime(exlusion["event_timefrom"]);
 							needSendNotification = true;
 							eventName = Utils.ConvertFromDBString(null, exlusion["event_name"].ToString());
 							eventText = Utils.ConvertFromDBString(null, exlusion["event_text"].ToString());
@@ -423,7 +425,7 @@ namespace ReminderSender
 			int[] weekDays = new int[7];
 			DateTime[] newdates = new DateTime[7];
 			DateTime[] currentDates = new DateTime[7];
-			int currentDayNumber = (int)startDate.DayOfWeek;
+			int currentDayNumber = (int)timeFrom.DayOfWeek;
 			for (int i = 0, j = 0; i < weekDay.Length; i++)
 			{
 				if (weekDay[i])
@@ -460,15 +462,17 @@ namespace ReminderSender
 				Console.WriteLine("endDate\t\t= " + endDate.ToString());
 
 
+				bool excluded = false;
 				foreach (DataRow item in exclusions.Rows)
 				{
 					if (Convert.ToInt32(item["id_repeat"]) == currentCount)
 					{
 						Console.WriteLine("This is an exclusion");
+						excluded = true;
 					}
 				}
 
-				if (intervalFrom <= startDate && startDate <= endDate)
+				if (!excluded && intervalFrom <= startDate && startDate <= endDate)
 				{
 					reminderTime = startDate;
 					eventStartTime = nextDate.AddSeconds(offset);

@@ -106,7 +106,8 @@ public class ModulesDomains_domain_edit : System.Web.UI.UserControl
             txtOutgoingMail.Value = dom.MailOutgoingHost;
             txtOutgoingPort.Value = dom.MailOutgoingPort.ToString();
             txtAuthLogin.Value = dom.MailOutgoingLogin;
-            // The stored password is never sent to the browser; this mask fills the field instead.
+            // The stored password is never sent to the browser; this mask stands for it (a password
+            // input does not render it, so the field comes back empty: Save takes that as the mask).
             // Save keeps the stored password while the field still holds the mask, including when
             // a user types exactly these seven asterisks.
             txtAuthPassword.Value = "*******";
@@ -168,6 +169,7 @@ public class ModulesDomains_domain_edit : System.Web.UI.UserControl
             iTab.Save(sender, e);
         }
 
+        if (txtAuthPassword.Value == "") txtAuthPassword.Value = "*******";
         if (!dom.IsDefault)
         {
             dom.OverrideSettings = chOverrideSettings.Checked;

@@ -49,8 +49,16 @@ Public Class IMAP4
                    End Function, New MailboxStatus)
     End Function
 
+    ' MailKit takes the server's ALREADYEXISTS for success: a folder that is there is an error here.
     Public Sub Create()
-        Run(Function(c) c.GetFolder(c.PersonalNamespaces(0)).Create(MailBoxName, True), Nothing)
+        Run(Function(c)
+                Try
+                    Folder(c, MailBoxName)
+                Catch ex As FolderNotFoundException
+                    Return c.GetFolder(c.PersonalNamespaces(0)).Create(MailBoxName, True)
+                End Try
+                Throw New InvalidOperationException("Mailbox already exists.")
+            End Function, Nothing)
     End Sub
 
     Public Sub Rename()
@@ -259,7 +267,7 @@ Public Class Message
     ' Bodies, and the attachments saved under path\<folder of this message>\<file name>.
     Friend Sub Load(ByVal f As IMailFolder, ByVal path As String, ByVal pathHTTP As String, ByVal user As String)
         Dim m = f.GetMessage(Summary.UniqueId)
-        Text = Raw(m.TextBody)
+        Text = Raw(Replace(Replace(m.TextBody, vbCrLf, vbLf), vbLf, vbCrLf))   ' the pages expect CRLF line ends
         HTMLText = Raw(m.HtmlBody)
         Dim hash = System.Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(user & "/" & f.FullName & "/" & f.UidValidity & "/" & UID))
         Dim dir = BitConverter.ToString(hash).Replace("-", "")

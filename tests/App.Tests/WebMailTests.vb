@@ -26,6 +26,15 @@ Public Class WebMailTests
         Return Net.WebUtility.HtmlDecode(Regex.Match(page, "name=""" & name & """[^>]* value=""([^""]*)""").Groups(1).Value)
     End Function
 
+    ' A message put straight into carol's INBOX with this body; gives its UID.
+    Private Shared Function Put(ByVal subject As String, ByVal body As TextPart) As String
+        Dim m = NewMessage("dave", "carol", subject)
+        m.Body = body
+        Using c = Imap("carol")
+            Return c.Inbox.Append(m).Value.Id.ToString()
+        End Using
+    End Function
+
     <Fact>
     Public Sub LogInRefusesAWrongPasswordAndOpensTheMainWindow()
         Dim b As New Browser(site.Url)
@@ -82,6 +91,25 @@ Public Class WebMailTests
             c.Inbox.Open(FolderAccess.ReadOnly)
             Assert.Equal(1, c.Inbox.Search(SearchQuery.SubjectContains(subject).And(SearchQuery.Seen)).Count)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub APlainMessageShowsItsLineBreaks()
+        Dim uid = Put(Unique("Lines"), New TextPart("plain") With {.Text = "First line" & vbLf & "Second line"})
+        Assert.Contains("First line<br>Second line", LogIn("carol").Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+    End Sub
+
+    <Fact>
+    Public Sub AReplyQuotesTheMessageShownNotTheOneReadBefore()
+        Dim plain = Unique("Plain"), html = Unique("Html")
+        Dim plainUid = Put(plain, New TextPart("plain") With {.Text = "Body of " & plain})
+        Dim htmlUid = Put(html, New TextPart("html") With {.Text = "<p>Body of " & html & "</p>"})
+        Dim b = LogIn("carol")
+        b.Get("MessageDetails.aspx?UID=" & plainUid & "&MailboxName=INBOX")
+        b.Get("MessageDetails.aspx?UID=" & htmlUid & "&MailboxName=INBOX")
+        Dim reply = b.Get("ComposeMail.aspx?option=reply")
+        Assert.Contains(html, Field(reply, "txtSubject"))
+        Assert.DoesNotContain("Body of " & plain, reply)
     End Sub
 
     <Fact>
@@ -151,6 +179,16 @@ Public Class WebMailTests
         Assert.Contains(renamed, Folders("carol"))
         Assert.Contains("The folder was deleted", b.PostBack("MailManager.aspx", "txtHiddenDeleteFolderName", renamed))
         Assert.DoesNotContain(renamed, Folders("carol"))
+    End Sub
+
+    <Fact>
+    Public Sub CreatingAFolderThatIsThereSaysWhy()
+        Dim name = Unique("Twice")
+        Dim b = LogIn("carol")
+        Assert.Contains("The folder was created", b.PostBack("MailManager.aspx", "txtFolderName", name))
+        Dim again = b.PostBack("MailManager.aspx", "txtFolderName", name)
+        Assert.DoesNotContain("The folder was created", again)
+        Assert.Contains("already exists", again)
     End Sub
 
     <Fact>

@@ -94,6 +94,13 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void ADateThatDoesNotParseSearchesUpToNow()
+		{
+			LogIn("12345");
+			Assert.Equal(new[] { "m1.eml", "m2.eml", "m3.eml" }, Names(Search("dateToCal_input", "10 Mrach 2025")));
+		}
+
+		[Fact]
 		public void TheSettingsSaveThePath_AndSwitchTheArchivingFilterLine()
 		{
 			const string Settings = "WebMailPro/settings.aspx", Prefix = "_Control_SettingsCommon$";

@@ -362,5 +362,22 @@ namespace WebMail.Tests
 			Assert.DoesNotContain("ctl00_hlkPrevEvent", view);
 			Assert.Contains("id=\"ctl00_hlkPrevEvent\" href=\"" + weeklyLink + "\"", site.Get("PDA/" + WebUtility.HtmlDecode(onceLink)));
 		}
+
+		[Fact]
+		public void AnOccurrenceMovedToTheNextDayShowsOnlyThere()
+		{
+			LogIn("bob");
+			site.Get("PDA/pdawebmail.aspx?screen=calendar");
+			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name) VALUES (@u, @n)", "@u", BobUser(), "@n", tag + "Moves");
+			long weekly = AddEvent(calendar, new DateTime(2033, 5, 2, 8, 0, 0), tag + " series", 1);
+			TestData.Sql("INSERT INTO acal_eventrepeats (id_event, repeat_period, repeat_order, mon) VALUES (@e, 1, 1, 1)", "@e", weekly);
+			TestData.Sql(@"INSERT INTO acal_exclusions (id_event, id_calendar, id_repeat, event_timefrom, event_timetill, event_name)
+				VALUES (@e, @c, 3, @f, @t, @n)", "@e", weekly, "@c", calendar, "@f", new DateTime(2033, 5, 24, 9, 0, 0), "@t", new DateTime(2033, 5, 24, 10, 0, 0), "@n", tag + " moved");
+
+			Assert.DoesNotContain(tag, site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20330523"));
+			Assert.DoesNotContain(tag, site.Get("PDA/pdawebmail.aspx?screen=event&event_id=" + weekly + "&occurence=4&from=20330523"));
+			Assert.Contains(tag + " moved<", site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20330524"));
+			Assert.Contains(tag + " series<", site.Get("PDA/pdawebmail.aspx?screen=calendar&from=20330530"));
+		}
 	}
 }

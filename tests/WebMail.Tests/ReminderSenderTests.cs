@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using Xunit;
 
 namespace WebMail.Tests
@@ -51,6 +52,41 @@ namespace WebMail.Tests
 
 			Run("120", "\"" + TestData.DataFolder + "\"");
 			Assert.Equal(2, TestData.WaitForMail("alice", tag, 3).Count);
+		}
+
+		[Fact]
+		public void WeeklyRemindersKeepTheEventsWeekdays_TheUsersZone_AndTheirExclusions()
+		{
+			string tag = Guid.NewGuid().ToString("N").Substring(0, 8);
+			int user = TestData.AddUser("alice").Item1;
+			TestData.Sql("INSERT INTO acal_users_data (user_id, timezone) VALUES (@u, 9)", "@u", user); // (GMT-03:30) Newfoundland
+			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name, calendar_color) VALUES (@u, 'Home', 3)", "@u", user);
+			DateTime start = DateTime.UtcNow.AddSeconds(120);
+			start = start.AddTicks(-(start.Ticks % TimeSpan.TicksPerSecond));
+			Func<string, DateTime, int, long> weekly = (name, from, offset) =>
+			{
+				long id = TestData.Sql("INSERT INTO acal_events (calendar_id, event_timefrom, event_timetill, event_name, event_repeats) VALUES (@c, @f, @f, @n, 1)",
+					"@c", calendar, "@f", from, "@n", name + tag);
+				string day = new[] { "sun", "mon", "tue", "wed", "thu", "fri", "sat" }[(int)from.DayOfWeek];
+				TestData.Sql("INSERT INTO acal_eventrepeats (id_event, repeat_period, repeat_order, " + day + ") VALUES (@e, 1, 1, 1)", "@e", id);
+				TestData.Sql("INSERT INTO acal_reminders (id_event, id_user, remind_offset) VALUES (@e, @u, @o)", "@e", id, "@u", user, "@o", offset);
+				return id;
+			};
+			Action<long, DateTime, string, int> exclude = (id, from, name, deleted) => TestData.Sql(@"INSERT INTO acal_exclusions (id_event, id_calendar,
+				id_repeat, event_timefrom, event_timetill, event_name, is_deleted) VALUES (@e, @c, 2, @f, @f, @n, @d)", "@e", id, "@c", calendar, "@f", from, "@n", name + tag, "@d", deleted);
+			weekly("Eve", start.AddDays(-13), 86400);                              // reminded a day before, on another weekday
+			exclude(weekly("Moved", start.AddDays(-14), 60), start.AddDays(1), "Moved", 0); // due now, moved away
+			exclude(weekly("Series", start.AddDays(-15), 60), start, "Into", 0);    // yesterday's, moved to now
+			exclude(weekly("Deleted", start.AddDays(-14), 60), start, "Deleted", 1);
+			TestData.Sql("DELETE FROM acal_cron_runs");
+
+			Run("120", "\"" + TestData.DataFolder + "\"");
+
+			Func<DateTime, string> local = d => string.Format("{0}, {1} {2:MMM HH:mm}", d.AddMinutes(-210).DayOfWeek, d.AddMinutes(-210).Day, d.AddMinutes(-210));
+			var subjects = TestData.WaitForMail("alice", tag, 3).Select(m => m.Subject).ToList();
+			Assert.Equal(2, subjects.Count);
+			Assert.Contains(subjects, s => s.Contains("Eve" + tag) && s.Contains(local(start.AddDays(1))));
+			Assert.Contains(subjects, s => s.Contains("Into" + tag) && s.Contains(local(start)));
 		}
 
 		[Fact]

@@ -468,16 +468,18 @@ namespace Calendar_NET
 		}
 
 		/// <summary>
-		/// The exclusions of these events that overlap [from, till), and all their deleted ones: occurrence
-		/// excluded_occurence (from 0) of the event, replaced by the exclusion's own times or (is_deleted) dropped.
+		/// The exclusions of these events: occurrence excluded_occurence (from 0) of the event, replaced by the
+		/// exclusion's own times or (is_deleted) dropped. One that does not overlap [from, till) comes as is_deleted:
+		/// its occurrence is moved out of the period.
 		/// </summary>
 		public List<CalendarEvent> SelectExcludedEvents(DateTime from, DateTime till, string[] eventIds)
 		{
 			List<CalendarEvent> events = new List<CalendarEvent>();
-			foreach (DataRow row in ExecuteQuery(@"SELECT * FROM #__acal_exclusions WHERE FIND_IN_SET(id_event, @ids)
-				AND (is_deleted = 1 OR (event_timefrom < @till AND event_timetill >= @from))", Pars("@ids", string.Join(",", eventIds), "@from", from, "@till", till)).Rows)
+			foreach (DataRow row in ExecuteQuery("SELECT * FROM #__acal_exclusions WHERE FIND_IN_SET(id_event, @ids)", Pars("@ids", string.Join(",", eventIds))).Rows)
 			{
-				events.Add(ReadExclusion(row));
+				CalendarEvent exclusion = ReadExclusion(row);
+				exclusion.is_deleted |= exclusion.event_timefrom >= till || exclusion.event_timetill < from;
+				events.Add(exclusion);
 			}
 			return events;
 		}

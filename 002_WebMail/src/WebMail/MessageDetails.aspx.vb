@@ -193,6 +193,7 @@ Public Class MessageDetails
                         strMessage = strMessage & "<MessageBody><![CDATA[" & Replace(strstring, vbCrLf, "<br>") & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailText") = strstring
+                        Session("MailHTMLText") = ""
                     Else
 
                         encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
@@ -202,6 +203,7 @@ Public Class MessageDetails
                         strMessage = strMessage & "<MessageBody><![CDATA[" & strstring & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailHTMLText") = strstring
+                        Session("MailText") = ""
                     End If
                     Session("MailFrom") = objElement.From
                     Session("MailTo") = Session("User_Name")

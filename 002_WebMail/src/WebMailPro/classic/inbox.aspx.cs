@@ -160,19 +160,19 @@ namespace WebMailPro.classic
 					
 					_criteria.domain = searchDomain;
 
-					DateTime _date;
+					DateTime _date, _parsed;
 
 					if (!String.IsNullOrEmpty(fromCal))
 					{
 						_date = DateTime.Now;
-						DateTime.TryParse(fromCal, out _date);
+						if (DateTime.TryParse(fromCal, out _parsed)) _date = _parsed;
 						_criteria.fromDate = _date;
 					}
 					
 					if (!String.IsNullOrEmpty(toCal))
 					{
 						_date = DateTime.Now;
-						DateTime.TryParse(toCal, out _date);
+						if (DateTime.TryParse(toCal, out _parsed)) _date = _parsed;
 						_criteria.toDate = _date;
 					}
 
