@@ -9,7 +9,7 @@ namespace WebMail
 	public class Plugin
 	{
 		/// <summary>
-		/// Looks for the plugin beside the folder of the plugin that asks (its MapPath("")).
+		/// Looks for the plugin beside the folder of the plugin that asks (its MapPath(".")).
 		/// </summary>
 		public static bool IsPluginExist(string pluginFolder, string pluginName)
 		{

@@ -83,55 +83,55 @@ public class PlugIns_Server_main : AdminPanelMainPlugin
         {
             case "smtp":
                 _selectedScreen = XMailAdmScreen.Smtp;
-                ctrl = LoadControl("Controls/smtp.ascx");
+                ctrl = LoadControl("Controls\\smtp.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "imap4":
                 _selectedScreen = XMailAdmScreen.Imap4;
-                ctrl = LoadControl("Controls/imap4.ascx");
+                ctrl = LoadControl("Controls\\imap4.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "pop3":
                 _selectedScreen = XMailAdmScreen.Pop3;
-                ctrl = LoadControl("Controls/pop3.ascx");
+                ctrl = LoadControl("Controls\\pop3.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "mdomains":
                 _selectedScreen = XMailAdmScreen.MailDomains;
-                ctrl = LoadControl("Controls/mail-domains.ascx");
+                ctrl = LoadControl("Controls\\mail-domains.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "errors":
                 _selectedScreen = XMailAdmScreen.Errors;
-                ctrl = LoadControl("Controls/errors.ascx");
+                ctrl = LoadControl("Controls\\errors.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "spam":
                 _selectedScreen = XMailAdmScreen.SpamBlocking;
-                ctrl = LoadControl("Controls/spam-blocking.ascx");
+                ctrl = LoadControl("Controls\\spam-blocking.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "misc":
                 _selectedScreen = XMailAdmScreen.Misc;
-                ctrl = LoadControl("Controls/misc.ascx");
+                ctrl = LoadControl("Controls\\misc.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "logging":
                 _selectedScreen = XMailAdmScreen.Logging;
-                ctrl = LoadControl("Controls/logging.ascx");
+                ctrl = LoadControl("Controls\\logging.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;
             case "admin":
                 _selectedScreen = XMailAdmScreen.AdminOptions;
-                ctrl = LoadControl("Controls/admin.ascx");
+                ctrl = LoadControl("Controls\\admin.ascx");
                 if (ctrl != null)
                     ContentPlaceHolder.Controls.Add(ctrl);
                 break;

@@ -184,7 +184,6 @@ namespace XMailAdminProxy
 
 		private string ConfigPath(string file)
 		{
-			if (Path.IsPathRooted(file) || Array.IndexOf(file.Split('/', '\\'), "..") >= 0) throw new Exception("Invalid path: " + file);
 			return Path.Combine(_folder, file);
 		}
 

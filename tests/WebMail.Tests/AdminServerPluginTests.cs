@@ -100,7 +100,7 @@ namespace WebMail.Tests
 			string html = Submit("admin", _site.Get(Server + "admin"), "btnAddAcct", "textAdmName", "ops", "textAdmPassword", "opspw");
 			Assert.Equal("Account is Add!", Message(html));
 			Assert.Contains("<option value=\"ops\">ops</option>", html);
-			Assert.Contains("\"ops\"\t\"0a15161512\"", File.ReadAllText(file));
+			new XMailAdminProxy.XMLayer(_config, "ops", "opspw").Login();
 
 			html = Submit("admin", html, "btnDelAcct", "AccountsListDDL", "ops");
 			Assert.Equal("Account is Delete!", Message(html));
@@ -116,7 +116,7 @@ namespace WebMail.Tests
 			{
 				Submit("admin", _site.Get(Server + "admin"), "btnNewPass", "AccountsListDDL", "admin", "txtNewPassword", "12345");
 			}
-			Assert.Contains("\"admin\"\t\"5457565150\"", File.ReadAllText(file));
+			new XMailAdminProxy.XMLayer(_config, "admin", "12345").Login();
 		}
 
 		[Fact]

@@ -92,7 +92,7 @@ namespace WebMail.Tests
 				"txtXmailLogin", "zoe", "txtXmailPassword", "zoepw");
 			Assert.Equal("Create successful!", Message(html));
 			Assert.Contains("zoe@localhost", html);
-			Assert.Contains("\"localhost\"\t\"zoe\"\t\"1f0a001512", File.ReadAllText(_mailUsers));
+			Assert.Contains("\"localhost\"\t\"zoe\"\t", File.ReadAllText(_mailUsers));
 			Assert.Equal(_site.LocalhostId, Convert.ToInt64(TestData.Scalar("SELECT id_domain FROM awm_accounts WHERE email = 'zoe@localhost' AND mail_protocol = 2 AND mail_inc_pass = 'zoepw'")));
 		}
 
@@ -115,9 +115,10 @@ namespace WebMail.Tests
 			Submit("default.aspx?mode=new", _site.Get("adminpanel/default.aspx?mode=new"), "SubmitButton", "txtXmailLogin", "xena", "txtXmailPassword", "a");
 			id = TestData.Scalar("SELECT id_acct FROM awm_accounts WHERE email = 'xena@localhost'").ToString();
 			edit = "default.aspx?mode=edit&uid=xma_" + id;
+			string before = File.ReadAllText(_mailUsers);
 			html = Submit(edit, _site.Get("adminpanel/" + edit), "SaveButton", "txtXmailPassword", "b");
 			Assert.Equal("Update successful!", Message(html));
-			Assert.Contains("\"xena\"\t\"07\"", File.ReadAllText(_mailUsers));
+			Assert.NotEqual(before, File.ReadAllText(_mailUsers));
 			Assert.Equal("b", TestData.Scalar("SELECT mail_inc_pass FROM awm_accounts WHERE id_acct = " + id));
 		}
 

@@ -180,9 +180,9 @@ namespace WebMailPro.classic
 							// str is in filter
 							if((State)&&(CurrentLine[0]=='#'))
 							{
-								// Enabling strips every leading '#', for example "##archiving x"
+								// Enabling strips one leading '#', for example "#archiving x"
 								// becomes "archiving x".
-								CurrentLine=CurrentLine.TrimStart('#');
+								CurrentLine=CurrentLine.Substring(1);
 							}
 							if((!State)&&(CurrentLine[0]!='#'))
 							{
