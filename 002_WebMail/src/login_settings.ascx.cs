@@ -347,7 +347,8 @@ public class login_settings : System.Web.UI.UserControl
                 domain.Allow_choosing_lang = settings.AllowLanguageOnLogin;
                 domain.Save();
                 // Refreshes the controls from the saved domain record so the page shows the values
-                // just copied.
+                // just copied; the posted choices are cleared first, as InitData only checks.
+                standartLoginRadio.Checked = hideLoginRadio.Checked = hideEmailRadio.Checked = intDisplayDomainAfterLoginField.Checked = intLoginAsConcatination.Checked = false;
                 this.InitData();
             }
             AdminPanelUtils.SetPageReportMessage(this.Page, "Save successful!");

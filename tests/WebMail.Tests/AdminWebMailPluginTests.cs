@@ -134,6 +134,17 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void LoginSettingsOfADomain_ResetShowsTheCommonModeOnly()
+		{
+			long id = TestData.Sql("INSERT INTO awm_domains (name, hide_login_mode) VALUES ('login.test', 5)");
+			string path = "adminpanel/default.aspx?plugin=WebMail&mode=login&filter=" + id;
+			string html = Submit(path, _site.Get(path), "ResetButton");
+			Assert.Equal(0, Convert.ToInt32(TestData.Scalar("SELECT hide_login_mode FROM awm_domains WHERE id_domain = @id", "@id", id)));
+			Assert.Equal(1, Regex.Matches(html, "name=\"loginMode\" checked").Count);
+			Assert.DoesNotContain("intLoginAsConcatination\" type=\"checkbox\" checked", html);
+		}
+
+		[Fact]
 		public void DebugScreen_EnablesTheLog_WhichTheViewerShowsAndClearEmpties()
 		{
 			_site.Get("adminpanel/default.aspx?plugin=WebMail");
