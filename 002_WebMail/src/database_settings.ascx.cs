@@ -98,7 +98,7 @@ public class database_settings : System.Web.UI.UserControl
 	/// <summary>
 	/// Saves settings.
 	/// </summary>
-	private void Save()
+	private bool Save()
 	{
 		Session["TrySqlPassword"] = null;
 		try
@@ -148,11 +148,13 @@ public class database_settings : System.Web.UI.UserControl
 
 			// remove control settings from application
 			Context.Application.Remove("webmail_settings");
+			return true;
 		}
 		catch (Exception ex)
 		{
 			Log.WriteException(ex);
 			AdminPanelUtils.SetPageErrorMessage(Page, "Save unsuccessful!");
+			return false;
 		}
 	}
 
@@ -242,9 +244,11 @@ public class database_settings : System.Web.UI.UserControl
 	protected void create_tables_Click(object sender, System.EventArgs e)
 	{
 		bool bCriticalErrors = false;
-		Save();
+		bCriticalErrors = !Save();
 		Session["TrySqlPassword"] = txtSqlPassword.Text;
 		txtSqlPassword.Attributes.Add("Value", txtSqlPassword.Text);
+		// no tables in the database of the old settings when the chosen one could not be saved
+		if (bCriticalErrors) return;
 		WebmailSettings settings = new WebmailSettings().CreateInstance(
 			AdminPanelUtils.GetWebMailDataFolder());
 

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -99,6 +100,25 @@ namespace WebMail.Tests
 			}
 			finally
 			{
+				File.WriteAllText(_settingsFile, settings);
+			}
+		}
+
+		[Fact]
+		public void DatabaseScreen_CreatesNoTables_WhenTheChosenSettingsCannotBeSaved()
+		{
+			string settings = File.ReadAllText(_settingsFile);
+			File.WriteAllText(_settingsFile, Regex.Replace(settings, "<DbPrefix>\\s*</DbPrefix>|<DbPrefix />", "<DbPrefix>ns_</DbPrefix>"));
+			Process.Start("chattr", "+i " + _settingsFile).WaitForExit(); // root writes past a read-only mode
+			try
+			{
+				string path = "adminpanel/default.aspx?plugin=WebMail&mode=db";
+				Assert.Equal("Save unsuccessful!", Message(Submit(path, _site.Get(path), "create_tables", "txtSqlName", "chosen_db")));
+				Assert.Equal(0L, TestData.Scalar("SELECT COUNT(*) FROM information_schema.tables WHERE table_name LIKE 'ns\\_%'"));
+			}
+			finally
+			{
+				Process.Start("chattr", "-i " + _settingsFile).WaitForExit();
 				File.WriteAllText(_settingsFile, settings);
 			}
 		}
