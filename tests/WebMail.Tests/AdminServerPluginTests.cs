@@ -46,7 +46,7 @@ namespace WebMail.Tests
 		{
 			Dictionary<string, string[]> shown = new Dictionary<string, string[]>
 			{
-				{ "smtp", new[] { "value=\"465\"", "id=\"Server_ctl00_box_EnableSMTP_TLS\" checked" } },
+				{ "smtp", new[] { "value=\"465\"", "mode=imap4\">IMAP4</a>", "id=\"Server_ctl00_box_EnableSMTP_TLS\" checked" } },
 				{ "pop3", new[] { "value=\"995\"", "id=\"Server_ctl00_box_EnablePOP3_TLS\" checked" } },
 				{ "imap4", new[] { "value=\"993\"" } },
 				{ "mdomains", new[] { "value=\"mail.localhost\"" } },
