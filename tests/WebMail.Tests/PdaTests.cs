@@ -68,10 +68,10 @@ namespace WebMail.Tests
 			return site.PostBack("PDA/default.aspx", page, fields.Take(remember ? 8 : 6).ToArray());
 		}
 
-		private static void Append(string folderName, string subject, bool seen, byte[] attachment = null, string user = "bob")
+		private static void Append(string folderName, string subject, bool seen, byte[] attachment = null, string user = "bob", string attachmentName = "data.bin")
 		{
 			BodyBuilder body = new BodyBuilder { TextBody = "Body of " + subject + "\nsecond line" };
-			if (attachment != null) body.Attachments.Add("data.bin", attachment);
+			if (attachment != null) body.Attachments.Add(attachmentName, attachment);
 			MimeMessage msg = new MimeMessage(new[] { new MailboxAddress("Ann Sender", "ann@localhost") }, new[] { new MailboxAddress("", "bob@localhost") }, subject, body.ToMessageBody());
 			using (ImapClient imap = PdaSite.Imap(user))
 				imap.GetFolder(folderName).Append(msg, seen ? MessageFlags.Seen : MessageFlags.None);
@@ -137,6 +137,18 @@ namespace WebMail.Tests
 			var response = site.Send(System.Net.Http.HttpMethod.Get, link);
 			Assert.Equal("attachment; filename=\"data.bin\"", response.Content.Headers.ContentDisposition.ToString());
 			Assert.Equal(data, await response.Content.ReadAsByteArrayAsync());
+		}
+
+		[Fact]
+		public void AnAttachmentsNameShowsAsText_InTheMessageAndInTheForward()
+		{
+			string subject = tag + " name";
+			Append("INBOX", subject, true, new byte[] { 1 }, "bob", "Q&A <draft>.txt");
+			LogIn("bob");
+			string id = Uri.EscapeDataString(MessageId(site.Get("PDA/pdawebmail.aspx?screen=check_mail"), subject));
+
+			Assert.Contains(">Q&amp;A &lt;draft&gt;.txt</a>", site.Get("PDA/pdawebmail.aspx?screen=content&page=1&id=" + id));
+			Assert.Contains("<span>Q&amp;A &lt;draft&gt;.txt</span>", site.Get("PDA/pdawebmail.aspx?screen=new&action=forward&id=" + id));
 		}
 
 		[Fact]

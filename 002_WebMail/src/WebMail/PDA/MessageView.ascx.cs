@@ -155,7 +155,7 @@ namespace WebMail.PDA
                         string strLink = "../../" + Utils.GetAttachmentDownloadLink(this.AttachmentColl[i], false);
                         HyperLink hlkAttach = new HyperLink();
                         hlkAttach.NavigateUrl = strLink;
-                        hlkAttach.Text = this.AttachmentColl[i].FilenameOriginal;
+                        hlkAttach.Text = Server.HtmlEncode(this.AttachmentColl[i].FilenameOriginal);
                         this.attachments.Controls.Add(hlkAttach);
 
 

@@ -153,7 +153,7 @@ namespace WebMail.PDA
                             {
                                 Label lblAttachmentName = new Label();
                                 HiddenField hf = new HiddenField();
-                                lblAttachmentName.Text = this.AttachmentColl[i].FilenameOriginal;
+                                lblAttachmentName.Text = Server.HtmlEncode(this.AttachmentColl[i].FilenameOriginal);
                                 this.divAttachments.Controls.Add(lblAttachmentName);
 
                                 if (i + 1 != this.AttachmentColl.Count)

@@ -93,10 +93,10 @@ namespace WebMailPro.classic {
                 // never matches. When searchDomain is null or "All", no domain option is marked,
                 // so the browser shows All.
                 if(searchDomain == domain) {
-                    foldersList+= "<option value=\"" +domain+ "\" selected>" + domain + "\r\n"+ 
+                    foldersList+= "<option value=\"" +Server.HtmlEncode(domain)+ "\" selected>" + Server.HtmlEncode(domain) + "\r\n"+ 
                     "                    </option>";                             
                 } else {
-                    foldersList += "<option value=\"" + domain + "\">" + domain + "\r\n" +
+                    foldersList += "<option value=\"" + Server.HtmlEncode(domain) + "\">" + Server.HtmlEncode(domain) + "\r\n" +
                     "                    </option>";                             
                 }
             }
