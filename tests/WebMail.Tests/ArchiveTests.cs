@@ -11,7 +11,7 @@ namespace WebMail.Tests
 {
 	/// <summary>
 	/// The site with a mail archive (the folder archive.xml names, App_Data/archive) of three messages in
-	/// two domains on three days.
+	/// two domains on three days, and a third domain with no messages.
 	/// </summary>
 	public class ArchiveSite : IDisposable
 	{
@@ -20,6 +20,7 @@ namespace WebMail.Tests
 			Write(root, "example.com/2024-03/05/alice/IN/m1.eml", "bob@example.com", "alice@example.com", "Quarterly report");
 			Write(root, "example.com/2024-03/06/bob/OUT/m2.eml", "bob@example.com", "carol@example.org", "Lunch plans");
 			Write(root, "example.org/2024-03/07/carol/IN/m3.eml", "dave@example.net", "carol@example.org", "Invoice 42");
+			Directory.CreateDirectory(Path.Combine(root, "App_Data", "archive", "r&d.example"));
 		});
 
 		private static void Write(string root, string path, string from, string to, string subject)
@@ -84,6 +85,12 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void ADomainsNameShowsAsText()
+		{
+			Assert.Contains("<option value=\"r&amp;d.example\">r&amp;d.example", LogIn("12345"));
+		}
+
+		[Fact]
 		public void SearchFindsBySubject_ByDomain_AndByDays()
 		{
 			LogIn("12345");
@@ -145,6 +152,15 @@ namespace WebMail.Tests
 			int body = text.IndexOf("\r\n\r\n") + 4;
 			Assert.Contains("Content-Disposition: attachment; filename=\"m2.eml\"", text.Substring(0, body));
 			Assert.Equal(File.ReadAllBytes(file), response.Skip(body).ToArray());
+		}
+
+		[Fact]
+		public void AFileOutsideTheArchiveDoesNotDownload()
+		{
+			LogIn("12345");
+			string file = Path.Combine(site.Root, "web.config");
+			var response = site.Send(System.Net.Http.HttpMethod.Get, "WebMailPro/download_message.aspx?id=" + Uri.EscapeDataString("-1----" + file + "-----1-----1-----1"));
+			Assert.Null(response.Content.Headers.ContentDisposition);
 		}
 	}
 }

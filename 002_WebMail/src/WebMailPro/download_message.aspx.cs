@@ -29,7 +29,11 @@ namespace WebMailPro
                 if (idl.Length > 1)
                 {//是要下载该邮件
                     string path = idl[1];
-                    if (File.Exists(path))
+                    // only a file of the archive folder, where the search finds the messages
+                    AdminPanelArchiveSettings archiveSettings = new AdminPanelArchiveSettings();
+                    archiveSettings.LoadArchiveSettings();
+                    string archiveFolder = Path.GetFullPath(Path.Combine(Utils.GetDataFolderPath(), archiveSettings.PathToArchive)).TrimEnd('/') + "/";
+                    if (File.Exists(path) && Path.GetFullPath(path).StartsWith(archiveFolder, StringComparison.Ordinal))
                     {
                         var fStream = File.ReadAllBytes(path);
 
