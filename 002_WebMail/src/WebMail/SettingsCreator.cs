@@ -1,8 +1,8 @@
 /*
  * Builds the site's Settings object once and keeps it in application state under
  * "webmail_settings", so every later Create call in any request returns that same cached instance.
- * The plain overloads read settings from the data folder. The url overload also copies a matching
- * domain's values over the common, webmail, contacts and calendar sections before caching. Reset
+ * The plain overloads read settings from the data folder. The url overload instead copies a matching
+ * domain's values over the sections of a new object each call, which it does not cache. Reset
  * drops the cached entry, and it is the only way shown here to make the next Create build a fresh
  * object, for example after settings are saved.
  */
@@ -49,21 +49,20 @@ namespace WebMail
         }
 
         /// <summary>
-        /// Domain values are applied only when the cache is empty. Once an object is cached, the
-        /// url is ignored, and the domain that built the cache applies to every caller. This
-        /// overload reads Context without a null test, so it needs a request.
+        /// A url that matches a domain gets a new object with that domain's values on every call,
+        /// which is not cached; any other url gets the cached site object. This overload reads
+        /// Context without a null test, so it needs a request.
         /// </summary>
         public Settings Create(string dataFolder, string url)
         {
             Settings settings = new Settings();
-            if (Context.Application["webmail_settings"] != null)
+            Domain dom = Domain.GetDomainByUrl(url);
+            if (dom == null && Context.Application["webmail_settings"] != null)
             {
                 settings = (Settings)Context.Application["webmail_settings"];
             }
             else
             {
-                Domain dom = Domain.GetDomainByUrl(url);
-
                 Reset();
                 settings = settings.CreateInstance(dataFolder);
 
@@ -114,7 +113,10 @@ namespace WebMail
                     settings.Calendar.ShowWorkDay = dom.CalShowWorkday;
                     settings.Calendar.DefaultTab = dom.CalDefaultTab;
                 }
-                Context.Application.Add("webmail_settings", settings);
+                else
+                {
+                    Context.Application.Add("webmail_settings", settings);
+                }
             }
 
             return settings;
