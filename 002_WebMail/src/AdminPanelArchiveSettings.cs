@@ -77,8 +77,9 @@ public class AdminPanelArchiveSettings
     {
         if (_instance == null)
         {
-            _instance = new AdminPanelArchiveSettings();
-            _instance.LoadArchiveSettings();
+            AdminPanelArchiveSettings instance = new AdminPanelArchiveSettings();
+            instance.LoadArchiveSettings();
+            _instance = instance;
         }
 
         return _instance;

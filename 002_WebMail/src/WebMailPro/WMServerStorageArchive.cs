@@ -545,7 +545,7 @@ namespace WebMailPro
 				mm.LoadMessage(filename);
                     
 				WebMailMessage wmm= new WebMailMessage(_account);
-                wmm.Init(mm, !string.IsNullOrEmpty(wmm.StrUid), new Folder());
+                wmm.Init(mm, true, new Folder());
 				wmm.StrUid = index.ToString();
 				if(headersOnly)
 				{

@@ -47,6 +47,9 @@ namespace WebMail.PDA
 							this.Session.Add("account", this.acct);
 							this.Session["AUserId"] = this.acct.IDUser;
 							cook_id.Expires = DateTime.Now.AddDays(14);
+							cook_data.Expires = cook_id.Expires;
+							this.Response.Cookies.Add(cook_id);
+							this.Response.Cookies.Add(cook_data);
 						}
 					}
 					else
