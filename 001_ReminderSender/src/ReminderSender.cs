@@ -510,10 +510,10 @@ namespace ReminderSender
 							{
 								counter++;
 								if (repeatPeriod == (int)Periods.Month)
-									nextDate = firstStartDate.AddMonths(counter * repeatOrder);
+									nextDate = currentEventDate.AddMonths(counter * repeatOrder).AddSeconds(-offset);
 								else
-									nextDate = firstStartDate.AddYears(counter * repeatOrder);
-								if (nextDate.Day == startDate.Day)
+									nextDate = currentEventDate.AddYears(counter * repeatOrder).AddSeconds(-offset);
+								if (nextDate.AddSeconds(offset).Day == currentEventDate.Day)
 									correctDay = false;
 								else
 									nextDate = startDate;
@@ -531,20 +531,20 @@ namespace ReminderSender
 								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay.AddMonths(counter * repeatOrder);
 								DateTime TimeFromFirstMonthDay1 = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
 								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1.AddMonths(counter * repeatOrder);
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod, weekNumber, weekDays[0]);
+								nextDate = GetDateInMonth(monthAfterRepeatPeriod1, weekNumber, weekDays[0]).AddSeconds(-offset);
 
 							}
 							else
 							{
 								DateTime TimeFromFirstMonthDay = new DateTime(firstStartDate.Year, firstStartDate.Month, 1, firstStartDate.Hour, firstStartDate.Minute, firstStartDate.Second);
 								TimeFromFirstMonthDay = TimeFromFirstMonthDay.AddYears(counter * repeatOrder);
-								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay.AddMonths(1);
+								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay;
 
 								DateTime TimeFromFirstMonthDay1 = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
 								TimeFromFirstMonthDay1 = TimeFromFirstMonthDay1.AddYears(counter * repeatOrder);
-								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1.AddMonths(1);
+								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1;
 
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod, weekNumber, weekDays[0]);
+								nextDate = GetDateInMonth(monthAfterRepeatPeriod1, weekNumber, weekDays[0]).AddSeconds(-offset);
 							}
 						}
 						break;
@@ -573,6 +573,7 @@ namespace ReminderSender
 				currentDayNumber = (int)monthEnd.DayOfWeek;
 				if (currentDayNumber == 0) currentDayNumber = 7;
 				if (currentDayNumber < weekDay) currentDay = -7;
+				currentDay += monthEnd.Day - 1;
 			}
 			return date.AddDays(weekDay - currentDayNumber + currentDay);
 		}

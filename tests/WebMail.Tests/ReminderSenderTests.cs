@@ -90,6 +90,37 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void MonthlyAndYearlyRemindersFallOnTheirDays()
+		{
+			string tag = Guid.NewGuid().ToString("N").Substring(0, 8);
+			int user = TestData.AddUser("alice").Item1;
+			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name, calendar_color) VALUES (@u, 'Dates', 4)", "@u", user);
+			Action<string, DateTime, string, int> repeating = (name, from, rule, offset) =>
+			{
+				long id = TestData.Sql("INSERT INTO acal_events (calendar_id, event_timefrom, event_timetill, event_name, event_repeats) VALUES (@c, @f, @f, @n, 1)",
+					"@c", calendar, "@f", from, "@n", name + tag);
+				TestData.Sql("INSERT INTO acal_eventrepeats (id_event, repeat_period, repeat_order, week_number, tue, wed) VALUES (@e, " + rule + ")", "@e", id);
+				TestData.Sql("INSERT INTO acal_reminders (id_event, id_user, remind_offset) VALUES (@e, @u, @o)", "@e", id, "@u", user, "@o", offset);
+			};
+			repeating("Monthly", new DateTime(2024, 1, 15, 12, 0, 0), "2, 1, NULL, 0, 0", 60);
+			repeating("LastWed", new DateTime(2024, 1, 31, 12, 0, 0), "2, 1, 4, 0, 1", 60);
+			repeating("YearlySecondTue", new DateTime(2023, 3, 14, 12, 0, 0), "3, 1, 1, 1, 0", 60);
+			repeating("SecondTueDayBefore", new DateTime(2024, 1, 9, 12, 0, 0), "2, 1, 1, 1, 0", 86400);
+			repeating("FirstDayBefore", new DateTime(2024, 1, 1, 12, 0, 0), "2, 1, NULL, 0, 0", 86400);
+			TestData.Sql("DELETE FROM acal_cron_runs");
+			TestData.Sql("INSERT INTO acal_cron_runs (run_date, run_date_log) VALUES (@d, @d)", "@d", new DateTime(2024, 2, 1)); // last run on 1 Feb 2024
+
+			Run("120", "\"" + TestData.DataFolder + "\"");
+
+			var subjects = TestData.WaitForMail("alice", tag, 5).Select(m => m.Subject).ToList();
+			Assert.Contains(subjects, s => s.Contains("Monthly" + tag) && s.EndsWith("Thursday, 15 Feb 12:00"));
+			Assert.Contains(subjects, s => s.Contains("LastWed" + tag) && s.EndsWith("Wednesday, 28 Feb 12:00"));
+			Assert.Contains(subjects, s => s.Contains("YearlySecondTue" + tag) && s.EndsWith("Tuesday, 12 Mar 12:00"));
+			Assert.Contains(subjects, s => s.Contains("SecondTueDayBefore" + tag) && s.EndsWith("Tuesday, 13 Feb 12:00"));
+			Assert.Contains(subjects, s => s.Contains("FirstDayBefore" + tag) && s.EndsWith("Friday, 1 Mar 12:00"));
+		}
+
+		[Fact]
 		public void WithoutArgumentsPrintsUsage()
 		{
 			Assert.Contains("You should execute ReminderSender with run interval", Run());
