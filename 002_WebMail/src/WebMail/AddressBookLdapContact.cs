@@ -582,7 +582,7 @@ namespace WebMail
 								_str_id = Convert.ToString(valueConcat);
 								break;
 							case "datemodified":
-								_date_modified = Convert.ToDateTime(valueConcat);
+								_date_modified = Convert.ToDateTime(valueConcat, CultureInfo.InvariantCulture);
 								break;
 						}
 					}
@@ -608,13 +608,12 @@ namespace WebMail
 		{
 			foreach (AddressBookLdapSettings.EntityLdapSettings.OtherPropertyStruct ldapProperty in _settings.Contact.OtherProperties)
 			{
-				if (_otherLdapAttributes.ContainsKey(ldapProperty.Name))
+				if (_otherLdapAttributes.ContainsKey(ldapProperty.Name) && _otherLdapAttributes[ldapProperty.Name] != ldapProperty.DefaultValue)
 				{
 					if (!String.IsNullOrEmpty(_otherLdapAttributes[ldapProperty.Name]))
 						this.AddDirectoryAttributeCreate(ldapProperty.Name, _otherLdapAttributes[ldapProperty.Name]);
 				}
-
-				if (!String.IsNullOrEmpty(ldapProperty.DefaultValue))
+				else if (!String.IsNullOrEmpty(ldapProperty.DefaultValue))
 				{
 					this.AddDirectoryAttributeCreate(ldapProperty.Name, AddressBookLdapHelper.ReplaceWildcardsByEmail(ldapProperty.DefaultValue, _email));
 				}

@@ -539,12 +539,12 @@ namespace WebMail
 		/// <returns>Directory attribute array.</returns>
 		public DirectoryAttribute[] GetLdapAttributesForCreate()
 		{
-			// Every configured extra property is queued: a stored value goes in as is, and only a
-			// property absent from the dictionary falls back to its default with wildcards
-			// replaced using the group email.
+			// Every configured extra property is queued: a stored value goes in as is, and a
+			// property absent from the dictionary or still holding the default the constructor
+			// seeded falls back to its default with wildcards replaced using the group email.
 			foreach (AddressBookLdapSettings.EntityLdapSettings.OtherPropertyStruct otherProperty in _settings.Group.OtherProperties)
 			{
-				if (_otherLdapAttributes.ContainsKey(otherProperty.Name))
+				if (_otherLdapAttributes.ContainsKey(otherProperty.Name) && _otherLdapAttributes[otherProperty.Name] != otherProperty.DefaultValue)
 				{
 					AddDirectoryAttributeCreate(otherProperty.Name, _otherLdapAttributes[otherProperty.Name]);
 				}

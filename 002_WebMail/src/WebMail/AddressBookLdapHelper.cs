@@ -277,12 +277,12 @@ namespace WebMail
             {
                 value = EscapeLdapFilterValue(value);
                 sb.Insert(0, "(&");
-                sb.Append(")((|");
+                sb.Append(")(|");
                 foreach (string field in fields)
                 {
                     sb.AppendFormat("({0}={1})", field, value);
                 }
-                sb.Append("))");
+                sb.Append(")");
             }
             sb.Append(")");
             return sb.ToString();

@@ -274,8 +274,8 @@ namespace WebMail
                     if (searchResponse != null)
                     {
                         entries = new List<SearchResultEntry>();
-                        // Manually generated pages
-                        for (int i = (page - 1) * contactsPerPage; i < (page) * contactsPerPage; i++)
+                        // Manually generated pages, cut below once the list is sorted
+                        for (int i = 0; i < searchResponse.Entries.Count; i++)
                         {
                             if (i >= searchResponse.Entries.Count)
                             {
@@ -398,6 +398,12 @@ namespace WebMail
                                 }
                             }
                         }
+                    }
+
+                    if (!usePagedSearch)
+                    {
+                        int first = Math.Min((page - 1) * contactsPerPage, retValue.Count);
+                        retValue = retValue.GetRange(first, Math.Min(contactsPerPage, retValue.Count - first));
                     }
                 }
             }
@@ -1195,14 +1201,14 @@ namespace WebMail
                     }
                 }
             }
-            else
+            else if (contacts.Length > 0)
             {
                 DirectoryAttributeModification attrib = new DirectoryAttributeModification();
-                attrib.Operation = DirectoryAttributeOperation.Replace;
+                attrib.Operation = DirectoryAttributeOperation.Delete;
                 attrib.Name = _settings.Group.Contacts.SearchValue;
 
                 string contactPropertyName = _settings.Group.Contacts.SearchBy;
-                foreach (AddressBookLdapContact ldapContact in group.Contacts)
+                foreach (AddressBookLdapContact ldapContact in contacts)
                 {
                     string groupPropertyName = AddressBookLdapHelper.GetPropertyNameByLdapAttribute(contactPropertyName, _settings, AddressBookLdapEntryType.Contact);
                     {
@@ -1254,7 +1260,7 @@ namespace WebMail
                 DirectoryAttributeModification attrib = new DirectoryAttributeModification();
                 attrib.Name = _settings.Group.Contacts.SearchValue;
                 attrib.Operation = DirectoryAttributeOperation.Replace;
-                attrib.Add("");
+                attrib.Clear();
 
                 ModifyRequest modifyRequest = new ModifyRequest();
                 ModifyResponse modifyResponse = null;
@@ -1453,7 +1459,7 @@ namespace WebMail
                 filterBuilder.AppendFormat("(objectClass={0})", searchClass);
             }
 
-            filterBuilder.AppendFormat("({0}={1})", _settings.Group.Contacts.SearchValue, group.GetLdapAttributeValue(_settings.Group.Contacts.SearchBy));
+            filterBuilder.AppendFormat("({0}={1})", _settings.Group.Contacts.SearchValue, EscapeLdapFilterValue(group.GetLdapAttributeValue(_settings.Group.Contacts.SearchBy)));
             filterBuilder.Append(")");
 
             SearchRequest searchRequest = CreateSearchRequest(_settings.Ldap.BaseDn, filterBuilder.ToString(), null);

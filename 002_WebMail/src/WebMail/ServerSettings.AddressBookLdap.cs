@@ -203,7 +203,8 @@ namespace WebMail
 				XPathNodeIterator xpathPortIterator = xpathLdapIterator.Current.Select("Port");
 				if (xpathPortIterator.MoveNext())
 				{
-					int.TryParse(xpathPortIterator.Current.Value, out _port);
+					int port;
+					if (int.TryParse(xpathPortIterator.Current.Value, out port)) _port = port;
 				}
 
 				XPathNodeIterator xpathUseTlsIterator = xpathLdapIterator.Current.Select("UseTls");

@@ -71,7 +71,7 @@ namespace WebMail
 				strAttrib = identityNavigator.Current.GetAttribute("html_signature", "");
 				if (strAttrib.Length > 0)
 					identityAccount.signature_type = string.Compare(identityNavigator.Current.GetAttribute("html_signature", ""), "0", true, CultureInfo.InvariantCulture) == 0 ?
-						SignatureType.PlainText : SignatureType.Html;
+						SignatureType.Plain : SignatureType.Html;
 
 				XPathNodeIterator emailNavigator = identityNavigator.Current.Select("email");
 				if (emailNavigator.MoveNext())
