@@ -38,6 +38,23 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void PublishedCalendar_AMonthlyNthWeekdayStopsAtItsEndDate()
+		{
+			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name) VALUES (1, 'Until')");
+			long monthly = AddEvent(calendar, new DateTime(2025, 1, 20, 10, 0, 0), "Third Monday", 1);
+			TestData.Sql(@"INSERT INTO acal_eventrepeats (id_event, repeat_period, repeat_order, week_number, repeat_end, repeat_until, mon)
+				VALUES (@e, 2, 1, 2, 2, @u, 1)", "@e", monthly, "@u", new DateTime(2025, 3, 10));
+			TestData.Sql("INSERT INTO acal_publications (id_user, id_calendar, str_md5) VALUES (1, @c, 'pub2')", "@c", calendar);
+			using (TestSite site = new TestSite())
+			{
+				site.Get("calendar/published_calendar.aspx?calendar=pub2");
+				JsonData events = JsonMapper.ToObject(site.Get("calendar/published_processing.aspx?action=get_events&from=2025-02-01&till=2025-05-01"))[monthly.ToString()];
+				Assert.Equal(1, events.Count);
+				Assert.Equal("2025-02-17 10:00:00", (string)events[0]["timeFrom"]);
+			}
+		}
+
+		[Fact]
 		public void PublishedCalendar_AnswersEventsInRange()
 		{
 			long calendar = TestData.Sql("INSERT INTO acal_calendars (user_id, calendar_name) VALUES (1, 'Public')");

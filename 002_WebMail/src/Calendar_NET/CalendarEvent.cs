@@ -541,8 +541,9 @@ namespace Calendar_NET
 										// added for this month.
 										break;
 									}
-									if (repeats_num > 0 && occurences_num > repeats_num) {
-										// Reaching the count ends the whole expansion at once.
+									if (repeats_num > 0 && occurences_num > repeats_num ||
+										is_repeat_until_limit && current_date >= repeat_until.AddDays(1)) {
+										// Reaching the count or the end date ends the whole expansion at once.
 										return events;
 									}
 									if ((current_date >= from && current_date < till) || 
@@ -576,7 +577,8 @@ namespace Calendar_NET
 							if (excluded_occurences_numbers.Contains(occurences_num)) {
 								continue;
 							}
-							if (repeats_num > 0 && occurences_num > repeats_num) {
+							if (repeats_num > 0 && occurences_num > repeats_num ||
+								is_repeat_until_limit && last_date >= repeat_until.AddDays(1)) {
 								break;
 							}
 							if ((last_date >= from && last_date < till) || 
