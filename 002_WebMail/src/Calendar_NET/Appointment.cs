@@ -225,7 +225,7 @@ namespace Calendar_NET
 		public void Delete()
 		{
 			DBHelper dbHelper = new DBHelper();
-			dbHelper.DeleteAppointments(null, _id_event, _id_user);
+			dbHelper.DeleteAppointment(_id_appointment, _id_event);
 		}
 
 		public static void Delete(int id_appointment, int id_event)
