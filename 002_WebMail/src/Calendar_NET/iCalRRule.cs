@@ -184,15 +184,15 @@ namespace Calendar_NET
 				switch (rrule._repeat_period)
 				{
 					case RepeatPeriodEnum.Daily:
-						repeat_until_day = dtstart.AddDays(rrule._repeat_num);
+						repeat_until_day = dtstart.AddDays((rrule._repeat_num - 1) * ((rrule._repeat_order > 0) ? rrule._repeat_order : 1));
 						break;
 					case RepeatPeriodEnum.Weekly:
 						{
-							// Adds count times 7 times the interval (at least 1). For count 3 from
-							// a Monday that is 21 days. With Wednesday and Friday flagged, the
-							// loop keeps the last flagged day from that weekday on, which is
-							// Friday, so 4 more days are added.
-							int repNumInWeekSum = rrule._repeat_num * (7 * ((rrule._repeat_order > 0) ? rrule._repeat_order : 1));
+							// Adds count minus one times 7 times the interval (at least 1). For
+							// count 3 from a Monday that is 14 days. With Wednesday and Friday
+							// flagged, the loop keeps the last flagged day from that weekday on,
+							// which is Friday, so 4 more days are added.
+							int repNumInWeekSum = (rrule._repeat_num - 1) * (7 * ((rrule._repeat_order > 0) ? rrule._repeat_order : 1));
 							repeat_until_day = dtstart.AddDays(repNumInWeekSum);
 							DayOfWeek day = DayOfWeek.Sunday;
 
@@ -254,6 +254,7 @@ namespace Calendar_NET
 			int repeat_order = rrule._repeat_order;
 
 			repeat_num = (repeat_num == 0)? 1: repeat_num;
+			repeat_order = (repeat_order == 0)? 1: repeat_order;
 			// Equals (count - 1) * interval: count 5 and interval 2 give 8.
 			int delta = (repeat_num + ((repeat_num - 1) * (repeat_order - 1)) - 1);
 
@@ -285,12 +286,12 @@ namespace Calendar_NET
 					}
 
 				int lenSum = 0;
-				if (weekDaysList.Count > 1)
+				if (weekDaysList.Count > 1 && repeat_num > 1)
 				{
 					int num = 1;
-					// Adds the gap to the next flagged day and wraps past Saturday. Flags Mon, Wed
-					// and Fri from a Monday with count 4 give 2 + 2 + 3 = 7 days, the fourth
-					// occurrence. The do-while adds at least one gap even for count 1.
+					// Adds the gap to the next flagged day and wraps past Saturday into the week
+					// the interval names. Flags Mon, Wed and Fri from a Monday with count 4 give
+					// 2 + 2 + 3 = 7 days, the fourth occurrence.
 					do
 					{
 						if (ind + 1 < weekDaysList.Count)
@@ -300,7 +301,7 @@ namespace Calendar_NET
 						}
 						else
 						{
-							lenSum += 7 - weekDaysList[ind] + weekDaysList[0];
+							lenSum += 7 * repeat_order - weekDaysList[ind] + weekDaysList[0];
 							ind = 0;
 						}
 						num++;
@@ -308,8 +309,8 @@ namespace Calendar_NET
 				}
 				else
 				{
-					// With one flagged day or none, whole weeks are added.
-					lenSum = 7 * (repeat_num - 1);
+					// With one flagged day or none, or a count of 1, whole weeks are added.
+					lenSum = 7 * repeat_order * (repeat_num - 1);
 				}
 
 				repeat_until_day = res.AddDays(lenSum);
@@ -361,7 +362,7 @@ namespace Calendar_NET
 						yeardelta = 1; monthdelta = 0;
 					}
 					int day = res.Day;
-					// The step below is the interval plus one, in months or years. AddMonths and
+					// The step below is the interval, in months or years. AddMonths and
 					// AddYears clamp to the last valid day, so a step that lands in a shorter
 					// month is not counted. Starting on the 31st and stepping one month, a 30-day
 					// month gives the 30th and is skipped. The result is the date of the last
@@ -370,7 +371,6 @@ namespace Calendar_NET
 					{
 						int countEventsAdded = 0;
 						int j = 0;
-						repeat_order++; // +1 'x' Y , +1 'x' M
 						while (countEventsAdded < repeat_num) // as many times as repeat_num
 						{
 							repeat_until_day = res.AddYears(repeat_order * j * yeardelta)
@@ -424,11 +424,11 @@ namespace Calendar_NET
 				weekDayShouldBe = (int)newDate.DayOfWeek;
 				weekDayShouldBe = (weekDayShouldBe == 0) ? 7 : weekDayShouldBe;
 				// Counts from the first of the month. With week_number 1, Tuesday wanted and a
-				// month that starts on a Monday, the day is 1 + 2 - 1 + 7 = 9.
+				// month that starts on a Monday, the day is 1 + 2 - 1 + 0 = 2.
 				if (weekDayShouldBe <= week_day)
-					daysToAdd = 7 * week_number;
+					daysToAdd = 7 * (week_number - 1);
 				else
-					daysToAdd = 7 * (week_number + 1);
+					daysToAdd = 7 * week_number;
 			}
 
 			// Keeps hour and minute from date and sets seconds to zero.
