@@ -31,9 +31,9 @@ namespace Calendar_NET
 			{
 				string tmp_tzoffset0 = tzoffset.Substring(0, 1);
 				string tmp_tzoffset1 = tzoffset.Substring(1);
-				string[] tmp_tzoffset_parts = tzoffset.Split(':');
+				string[] tmp_tzoffset_parts = tmp_tzoffset1.Split(':');
 				string tmp_tzoffset_hour = tmp_tzoffset_parts[0];
-				string tmp_tzoffset_minute = tmp_tzoffset_parts[0];
+				string tmp_tzoffset_minute = tmp_tzoffset_parts[1];
 				this._tzoffset["direction"] = tmp_tzoffset0;
 				this._tzoffset["hours"] = tmp_tzoffset_hour;
 				this._tzoffset["minutes"] = tmp_tzoffset_minute;
@@ -92,7 +92,7 @@ namespace Calendar_NET
 		{
 			string tmp;
 			tmp = "BEGIN:DAYLIGHT" + this.stringDelimeter;
-			tmp = tmp + this.createTzOffsetProp(this._tzoffset);
+			tmp = tmp + this.createTzOffsetProp(this._tzoffset, false);
 			tmp = tmp + this.createTzNameProp(this._tz_daylight_name);
 			tmp = tmp + this.createTimeZoneDate(this._tz_daylight_date);
 			tmp = tmp + "END:DAYLIGHT" + this.stringDelimeter;
@@ -103,14 +103,18 @@ namespace Calendar_NET
 		{
 			string tmp;
 			tmp = "BEGIN:STANDARD" + this.stringDelimeter;
-			tmp = tmp + this.createTzOffsetProp(this._tzoffset);
+			tmp = tmp + this.createTzOffsetProp(this._tzoffset, true);
 			tmp = tmp + this.createTzNameProp(this._tz_standard_name);
 			tmp = tmp + this.createTimeZoneDate(this._tz_standard_date);
 			tmp = tmp + "END:STANDARD" + this.stringDelimeter;
 			return tmp;
 		}
 
-		public string createTzOffsetProp(IDictionary tz_from)
+		/// <summary>
+		/// TZOFFSETFROM the zone's offset and TZOFFSETTO one hour later; swapped for the STANDARD
+		/// block (standard).
+		/// </summary>
+		public string createTzOffsetProp(IDictionary tz_from, bool standard)
 		{
 			if (tz_from != null)
 			{
@@ -131,19 +135,19 @@ namespace Calendar_NET
 					}
 				}
 				string hr = hr_int < 10 ? "0"+hr_int.ToString() : hr_int.ToString();
-				string min = "00";
+				string min = tz_from["minutes"].ToString();
 				string tzoto = tz_from["direction"].ToString() + hr + min;
 				string tzOffsetProp;
-				tzOffsetProp = "TZOFFSETFROM:" + tzofrom + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + tzoto + this.stringDelimeter;
+				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
+				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			else
 			{
 				string tzofrom = "+0000";
 				string tzoto = "+0100";
 				string tzOffsetProp;
-				tzOffsetProp = "TZOFFSETFROM:" + tzofrom + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + tzoto + this.stringDelimeter;
+				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
+				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			
 		}
