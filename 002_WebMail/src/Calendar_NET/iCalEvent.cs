@@ -282,7 +282,7 @@ namespace Calendar_NET
 
 				if (event_data["repeat_period"].ToString() == iCalConstants.YEAR.ToString())
 				{
-					byMonth = _dtstart.ToString("mm");
+					byMonth = "BYMONTH=" + _dtstart.ToString("MM");
 				}
 
 				List<string> values = new List<string>();
@@ -425,7 +425,7 @@ namespace Calendar_NET
 			if (!string.IsNullOrEmpty(timeStamp))
 			{
 				DateTime dt = DateTime.Parse(timeStamp);
-				return "BYMONTH=" + dt.ToString("mm");
+				return "BYMONTH=" + dt.ToString("MM");
 			}
 			return null;
 		}
@@ -505,7 +505,7 @@ namespace Calendar_NET
 
                     iCalLine trigger = iCalLine.GetICalLineForKey("TRIGGER", _icalLines);
                     if (trigger != null) {
-                        int tmpValarmSeconds = Convert.ToInt32(trigger.Value.Substring(3, trigger.Value.Length - 4));
+                        int tmpValarmSeconds = -(int)System.Xml.XmlConvert.ToTimeSpan(trigger.Value).TotalMinutes;
                         _valarmSeconds = tmpValarmSeconds * 60;
                     }
 
@@ -564,9 +564,13 @@ namespace Calendar_NET
 						event1.EventPriority = _priority;
 						event1.EventName = _summary;
 						event1.Save();
-						if(hadRepeats && !_event_repeats)
+						if(hadRepeats)
 						{
 							event1.ClearRepeats();
+						}
+						if(_event_repeats)
+						{
+							_rrule.ProcessParsedRRule(event1.EventID);
 						}
 					}
 				}
