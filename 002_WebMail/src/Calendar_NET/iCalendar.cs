@@ -119,14 +119,14 @@ namespace Calendar_NET
 						bool bMoreWrappedLines = true;
 						do 
 						{
-							if (icalData[cli] == '\t' || icalData[cli] == ' ')
+							if (cli < icalData.Length && (icalData[cli] == '\t' || icalData[cli] == ' '))
 							{
 								cli++;
 								endoflineindex = icalData.IndexOf("\r\n", cli);
 								if (endoflineindex < 0)
-									endoflineindex = icalData.Length-1;
+									endoflineindex = icalData.Length;
 								sbLine.Append(icalData.Substring(cli, endoflineindex-cli));
-								cli = endoflineindex + 2;
+								cli = Math.Min(endoflineindex + 2, icalData.Length);
 							}
 							else
 								bMoreWrappedLines = false;

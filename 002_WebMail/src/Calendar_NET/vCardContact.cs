@@ -132,8 +132,8 @@ namespace Calendar_NET
 					if (group != null)
 					{
 						group.StrID = _group_uid;
+						storage.UpdateAddressBookGroup(group);
 					}
-					storage.UpdateAddressBookGroup(group);
 				}
 				sb.AppendFormat("X-WR-GROUPID:{0}\r\n", iCalendar.EscapeAndJoinAndFold(19, _group_uid));
 			}
@@ -549,16 +549,16 @@ namespace Calendar_NET
 						has_additional_spaces = true;
 						do 
 						{
-							if (strContact[unfold_processed_pos] == '\t' || strContact[unfold_processed_pos] == ' ') // second char is space \t
+							if (unfold_processed_pos < strContact.Length && (strContact[unfold_processed_pos] == '\t' || strContact[unfold_processed_pos] == ' ')) // second char is space \t
 							{
 								unfold_processed_pos++;
 								pos = strContact.IndexOf("\r\n", unfold_processed_pos);
 								if (pos < 0)
 								{
-									pos = strContact.Length - 1;
+									pos = strContact.Length;
 								}
 								sb.Append(strContact.Substring(unfold_processed_pos, pos - unfold_processed_pos));
-								unfold_processed_pos = pos + 2;
+								unfold_processed_pos = Math.Min(pos + 2, strContact.Length);
 							}
 							else
 							{
