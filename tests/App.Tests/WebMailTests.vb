@@ -27,7 +27,7 @@ Public Class WebMailTests
     End Function
 
     ' A message put straight into carol's INBOX with this body; gives its UID.
-    Private Shared Function Put(ByVal subject As String, ByVal body As TextPart) As String
+    Private Shared Function Put(ByVal subject As String, ByVal body As MimeEntity) As String
         Dim m = NewMessage("dave", "carol", subject)
         m.Body = body
         Using c = Imap("carol")
@@ -97,6 +97,18 @@ Public Class WebMailTests
     Public Sub APlainMessageShowsItsLineBreaks()
         Dim uid = Put(Unique("Lines"), New TextPart("plain") With {.Text = "First line" & vbLf & "Second line"})
         Assert.Contains("First line<br>Second line", LogIn("carol").Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+    End Sub
+
+    ' "]]>" ends the CDATA sections the pages build; the plain text is shown as text.
+    <Fact>
+    Public Sub TextHoldingTheCdataEndIsShownQuotedAndFound()
+        Dim word = Unique("Brackets")
+        Dim uid = Put(word & " ]]> end", New TextPart("plain") With {.Text = "a ]]> b <c@d>"})
+        Dim b = LogIn("carol")
+        Assert.Contains("a ]]&gt; b &lt;c@d&gt;", b.Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+        Assert.Equal("Re: " & word & " ]]> end", Field(b.Get("ComposeMail.aspx?option=reply"), "txtSubject"))
+        b.PostBack("RightHeader.aspx", "txtSearch", word)
+        Assert.Contains(word & " ]]&gt; end", b.Get("SearchResults.aspx?search=yes"))
     End Sub
 
     <Fact>

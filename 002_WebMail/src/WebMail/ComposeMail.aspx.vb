@@ -37,13 +37,13 @@ Public Class ComposeMail
         End If
         Dim from, dt, toCstr, cc, contentStr, contentHTML, subjectStr As String
 
-        from = Session("MailFrom")
+        from = Replace(Session("MailFrom"), "]]>", "]]]]><![CDATA[>")
         toCstr = Session("MailTo")
         dt = Session("MailDate")
-        cc = Session("MailCc")
-        subjectStr = Session("MailSubject")
-        contentStr = Session("MailText")
-        contentHTML = Session("MailHTMLText")
+        cc = Replace(Session("MailCc"), "]]>", "]]]]><![CDATA[>")
+        subjectStr = Replace(Session("MailSubject"), "]]>", "]]]]><![CDATA[>")
+        contentStr = Replace(Session("MailText"), "]]>", "]]]]><![CDATA[>")
+        contentHTML = Replace(Session("MailHTMLText"), "]]>", "]]]]><![CDATA[>")
         Dim MailsString As String
         MailsString = "<Mails>" & vbCrLf
 
