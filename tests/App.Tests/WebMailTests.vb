@@ -99,6 +99,16 @@ Public Class WebMailTests
         Assert.Contains("First line<br>Second line", LogIn("carol").Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
     End Sub
 
+    <Fact>
+    Public Sub AMessageWithTwelveAttachmentsListsThemAll()
+        Dim body As New BodyBuilder With {.TextBody = "Twelve files"}
+        For i = 1 To 12
+            body.Attachments.Add("file" & i & ".txt", Text.Encoding.UTF8.GetBytes("file " & i))
+        Next
+        Dim uid = Put(Unique("Files"), body.ToMessageBody())
+        Assert.Contains(">file12.txt<", LogIn("carol").Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+    End Sub
+
     ' "]]>" ends the CDATA sections the pages build; the plain text is shown as text.
     <Fact>
     Public Sub TextHoldingTheCdataEndIsShownQuotedAndFound()

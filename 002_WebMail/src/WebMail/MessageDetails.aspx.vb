@@ -133,8 +133,8 @@ Public Class MessageDetails
                     strMessage2 = strAttachmentSent
                     strTemp2 = strAttachmentsaved
                     lngAttachmentCounter = 0
-                    ReDim arrAttachmentSent(10)
-                    ReDim arrAttachmentSaved(10)
+                    ReDim arrAttachmentSent(UBound(Split(strMessage2, vbTab)))
+                    ReDim arrAttachmentSaved(UBound(Split(strMessage2, vbTab)))
                     strMessage = strMessage & "<Attachments>" & vbCrLf
                     While strMessage2 <> "!"
                         Session("AttachmentsCount") = lngAttachmentCounter
