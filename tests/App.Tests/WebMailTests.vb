@@ -179,6 +179,21 @@ Public Class WebMailTests
     End Sub
 
     <Fact>
+    Public Sub FlagInSearchResultsFlagsEveryChosenMessage()
+        Dim folder = Unique("Found")
+        Dim uids = Fill("carol", folder, 2)
+        Dim b = LogIn("carol")
+        b.PostBack("RightHeader.aspx", "txtSearch", folder)
+        b.Get("SearchResults.aspx?search=yes")
+        Assert.Contains("The messages were marked flagged", b.Get("FlagMessage.aspx?markAs=flagged&search=yes&ctrlArray=" & uids(1) & "," & uids(0)))
+        Using c = Imap("carol")
+            Dim f = c.GetFolder(folder)
+            f.Open(FolderAccess.ReadOnly)
+            Assert.Equal(2, f.Search(SearchQuery.Flagged).Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub QuickAndAdvancedSearchFindAMessageByAWordOfItsSubject()
         Dim word = Unique("Budget")
         Send("dave", "carol", "About the " & word & " plan")

@@ -64,8 +64,8 @@ Public Class FlagMessage
                             IMAP4ServerName.MailBoxName = Ctrl
                             IMAP4ServerName.DataItems = "GetHeader"
                             arr = IMAP4ServerName.UIDFetch
-                            ' On a server error the reason text becomes the whole response and no
-                            ' redirect follows.
+                            ' On a server error the reason text ends the response; no redirect
+                            ' follows unless a store for an earlier hit has set it.
                             If IMAP4ServerName.IsError = 1 Then
                                 Response.Write(IMAP4ServerName.ErrorReason)
                                 Response.End()
@@ -93,9 +93,9 @@ Public Class FlagMessage
                                             ' the parameters are appended with "&". NextCount and
                                             ' BackCount keep the user on the same page of the
                                             ' list.
-                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes")
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes", False)
                                         Else
-                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged")
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged", False)
                                         End If
                                     End If
                                 Else
@@ -113,9 +113,9 @@ Public Class FlagMessage
                                             arr = IMAP4ServerName.UIDStore
                                         End If
                                         If Session("ShowAllMails") = "yes" Then
-                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes")
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes", False)
                                         Else
-                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged")
+                                            Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged", False)
                                         End If
                                     End If
                                 End If
@@ -185,11 +185,11 @@ Public Class FlagMessage
                 End If
             Next
         End If
-        ' This is reached when no store was sent, for example when every message already had the
+        ' This redirects when no store was sent, for example when every message already had the
         ' requested state. The list is then shown without a MarkAs parameter.
-        If Session("ShowAllMails") = "yes" Then
+        If Response.RedirectLocation Is Nothing And Session("ShowAllMails") = "yes" Then
             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&showAllMails=yes")
-        Else
+        ElseIf Response.RedirectLocation Is Nothing Then
             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount"))
         End If
         IMAP4ServerName = Nothing
