@@ -219,6 +219,16 @@ Public Class WebMailTests
     End Sub
 
     <Fact>
+    Public Sub AFolderWithAnAmpersandInItsNameIsListedAndSearched()
+        Dim name = Unique("R&D")
+        Fill("carol", name, 1)
+        Dim b = LogIn("carol")
+        Assert.Contains(name.Replace("&", "&amp;"), b.Get("MailManager.aspx"))
+        b.PostBack("RightHeader.aspx", "txtSearch", name)
+        Assert.Contains(name.Replace("&", "&amp;") & " 1<", b.Get("SearchResults.aspx?search=yes"))
+    End Sub
+
+    <Fact>
     Public Sub CreatingAFolderThatIsThereSaysWhy()
         Dim name = Unique("Twice")
         Dim b = LogIn("carol")

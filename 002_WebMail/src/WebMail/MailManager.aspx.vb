@@ -192,7 +192,7 @@ Public Class MailManager
                 Dim objStatus As Object
                 objStatus = objIMAP.Examine
                 If Not (LCase(objFolder.Name) = System.Configuration.ConfigurationSettings.AppSettings("INBOX")) And Not (objFolder.Name = System.Configuration.ConfigurationSettings.AppSettings("Deleted")) And Not (objFolder.Name = System.Configuration.ConfigurationSettings.AppSettings("Drafts")) And Not (objFolder.Name = System.Configuration.ConfigurationSettings.AppSettings("SentItems")) Then
-                    strFolders = strFolders & "<MailboxName>" & objFolder.Name & "</MailboxName>" & vbCrLf
+                    strFolders = strFolders & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(objFolder.Name)) & "</MailboxName>" & vbCrLf
                     strFolders = strFolders & "<MailsCount>" & objStatus.Exists & "</MailsCount>" & vbCrLf
                 End If
                 strFolders = strFolders & "</Mailbox>" & vbCrLf

@@ -171,7 +171,7 @@ Public Class SearchResults
                             TempString = TempString & "<MailboxName>" & CurrentMailBoxName & "</MailboxName>" & vbCrLf
                         Else
                             TempString = TempString & "<MailboxName>" & _
-                                                                                    objFol1.Name & "</MailboxName>" & vbCrLf
+                                                                                    System.Security.SecurityElement.Escape(CStr(objFol1.Name)) & "</MailboxName>" & vbCrLf
                         End If
                         TempString = TempString & "</MailboxNames>" & vbCrLf
                     Next
@@ -659,7 +659,7 @@ Public Class SearchResults
                             TempString = TempString & "<MailboxName>" & Inbox & "</MailboxName>" & vbCrLf
                         Else
                             TempString = TempString & "<MailboxName>" & _
-                                                objFol1.Name & "</MailboxName>" & vbCrLf
+                                                System.Security.SecurityElement.Escape(CStr(objFol1.Name)) & "</MailboxName>" & vbCrLf
                         End If
                         TempString = TempString & "</MailboxNames>" & vbCrLf
                     Next
