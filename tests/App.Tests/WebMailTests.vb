@@ -27,7 +27,7 @@ Public Class WebMailTests
     End Function
 
     ' A message put straight into carol's INBOX with this body; gives its UID.
-    Private Shared Function Put(ByVal subject As String, ByVal body As TextPart) As String
+    Private Shared Function Put(ByVal subject As String, ByVal body As MimeEntity) As String
         Dim m = NewMessage("dave", "carol", subject)
         m.Body = body
         Using c = Imap("carol")
@@ -100,6 +100,28 @@ Public Class WebMailTests
     End Sub
 
     <Fact>
+    Public Sub AMessageWithTwelveAttachmentsListsThemAll()
+        Dim body As New BodyBuilder With {.TextBody = "Twelve files"}
+        For i = 1 To 12
+            body.Attachments.Add("file" & i & ".txt", Text.Encoding.UTF8.GetBytes("file " & i))
+        Next
+        Dim uid = Put(Unique("Files"), body.ToMessageBody())
+        Assert.Contains(">file12.txt<", LogIn("carol").Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+    End Sub
+
+    ' "]]>" ends the CDATA sections the pages build; the plain text is shown as text.
+    <Fact>
+    Public Sub TextHoldingTheCdataEndIsShownQuotedAndFound()
+        Dim word = Unique("Brackets")
+        Dim uid = Put(word & " ]]> end", New TextPart("plain") With {.Text = "a ]]> b <c@d>"})
+        Dim b = LogIn("carol")
+        Assert.Contains("a ]]&gt; b &lt;c@d&gt;", b.Get("MessageDetails.aspx?UID=" & uid & "&MailboxName=INBOX"))
+        Assert.Equal("Re: " & word & " ]]> end", Field(b.Get("ComposeMail.aspx?option=reply"), "txtSubject"))
+        b.PostBack("RightHeader.aspx", "txtSearch", word)
+        Assert.Contains(word & " ]]&gt; end", b.Get("SearchResults.aspx?search=yes"))
+    End Sub
+
+    <Fact>
     Public Sub AReplyQuotesTheMessageShownNotTheOneReadBefore()
         Dim plain = Unique("Plain"), html = Unique("Html")
         Dim plainUid = Put(plain, New TextPart("plain") With {.Text = "Body of " & plain})
@@ -157,6 +179,21 @@ Public Class WebMailTests
     End Sub
 
     <Fact>
+    Public Sub FlagInSearchResultsFlagsEveryChosenMessage()
+        Dim folder = Unique("Found")
+        Dim uids = Fill("carol", folder, 2)
+        Dim b = LogIn("carol")
+        b.PostBack("RightHeader.aspx", "txtSearch", folder)
+        b.Get("SearchResults.aspx?search=yes")
+        Assert.Contains("The messages were marked flagged", b.Get("FlagMessage.aspx?markAs=flagged&search=yes&ctrlArray=" & uids(1) & "," & uids(0)))
+        Using c = Imap("carol")
+            Dim f = c.GetFolder(folder)
+            f.Open(FolderAccess.ReadOnly)
+            Assert.Equal(2, f.Search(SearchQuery.Flagged).Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub QuickAndAdvancedSearchFindAMessageByAWordOfItsSubject()
         Dim word = Unique("Budget")
         Send("dave", "carol", "About the " & word & " plan")
@@ -179,6 +216,16 @@ Public Class WebMailTests
         Assert.Contains(renamed, Folders("carol"))
         Assert.Contains("The folder was deleted", b.PostBack("MailManager.aspx", "txtHiddenDeleteFolderName", renamed))
         Assert.DoesNotContain(renamed, Folders("carol"))
+    End Sub
+
+    <Fact>
+    Public Sub AFolderWithAnAmpersandInItsNameIsListedAndSearched()
+        Dim name = Unique("R&D")
+        Fill("carol", name, 1)
+        Dim b = LogIn("carol")
+        Assert.Contains(name.Replace("&", "&amp;"), b.Get("MailManager.aspx"))
+        b.PostBack("RightHeader.aspx", "txtSearch", name)
+        Assert.Contains(name.Replace("&", "&amp;") & " 1<", b.Get("SearchResults.aspx?search=yes"))
     End Sub
 
     <Fact>
