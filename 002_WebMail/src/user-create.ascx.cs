@@ -98,7 +98,7 @@ public class user_create : UserControl
 			if (!(AdminPanelUtils.IsSuperAdmin(Page.Session, ((DefaultPage)Page).Settings) ||
 				Subadmin.IsSubadminDomain(Int32.Parse(Session["AdminID"].ToString()), Domain.ID)))
 			{
-				return false;
+				throw new WebMailException("You have no rights to create users in this domain.");
 			}
 
 			if (licensesNumber > 0 && usersNumber >= licensesNumber) 
@@ -153,7 +153,19 @@ public class user_create : UserControl
 			}
 			if (_isWebMailExist)
 			{
-				isLimited = AddWebmailUser(selValDomain.Name, txtXmailLogin.Value, password, MailingList);
+				try
+				{
+					isLimited = AddWebmailUser(selValDomain.Name, txtXmailLogin.Value, password, MailingList);
+				}
+				catch
+				{
+					// the mail server user added above is removed again
+					if (_isServerExist)
+					{
+						XMUser.DeleteUser(selValDomain.Name, txtXmailLogin.Value);
+					}
+					throw;
+				}
 				if (isLimited)
 				{
 					XMUser.DeleteUser(selValDomain.Name, txtXmailLogin.Value);

@@ -85,6 +85,16 @@ namespace WebMail.Tests
 		}
 
 		[Fact]
+		public void List_SearchOverThreePages_ShowsTheLastPage()
+		{
+			long id = TestData.Sql("INSERT INTO awm_domains (name, settings_mail_protocol) VALUES ('many.test', 1)");
+			for (int i = 1; i <= 45; i++) AddAccount(string.Format("m{0:00}@many.test", i), id);
+			string html = Act(Users, Act(Users, _site.Get(Users), "select", "wm_many.test"), "search", "many");
+			Assert.Contains("m45@many.test", _site.PostBack(Users, html, "Users$userMngtID$HFPageInfo", "3"));
+			Assert.Contains("Page 3 of 3", _site.Get(Users));
+		}
+
+		[Fact]
 		public void CreateInAMailServerDomain_AddsTheServerUserAndTheAccount()
 		{
 			Act(Users, _site.Get(Users), "select", "xma_localhost");
@@ -94,6 +104,30 @@ namespace WebMail.Tests
 			Assert.Contains("zoe@localhost", html);
 			Assert.Contains("\"localhost\"\t\"zoe\"\t", File.ReadAllText(_mailUsers));
 			Assert.Equal(_site.LocalhostId, Convert.ToInt64(TestData.Scalar("SELECT id_domain FROM awm_accounts WHERE email = 'zoe@localhost' AND mail_protocol = 2 AND mail_inc_pass = 'zoepw'")));
+		}
+
+		[Fact]
+		public void CreateInAMailServerDomain_FailedOrRefusedAccount_RemovesTheServerUserAgain()
+		{
+			string admin = "default.aspx?plugin=Server&mode=admin";
+			Submit(admin, _site.Get("adminpanel/" + admin), "btnAddAcct", "textAdmName", "ned", "textAdmPassword", "nedpw");
+			Act(Users, _site.Get(Users), "select", "xma_localhost");
+			string html = Submit("default.aspx?mode=new", _site.Get("adminpanel/default.aspx?mode=new"), "SubmitButton",
+				"txtXmailLogin", "pat", "txtXmailPassword", new string('p', 300));
+			Assert.StartsWith("Failed to create new user account.", Message(html));
+			Assert.DoesNotContain("\"pat\"", File.ReadAllText(_mailUsers));
+
+			// a subadmin of localhost (also a control account) loses the domain while the form is open
+			long ned = TestData.Sql("INSERT INTO awm_subadmins (login, password) VALUES ('ned', MD5('nedpw'))");
+			TestData.Sql("INSERT INTO awm_subadmin_domains (id_admin, id_domain) VALUES (@a, @d)", "@a", ned, "@d", _site.LocalhostId);
+			_site.NewSession();
+			AdminPanelTests.LogIn(_site, "adminpanel/default.aspx", "ned", "nedpw");
+			Act(Users, _site.Get(Users), "select", "xma_localhost");
+			string form = _site.Get("adminpanel/default.aspx?mode=new");
+			TestData.Sql("DELETE FROM awm_subadmin_domains WHERE id_admin = " + ned);
+			html = Submit("default.aspx?mode=new", form, "SubmitButton", "txtXmailLogin", "nell", "txtXmailPassword", "n");
+			Assert.StartsWith("Failed to create new user account.", Message(html));
+			Assert.DoesNotContain("\"nell\"", File.ReadAllText(_mailUsers));
 		}
 
 		[Fact]
