@@ -176,7 +176,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
                         domains.Add(item.Value);
                     }
                 }
-                WebMail.Subadmin.Update(sID, textSubAdminLogin.Value, AdminPanelUtils.EncryptPassword(pass), textDescription.Value,domains);
+                WebMail.Subadmin.Update(sID, textSubAdminLogin.Value, pass == textSubAdminPassword.Text ? AdminPanelUtils.EncryptPassword(pass) : pass, textDescription.Value,domains);
 			}
 			else
 			{
@@ -188,6 +188,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
 		{
 			WebMail.Log.WriteException(EX);
 			AdminPanelUtils.SetPageErrorMessage(this.Page, (EX.InnerException != null ? EX.InnerException.Message : EX.Message));
+			return;
 		}
 
 
@@ -216,6 +217,11 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
                 {
                     WebMail.Subadmin.Create(textSubAdminLogin.Value, AdminPanelUtils.EncryptPassword(textSubAdminPassword.Text), textDescription.Value,domains);
                 }
+                else
+                {
+                    AdminPanelUtils.SetPageErrorMessage(this.Page, "Select at least one domain.");
+                    return;
+                }
             }
             else
             {
@@ -229,6 +235,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
 		{
             WebMail.Log.WriteException(ex);
 			AdminPanelUtils.SetPageErrorMessage(this.Page, (ex.InnerException != null ? ex.InnerException.Message : ex.Message));
+			return;
 		}
 
         AdminPanelUtils.SetPageReportMessage(this.Page, "Subadmin saved successfully.");
