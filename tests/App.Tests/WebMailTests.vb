@@ -242,9 +242,9 @@ Public Class WebMailTests
     Public Sub AContactIsAddedShownAndRemoved()
         Dim email = Unique("ann") & "@example.test"
         Dim b = LogIn("carol")
-        Assert.Contains("The contact was added", b.PostBack("MailManager.aspx", "txtFirstName", "Ann", "txtLastName", "Lee", "txtPrimaryEmail", email, "txtCompany", "Acme"))
+        Assert.Contains("The contact was added", b.PostBack("MailManager.aspx", "txtFirstName", "Ann", "txtLastName", "Lee", "txtPrimaryEmail", email, "txtCompany", "Acme Phone and Fax"))
         Assert.Contains(email, IO.File.ReadAllText(site.Root & "/AddressBook/carol@localhost.xml"))
-        Assert.Matches("Company</td>\s*<td>Acme</td>", b.Get("MailManager.aspx?email=" & email))
+        Assert.Matches("Company</td>\s*<td>Acme Phone and Fax</td>", b.Get("MailManager.aspx?email=" & email))
         Assert.Contains("The contact was removed", b.Get("MailManager.aspx?option=remove&email=" & email))
         Assert.DoesNotContain(email, b.Get("MailManager.aspx"))
     End Sub

@@ -425,17 +425,17 @@ Public Class MailManager
                 For Each contactNode In nodeList
                     If (contactNode.Attributes.GetNamedItem("id").Value = ContactEmail) Then
                         DesiredNode = "<RequiredContact>" & vbCrLf
-                        XmlOutput = Replace(contactNode.InnerXml, "FirstName", "ReqFirstName")
-                        XmlOutput = Replace(XmlOutput, "LastName", "ReqLastName")
-                        XmlOutput = Replace(XmlOutput, "PrimaryEmail", "ReqPrimaryEmail")
-                        XmlOutput = Replace(XmlOutput, "Address", "ReqAddress")
-                        XmlOutput = Replace(XmlOutput, "Company", "ReqCompany")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(contactNode.InnerXml, "(</?)FirstName", "$1ReqFirstName")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)LastName", "$1ReqLastName")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)PrimaryEmail", "$1ReqPrimaryEmail")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Address", "$1ReqAddress")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Company", "$1ReqCompany")
                         XmlOutput = Replace(XmlOutput, "<Email>", "<ReqEmail>")
                         XmlOutput = Replace(XmlOutput, "</Email>", "</ReqEmail>")
-                        XmlOutput = Replace(XmlOutput, "Phone", "ReqPhone")
-                        XmlOutput = Replace(XmlOutput, "Mobile", "ReqMobile")
-                        XmlOutput = Replace(XmlOutput, "Pager", "ReqPager")
-                        XmlOutput = Replace(XmlOutput, "Fax", "ReqFax")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Phone", "$1ReqPhone")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Mobile", "$1ReqMobile")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Pager", "$1ReqPager")
+                        XmlOutput = System.Text.RegularExpressions.Regex.Replace(XmlOutput, "(</?)Fax", "$1ReqFax")
                         DesiredNode = DesiredNode & XmlOutput & vbCrLf
                         DesiredNode = DesiredNode & "</RequiredContact>"
                     End If

@@ -375,11 +375,10 @@ Public Class ShowMails
 
                     Dim datestring As String = Mail.Date
                     If datestring.Length() <> 0 Then
-                        ' Keeps only the text before the time. For a value shaped "<day> <month>
-                        ' <year> hh:mm:ss <zone>", the index of the first colon minus 3 drops the
-                        ' space and the two-digit hour. A value with no colon gives a negative
-                        ' length, and Substring throws.
-                        datestring = datestring.Substring(0, datestring.IndexOf(":") - 3)
+                        ' Keeps only the text before the time: for a value shaped "<day> <month>
+                        ' <year> h:mm:ss <zone>" it ends at the space before the hour. A value with
+                        ' no time is kept whole.
+                        If datestring.IndexOf(":") > 0 Then datestring = datestring.Substring(0, datestring.LastIndexOf(" ", datestring.IndexOf(":")))
                         Dim myDateTime As DateTime = Convert.ToDateTime(datestring)
                         datestring = myDateTime.ToString("dd MMM, yyyy")
                     End If
