@@ -195,8 +195,8 @@ public class database_settings : System.Web.UI.UserControl
 		txtAccessFile.Value = Request[txtAccessFile.UniqueID] ?? defaultSettings.DbPathToMdb;
 		odbcConnectionString.Value = Request[odbcConnectionString.UniqueID] ?? defaultSettings.DbCustomConnectionString;
 
-		useCS.Checked = Request[useCS.UniqueID] != null || defaultSettings.UseCustomConnectionString;
-		useDSN.Checked = Request[useDSN.UniqueID] != null || defaultSettings.UseDSN;
+		useCS.Checked = Request[useCS.UniqueID] != null;
+		useDSN.Checked = Request[useDSN.UniqueID] != null;
 
 
 		Session["TrySqlPassword"] = txtSqlPassword.Text;

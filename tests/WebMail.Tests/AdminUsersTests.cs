@@ -198,6 +198,7 @@ namespace WebMail.Tests
 			html = Submit(edit, _site.Get("adminpanel/" + edit), "SaveButton", "textDescription", "Renamed");
 			Assert.Equal("Subadmin saved successfully.", Message(html));
 			Assert.Contains("Renamed", Act(Subadmins, html, "search", "Ren"));
+			Assert.Equal("Data too long for column 'description' at row 1", Message(Submit(edit, _site.Get("adminpanel/" + edit), "SaveButton", "textDescription", new string('d', 300))));
 
 			_site.NewSession();
 			html = AdminPanelTests.LogIn(_site, "adminpanel/default.aspx", "subuser", "subpw");

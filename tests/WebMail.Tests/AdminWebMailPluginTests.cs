@@ -83,6 +83,18 @@ namespace WebMail.Tests
 			Submit(path, html, "submit_btn", "txtSqlSrc", "localhost");
 			Assert.Contains("<DbHost>localhost</DbHost>", File.ReadAllText(_settingsFile));
 			Submit(path, html, "submit_btn", "txtSqlSrc", "127.0.0.1");
+
+			string settings = File.ReadAllText(_settingsFile);
+			File.WriteAllText(_settingsFile, settings.Replace("</Common>", "<UseCustomConnectionString>True</UseCustomConnectionString><DbCustomConnectionString>Server=127.0.0.1;Uid=nobody</DbCustomConnectionString></Common>"));
+			try
+			{
+				html = Regex.Replace(_site.Get(path), "<input [^>]*useCS\"[^>]*>", m => m.Value.Replace(" checked=\"checked\"", ""));
+				Assert.Equal("Connect successful!", Message(Submit(path, html, "test_btn")));
+			}
+			finally
+			{
+				File.WriteAllText(_settingsFile, settings);
+			}
 		}
 
 		[Fact]

@@ -53,23 +53,26 @@ namespace WebMail.adminpanel.modules.Users
             Page.Form.Attributes["autocomplete"] = "off";
 
             Domain objDomain = new Domain();
-            txtIncomingMailHost.Value = objDomain.MailIncomingHost;
-            txtIncomingMailPort.Value = objDomain.MailIncomingPort.ToString();
-            chIncomingUseSSL.Checked = objDomain.MailIncomingUseSSL;
-            txtOutgoingMailHost.Value = objDomain.MailOutgoingHost;
-            txtOutgoingMailPort.Value = objDomain.MailOutgoingPort.ToString();
-            chOutgoingUseSSL.Checked = objDomain.MailOutgoingUseSSL;
-            if (objDomain.MailOutgoingAuthentication == SMTPAuthType.AuthCurrentUser)
+            if (!Page.IsPostBack)
             {
-                chOutgoingAuth.Checked = true;
-            }
-            if (objDomain.MailIncomingProtocol == IncomingMailProtocol.Imap4)
-            {
-                selIncomingMailProtocol.Items[0].Selected = true;
-            }
-            else if (objDomain.MailIncomingProtocol == IncomingMailProtocol.Pop3)
-            {
-                selIncomingMailProtocol.Items[1].Selected = true;
+                txtIncomingMailHost.Value = objDomain.MailIncomingHost;
+                txtIncomingMailPort.Value = objDomain.MailIncomingPort.ToString();
+                chIncomingUseSSL.Checked = objDomain.MailIncomingUseSSL;
+                txtOutgoingMailHost.Value = objDomain.MailOutgoingHost;
+                txtOutgoingMailPort.Value = objDomain.MailOutgoingPort.ToString();
+                chOutgoingUseSSL.Checked = objDomain.MailOutgoingUseSSL;
+                if (objDomain.MailOutgoingAuthentication == SMTPAuthType.AuthCurrentUser)
+                {
+                    chOutgoingAuth.Checked = true;
+                }
+                if (objDomain.MailIncomingProtocol == IncomingMailProtocol.Imap4)
+                {
+                    selIncomingMailProtocol.Items[0].Selected = true;
+                }
+                else if (objDomain.MailIncomingProtocol == IncomingMailProtocol.Pop3)
+                {
+                    selIncomingMailProtocol.Items[1].Selected = true;
+                }
             }
 
             if (!Page.IsPostBack)
@@ -80,7 +83,7 @@ namespace WebMail.adminpanel.modules.Users
 
         protected bool CreateUser(int id_domain, string email, string login, string password, bool mlist, IncomingMailProtocol mail_incoming_protocol, string mail_incoming_host, int mail_incoming_port, string mail_outgoing_host, string mail_outgoing_login, string mail_outgoing_password, int mail_outgoing_port, SMTPAuthType mail_outgoing_authentication)
         {
-            Domain domain = new Domain();
+            Domain domain = (id_domain > 0) ? Domain.GetDomain(id_domain) : new Domain();
             Settings settings = new SettingsCreator().Create();
             if (domain != null)
             {
@@ -154,8 +157,9 @@ namespace WebMail.adminpanel.modules.Users
                     protocol = IncomingMailProtocol.Pop3;
                 }
                     
+                Domain selected = Domain.LoadFromDb(AdminPanelUtils.ParseSelectedValue(_selectedDomain).Name);
                 bCreated = CreateUser(
-                    0, 
+                    (selected != null) ? selected.ID : 0, 
                     txtNewEmail.Value, txtIncomingMailLogin.Value, password, MailingList,
                     protocol, txtIncomingMailHost.Value, int.Parse(txtIncomingMailPort.Value),
                     txtOutgoingMailHost.Value, txtOutgoingMailLogin.Value, txtOutgoingMailPassword.Value,
