@@ -275,15 +275,23 @@ namespace Calendar_NET
 					if (weekDays[x] == 1) weekDaysList.Add(x);
 				}
 
-				// Stays 0 when the start day is not flagged, so the walk begins at the earliest
-				// flagged day.
-				int ind = 0;
+				int ind = -1;
 				for (int i = 0; i < weekDaysList.Count; i++)
 					if (startDayOfWeek == weekDaysList[i])
 					{
 						ind = i;
 						break;
 					}
+				// A start on a day that is not flagged is the first occurrence: the walk goes on
+				// from the next flagged day (in the week the interval names after Saturday), with
+				// one occurrence fewer.
+				if (ind < 0 && weekDaysList.Count > 0 && repeat_num > 1)
+				{
+					ind = weekDaysList.FindIndex(day => day > startDayOfWeek);
+					res = res.AddDays((ind < 0) ? 7 * repeat_order - startDayOfWeek + weekDaysList[0] : weekDaysList[ind] - startDayOfWeek);
+					ind = Math.Max(ind, 0);
+					repeat_num--;
+				}
 
 				int lenSum = 0;
 				if (weekDaysList.Count > 1 && repeat_num > 1)

@@ -358,10 +358,13 @@ namespace WebMailPro
 			ArrayList allFilesList = new ArrayList();
 			string[] foldersList = GetMailBoxFolders(maildirPath);
 
-			foreach(string tmpFolder in foldersList)
+			if(foldersList != null)
 			{
-				DirectoryInfo tmpDirInfo = new DirectoryInfo(tmpFolder);
-				allFilesList.AddRange(tmpDirInfo.GetFiles());
+				foreach(string tmpFolder in foldersList)
+				{
+					DirectoryInfo tmpDirInfo = new DirectoryInfo(tmpFolder);
+					allFilesList.AddRange(tmpDirInfo.GetFiles());
+				}
 			}
 
 			FileInfo[] fileList = (FileInfo[])allFilesList.ToArray(typeof(FileInfo));
