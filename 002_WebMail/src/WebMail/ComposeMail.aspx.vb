@@ -37,13 +37,13 @@ Public Class ComposeMail
         End If
         Dim from, dt, toCstr, cc, contentStr, contentHTML, subjectStr As String
 
-        from = Replace(Session("MailFrom"), "]]>", "]]]]><![CDATA[>")
+        from = CDataText(Session("MailFrom"))
         toCstr = Session("MailTo")
         dt = Session("MailDate")
-        cc = Replace(Session("MailCc"), "]]>", "]]]]><![CDATA[>")
-        subjectStr = Replace(Session("MailSubject"), "]]>", "]]]]><![CDATA[>")
-        contentStr = Replace(Session("MailText"), "]]>", "]]]]><![CDATA[>")
-        contentHTML = Replace(Session("MailHTMLText"), "]]>", "]]]]><![CDATA[>")
+        cc = CDataText(Session("MailCc"))
+        subjectStr = CDataText(Session("MailSubject"))
+        contentStr = CDataText(Session("MailText"))
+        contentHTML = CDataText(Session("MailHTMLText"))
         Dim MailsString As String
         MailsString = "<Mails>" & vbCrLf
 

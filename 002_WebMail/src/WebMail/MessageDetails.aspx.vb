@@ -120,15 +120,15 @@ Public Class MessageDetails
                     Else
                         strMessage = strMessage & "<Flagged>no</Flagged>" & vbCrLf
                     End If
-                    strMessage = strMessage & "<From><![CDATA[" & Replace(objElement.From, "]]>", "]]]]><![CDATA[>") & "]]></From>" & vbCrLf
-                    strMessage = strMessage & "<To><![CDATA[" & Replace(objElement.To, "]]>", "]]]]><![CDATA[>") & "]]></To>" & vbCrLf
-                    strMessage = strMessage & "<Cc><![CDATA[" & Replace(objElement.Cc, "]]>", "]]]]><![CDATA[>") & "]]></Cc>" & vbCrLf
+                    strMessage = strMessage & "<From><![CDATA[" & CDataText(objElement.From) & "]]></From>" & vbCrLf
+                    strMessage = strMessage & "<To><![CDATA[" & CDataText(objElement.To) & "]]></To>" & vbCrLf
+                    strMessage = strMessage & "<Cc><![CDATA[" & CDataText(objElement.Cc) & "]]></Cc>" & vbCrLf
                     encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
                     encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
                     asciiBytes = encoding2.GetBytes(objElement.Subject)
                     strstring = encoding1.GetString(asciiBytes)
                     Session("MailSubject") = strstring
-                    strMessage = strMessage & "<Subject><![CDATA[" & Replace(strstring, "]]>", "]]]]><![CDATA[>") & "]]></Subject>" & vbCrLf
+                    strMessage = strMessage & "<Subject><![CDATA[" & CDataText(strstring) & "]]></Subject>" & vbCrLf
 
                     strMessage2 = strAttachmentSent
                     strTemp2 = strAttachmentsaved
@@ -165,7 +165,7 @@ Public Class MessageDetails
                     strMessage = strMessage & "<MessageID><![CDATA[" & objElement.MessageID & "]]></MessageID>" & vbCrLf
                     strMessage = strMessage & "<MessageNo><![CDATA[" & objElement.MessageNo & "]]></MessageNo>" & vbCrLf
                     Session("MessageNo") = objElement.MessageNo
-                    strMessage = strMessage & "<ReplyTo><![CDATA[" & Replace(objElement.ReplyTo, "]]>", "]]]]><![CDATA[>") & "]]></ReplyTo>" & vbCrLf
+                    strMessage = strMessage & "<ReplyTo><![CDATA[" & CDataText(objElement.ReplyTo) & "]]></ReplyTo>" & vbCrLf
                     strMessage = strMessage & "<UID><![CDATA[" & objElement.UID & "]]></UID>" & vbCrLf
                     Session("MessageUID") = objElement.UID
                     strMessage = strMessage & "<InternalDate><![CDATA[" & objElement.InternalDate & "]]></InternalDate>" & vbCrLf
@@ -182,7 +182,7 @@ Public Class MessageDetails
                     For Each objHeaderField In objHeaderFields
                         strMessage = strMessage & "<ExtraHeaders>" & vbCrLf
                         strMessage = strMessage & "<Name><![CDATA[" & objHeaderField.Name & "]]></Name>" & vbCrLf
-                        strMessage = strMessage & "<Value><![CDATA[" & Replace(objHeaderField.Value, "]]>", "]]]]><![CDATA[>") & "]]></Value>" & vbCrLf
+                        strMessage = strMessage & "<Value><![CDATA[" & CDataText(objHeaderField.Value) & "]]></Value>" & vbCrLf
                         strMessage = strMessage & "</ExtraHeaders>" & vbCrLf
                     Next
                     If objElement.HTMLText = "" Then
@@ -200,7 +200,7 @@ Public Class MessageDetails
                         encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
                         asciiBytes = encoding2.GetBytes(objElement.HTMLText)
                         strstring = encoding1.GetString(asciiBytes)
-                        strMessage = strMessage & "<MessageBody><![CDATA[" & Replace(strstring, "]]>", "]]]]><![CDATA[>") & "]]></MessageBody>" & vbCrLf
+                        strMessage = strMessage & "<MessageBody><![CDATA[" & CDataText(strstring) & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailHTMLText") = strstring
                         Session("MailText") = ""

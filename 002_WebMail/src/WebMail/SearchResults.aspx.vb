@@ -248,7 +248,7 @@ Public Class SearchResults
                                             End If
                                             TempString = TempString & "<Priority><![CDATA[" & X.Priority & "]]></Priority>" & vbCrLf
                                             TempString = TempString & "<CheckBox><![CDATA[<input type='checkbox' id='myCheck' name='myCheck' value=" & X.UID & " />]]></CheckBox>" & vbCrLf
-                                            TempString = TempString & "<From><![CDATA[" & Replace(X.From, "]]>", "]]]]><![CDATA[>") & "]]></From>" & vbCrLf
+                                            TempString = TempString & "<From><![CDATA[" & CDataText(X.From) & "]]></From>" & vbCrLf
                                             Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                             EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                             bytes = EncodingWIN1252.GetBytes(X.subject)
@@ -265,7 +265,7 @@ Public Class SearchResults
                                                 Date_Renamed = Left(Date_Renamed, 15)
                                             End If
                                             TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
-                                            TempString = TempString & "<Subject><![CDATA[" & Replace(ShortSubject, "]]>", "]]]]><![CDATA[>") & "]]></Subject>" & vbCrLf
+                                            TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                             TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                             TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                             If InStr(UCase(X.Flags), "\SEEN") = 0 Then
@@ -356,7 +356,7 @@ Public Class SearchResults
                                     End If
                                     TempString = TempString & "<Priority><![CDATA[" & X.Priority & "]]></Priority>" & vbCrLf
                                     TempString = TempString & "<CheckBox><![CDATA[<input type='checkbox' id='myCheck' name='myCheck' value=" & X.UID & " />]]></CheckBox>" & vbCrLf
-                                    TempString = TempString & "<From><![CDATA[" & Replace(X.From, "]]>", "]]]]><![CDATA[>") & "]]></From>" & vbCrLf
+                                    TempString = TempString & "<From><![CDATA[" & CDataText(X.From) & "]]></From>" & vbCrLf
                                     Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                     EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                     bytes = EncodingWIN1252.GetBytes(X.subject)
@@ -373,7 +373,7 @@ Public Class SearchResults
                                         Date_Renamed = Left(Date_Renamed, 15)
                                     End If
                                     TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
-                                    TempString = TempString & "<Subject><![CDATA[" & Replace(Subject, "]]>", "]]]]><![CDATA[>") & "]]></Subject>" & vbCrLf
+                                    TempString = TempString & "<Subject><![CDATA[" & CDataText(Subject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
@@ -596,7 +596,7 @@ Public Class SearchResults
                                     End If
                                     TempString = TempString & "<Priority><![CDATA[" & X.Priority & "]]></Priority>" & vbCrLf
                                     TempString = TempString & "<CheckBox><![CDATA[<input type='checkbox' id='myCheck' name='myCheck' value=" & X.UID & " />]]></CheckBox>" & vbCrLf
-                                    TempString = TempString & "<From><![CDATA[" & Replace(X.From, "]]>", "]]]]><![CDATA[>") & "]]></From>" & vbCrLf
+                                    TempString = TempString & "<From><![CDATA[" & CDataText(X.From) & "]]></From>" & vbCrLf
                                     Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                     EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                     bytes = EncodingWIN1252.GetBytes(X.subject)
@@ -613,7 +613,7 @@ Public Class SearchResults
                                         Date_Renamed = Left(Date_Renamed, 15)
                                     End If
                                     TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
-                                    TempString = TempString & "<Subject><![CDATA[" & Replace(ShortSubject, "]]>", "]]]]><![CDATA[>") & "]]></Subject>" & vbCrLf
+                                    TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
