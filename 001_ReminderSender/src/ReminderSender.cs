@@ -120,10 +120,9 @@ namespace ReminderSender
 			{
 				int currentUserId = Convert.ToInt32(item["user_id"]);
 
-				int offSetMinutes = 0;
+				int offsetSeconds = 0;
 
 				string offset = string.Empty;
-				string name = string.Empty;
 				DataTable usersData = helper.Select("acal_users_data", "user_id", currentUserId.ToString());
 				if (usersData.Rows.Count > 0 && usersData.Rows[0]["timezone"].ToString() != string.Empty && timeZones[int.Parse(usersData.Rows[0]["timezone"].ToString())]!=null)
 				{
@@ -131,23 +130,21 @@ namespace ReminderSender
 				    if (timeZones[timezone] != null)
 					{
 						offset = timeZones[timezone].Offset;
-						name = timeZones[timezone].Name;
 						string[] offsetParts = offset.Split(':');
 						if (offsetParts.Length > 1)
-							offSetMinutes = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
-						else offSetMinutes = 0;
+							offsetSeconds = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
+						else offsetSeconds = 0;
 					}
 				}
 
 				if (offset == string.Empty)
 				{
 					WebMail.Settings settings = helper.GetSettings();
-					offset = timeZones[(int)settings.Common.DefaultTimeZone].Offset;
-					name = timeZones[(int)settings.Common.DefaultTimeZone].Name;
+					offset = timeZones[settings.Common.DefaultTimeZone].Offset;
 					string[] offsetParts = offset.Split(':');
 					if (offsetParts.Length > 1)
-						offSetMinutes = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
-					else offSetMinutes = 0;
+						offsetSeconds = (int)TimeSpan.Parse(offset.TrimStart('+'), CultureInfo.InvariantCulture).TotalSeconds;
+					else offsetSeconds = 0;
 				}
 			    
 
@@ -176,16 +173,16 @@ namespace ReminderSender
 					int remindOffset = Convert.ToInt32(item["remind_offset"]);
 					if (GetRepeatEventOccurence(item, repeatItem, intervalStart, intervalEnd, remindOffset, ref reminderTime, ref eventTimeFrom, exclusions)) needSendNotification = true;
 					
-					foreach (DataRow exlusion in exclusions.Rows)
+					foreach (DataRow exclusion in exclusions.Rows)
 					{
-						DateTime timeFromExclusion = Convert.ToDateTime(exlusion["event_timefrom"]).AddSeconds(-remindOffset);
-						if (!Convert.ToBoolean(exlusion["is_deleted"]) && intervalStart <= timeFromExclusion && timeFromExclusion <= intervalEnd)
+						DateTime timeFromExclusion = Convert.ToDateTime(exclusion["event_timefrom"]).AddSeconds(-remindOffset);
+						if (!Convert.ToBoolean(exclusion["is_deleted"]) && intervalStart <= timeFromExclusion && timeFromExclusion <= intervalEnd)
 						{
 							reminderTime = timeFromExclusion;
-							eventTimeFrom = Convert.ToDateTime(exlusion["event_timefrom"]);
+							eventTimeFrom = Convert.ToDateTime(exclusion["event_timefrom"]);
 							needSendNotification = true;
-							eventName = Utils.ConvertFromDBString(null, exlusion["event_name"].ToString());
-							eventText = Utils.ConvertFromDBString(null, exlusion["event_text"].ToString());
+							eventName = Utils.ConvertFromDBString(null, exclusion["event_name"].ToString());
+							eventText = Utils.ConvertFromDBString(null, exclusion["event_text"].ToString());
 						}
 					}
 
@@ -209,7 +206,7 @@ namespace ReminderSender
 				Console.WriteLine("reminderTime\t=" + reminderTime.ToString());
 				Console.WriteLine("reminderHigh\t=" + reminderHigh.ToString());
 
-				Console.WriteLine("Now()\t\t=" + DateTime.Now.AddSeconds(- offSetMinutes));
+				Console.WriteLine("Now()\t\t=" + DateTime.Now.AddSeconds(- offsetSeconds));
 
 				Console.WriteLine("proceeding to send notification");
 
@@ -221,7 +218,7 @@ namespace ReminderSender
 				int accountId = helper.SelectFirstDefaultAccountId(currentUserId);
 				if (accountId == -1) continue;
 
-				DateTime date = eventTimeFrom.AddSeconds(offSetMinutes);
+				DateTime date = eventTimeFrom.AddSeconds(offsetSeconds);
 
 				Console.WriteLine( "sending for date " + eventTimeFrom.ToString());
 				
@@ -393,10 +390,9 @@ namespace ReminderSender
 
 		private bool GetRepeatEventOccurence(DataRow eventDataRow, DataRow repeatDataRow, DateTime intervalFrom, DateTime intervalEnd, int offset, ref DateTime reminderTime, ref DateTime eventStartTime, DataTable exclusions)
 		{
-			DateTime timeFrom = Convert.ToDateTime(eventDataRow["event_timefrom"]);
-			DateTime startDate = timeFrom.AddSeconds(-offset);
-			DateTime firstStartDate = startDate;
 			DateTime currentEventDate = Convert.ToDateTime(eventDataRow["event_timefrom"]);
+			DateTime startDate = currentEventDate.AddSeconds(-offset);
+			DateTime firstStartDate = startDate;
 
 			bool repeatEnd = Convert.ToBoolean(repeatDataRow["repeat_end"]);
 			int repeatOrder = Convert.ToInt32(repeatDataRow["repeat_order"]);
@@ -424,15 +420,13 @@ namespace ReminderSender
             	Convert.ToBoolean(repeatDataRow["sat"]) };
 			int[] weekDays = new int[7];
 			DateTime[] newdates = new DateTime[7];
-			DateTime[] currentDates = new DateTime[7];
-			int currentDayNumber = (int)timeFrom.DayOfWeek;
+			int currentDayNumber = (int)currentEventDate.DayOfWeek;
 			for (int i = 0, j = 0; i < weekDay.Length; i++)
 			{
 				if (weekDay[i])
 				{
 					weekDays[j] = i;
 					newdates[j] = startDate.AddDays(i - currentDayNumber);
-					currentDates[j] = currentEventDate.AddDays(i - currentDayNumber);
 					j++;
 				}
 			}
@@ -495,9 +489,7 @@ namespace ReminderSender
 							currentWeekDayIndex = 0;
 							currentWeekOffset++;
 						}
-						DateTime dd = newdates[currentWeekDayIndex];
-						DateTime cc = currentDates[currentWeekDayIndex];
-						nextDate = dd.AddDays(7 * repeatOrder * currentWeekOffset);
+						nextDate = newdates[currentWeekDayIndex].AddDays(7 * repeatOrder * currentWeekOffset);
 						break;
 
 					case (int)Periods.Month:
@@ -527,24 +519,17 @@ namespace ReminderSender
 
 							if (repeatPeriod == (int)Periods.Month)
 							{
-								DateTime TimeFromFirstMonthDay = new DateTime(firstStartDate.Year, firstStartDate.Month, 1, firstStartDate.Hour, firstStartDate.Minute, firstStartDate.Second);
+								DateTime TimeFromFirstMonthDay = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
 								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay.AddMonths(counter * repeatOrder);
-								DateTime TimeFromFirstMonthDay1 = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
-								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1.AddMonths(counter * repeatOrder);
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod1, weekNumber, weekDays[0]).AddSeconds(-offset);
+								nextDate = GetDateInMonth(monthAfterRepeatPeriod, weekNumber, weekDays[0]).AddSeconds(-offset);
 
 							}
 							else
 							{
-								DateTime TimeFromFirstMonthDay = new DateTime(firstStartDate.Year, firstStartDate.Month, 1, firstStartDate.Hour, firstStartDate.Minute, firstStartDate.Second);
+								DateTime TimeFromFirstMonthDay = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
 								TimeFromFirstMonthDay = TimeFromFirstMonthDay.AddYears(counter * repeatOrder);
-								DateTime monthAfterRepeatPeriod = TimeFromFirstMonthDay;
 
-								DateTime TimeFromFirstMonthDay1 = new DateTime(currentEventDate.Year, currentEventDate.Month, 1, currentEventDate.Hour, currentEventDate.Minute, currentEventDate.Second);
-								TimeFromFirstMonthDay1 = TimeFromFirstMonthDay1.AddYears(counter * repeatOrder);
-								DateTime monthAfterRepeatPeriod1 = TimeFromFirstMonthDay1;
-
-								nextDate = GetDateInMonth(monthAfterRepeatPeriod1, weekNumber, weekDays[0]).AddSeconds(-offset);
+								nextDate = GetDateInMonth(TimeFromFirstMonthDay, weekNumber, weekDays[0]).AddSeconds(-offset);
 							}
 						}
 						break;
