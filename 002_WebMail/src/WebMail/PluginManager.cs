@@ -114,7 +114,7 @@ namespace WebMail
                     }
                 }
             }
-            return (object)false;
+            return false;
         }
     }
 }

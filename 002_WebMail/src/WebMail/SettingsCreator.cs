@@ -71,7 +71,7 @@ namespace WebMail
                 if (dom != null)
                 {
                     settings.Common.SiteName = dom.SiteName;
-                    settings.Common.DefaultTimeZone = (short) dom.DefUserTimezone;
+                    settings.Common.DefaultTimeZone = dom.DefUserTimezone;
                     settings.Common.DefaultLanguage = dom.Lang;
                     settings.Common.AllowRegistration = dom.AllowRegistration;
                     settings.Common.AllowPasswordReset = dom.AllowPasswordReset;
