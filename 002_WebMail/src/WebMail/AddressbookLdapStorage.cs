@@ -296,10 +296,8 @@ namespace WebMail
                 {
                     retValue = new List<AddressBookGroupContact>();
 
-                    foreach (SearchResultEntry entry2 in entries)
+                    foreach (SearchResultEntry entry in entries)
                     {
-                        SearchResultEntry entry = entry2;
-
                         AddressBookGroupContact groupContact = new AddressBookGroupContact();
 
                         string id = string.Empty;
