@@ -74,9 +74,7 @@ public class PlugIns_Server_main : AdminPanelMainPlugin
             ImapSupported = (row.Value == "1") ? true : false;
         }
 
-        AdminPanelSettings panelSettings = (Page as DefaultPage).Settings;
-
-        AdvancedOptions = panelSettings.AdvancedOptions;
+        AdvancedOptions = adminPanelSettings.AdvancedOptions;
 
         string mode = (!String.IsNullOrEmpty(Request.QueryString["mode"]) ? Request.QueryString["mode"] : "smtp");
         switch (mode)
