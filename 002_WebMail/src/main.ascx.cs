@@ -64,7 +64,6 @@ public partial class PlugIns_Subadmins_main : AdminPanelMainPlugin
             string mode = !String.IsNullOrEmpty(Request.QueryString["mode"]) ? Request.QueryString["mode"] : "subadmins";
 
             subadmins_management subManager = LoadControl("subadmins.ascx") as subadmins_management;
-            string path = this.Page.MapPath("");
             if (subManager != null)
             {
                 string _asc = Request.QueryString["asc"];
