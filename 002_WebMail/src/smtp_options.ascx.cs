@@ -112,8 +112,6 @@ public class PlugIns_Server_Controls_smtp_options : System.Web.UI.UserControl, I
             box_AllowSmtpVRFY.Checked = (row.Value == "1");
         }
 
-        row = xmSettings.GetXMSettingsRow("AllowSmtpETRN");
-
         row = xmSettings.GetXMSettingsRow("MaxMessageSize");
         if (row != null)
         {
