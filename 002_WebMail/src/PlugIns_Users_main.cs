@@ -241,10 +241,7 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 							string[] accounts = sValue.Split(',');
 							foreach (string id_acct in accounts)
 							{
-								string domainList2 = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
-									(string)AdminPanelUtils.LoadState("selectedDomain", Page.Session) : "";
 								SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(id_acct);
-								SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(domainList2);
 								Account acc = Account.LoadFromDb(Int32.Parse(selValUser.Name), -1);
 								if (sAction == "enable")
 									acc.Deleted = false;
