@@ -56,10 +56,10 @@ public class AdminPanelTab : UserControl
     {
         // Null sorts before any tab, and equal Order values compare as 0.
         if (obj == null) return 1;
-        AdminPanelTab modObj = obj as AdminPanelTab;
-        if (Order < modObj.Order) return -1;
-        if (Order == modObj.Order) return 0;
-        if (Order > modObj.Order) return 1;
+        AdminPanelTab tab = obj as AdminPanelTab;
+        if (Order < tab.Order) return -1;
+        if (Order == tab.Order) return 0;
+        if (Order > tab.Order) return 1;
         return 1;
     }
     #endregion
