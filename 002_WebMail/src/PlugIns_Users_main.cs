@@ -219,12 +219,12 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 							try
 							{
 								string[] accountsForDelete = sValue.Split(',');
-								foreach (string domainName in accountsForDelete)
+								foreach (string account in accountsForDelete)
 								{
-									string domainList2 = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
+									string selectedDomain = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
 										(string)AdminPanelUtils.LoadState("selectedDomain", Page.Session) : "";
-									SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(domainName);
-									SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(domainList2);
+									SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(account);
+									SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(selectedDomain);
 									DeleteUser(selValUser.Name, selValUser.Type, selValDomain.Name);
 								}
 								AdminPanelUtils.SaveState("SessPageReportMessage", "Update successful!", Page.Session);
