@@ -51,14 +51,14 @@ public class PlugIns_Server_Log : System.Web.UI.Page
         }
     }
 
-    protected string getLastLogName(string row)
+    protected string getLastLogName(string fileList)
     {
         string returnValue = "";
         try
         {
             System.Collections.ArrayList logList = new System.Collections.ArrayList();
             string _row;
-            using (StringReader sr = new StringReader(row))
+            using (StringReader sr = new StringReader(fileList))
             {
                 while ((_row = sr.ReadLine()) != null)
                 {
