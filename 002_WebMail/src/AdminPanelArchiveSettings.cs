@@ -179,14 +179,14 @@ public class AdminPanelArchiveSettings
             login.AppendChild(userName);
 
             // User password
-            userName = doc.CreateElement("password");
-            userName.AppendChild(doc.CreateTextNode(this.Pass));
-            login.AppendChild(userName);
+            XmlElement password = doc.CreateElement("password");
+            password.AppendChild(doc.CreateTextNode(this.Pass));
+            login.AppendChild(password);
 
             // Path to Archive
-            XmlElement db = doc.CreateElement("pathtoarchive");
-            db.AppendChild(doc.CreateTextNode(PathToArchive));
-            root.AppendChild(db);
+            XmlElement pathToArchive = doc.CreateElement("pathtoarchive");
+            pathToArchive.AppendChild(doc.CreateTextNode(PathToArchive));
+            root.AppendChild(pathToArchive);
 
             doc.Save(fileName);
 
