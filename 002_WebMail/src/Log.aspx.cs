@@ -99,7 +99,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "smtp-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";
+                "No Log";
             xmlayer.Logout();
         }
         catch (Exception ex)
@@ -121,7 +121,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "xmail-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";
+                "No Log";
             xmlayer.Logout();
         }
         catch (Exception ex)
@@ -143,7 +143,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             string fileName;
             fileName = getLastLogName(xmlayer.ListFiles("logs", "pop3-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";                
+                "No Log";                
             xmlayer.Logout();
         }
         catch (Exception ex)
@@ -165,7 +165,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "imap4-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";                
+                "No Log";                
             xmlayer.Logout();
         }
         catch (Exception ex)
@@ -185,7 +185,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "ctrl-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";
+                "No Log";
             xmlayer.Logout();
         }
         catch (Exception e)
@@ -207,7 +207,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "lmail-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) : 
-                returnValue = "No Log";                
+                "No Log";                
             xmlayer.Logout();
         }
         catch (Exception ex)
@@ -228,7 +228,7 @@ public class PlugIns_Server_Log : System.Web.UI.Page
             xmlayer.Login();
             fileName = getLastLogName(xmlayer.ListFiles("logs", "smail-" + DateTime.Now.ToString("yyyyMMdd") + "*"));
             returnValue = fileName != "" ? xmlayer.GetConfigFile("logs/" + fileName) :
-                returnValue = "No Log";               
+                "No Log";               
             xmlayer.Logout();
         }
         catch (Exception ex)
