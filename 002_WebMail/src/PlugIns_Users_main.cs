@@ -219,12 +219,12 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 							try
 							{
 								string[] accountsForDelete = sValue.Split(',');
-								foreach (string domainName in accountsForDelete)
+								foreach (string account in accountsForDelete)
 								{
-									string domainList2 = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
+									string selectedDomain = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
 										(string)AdminPanelUtils.LoadState("selectedDomain", Page.Session) : "";
-									SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(domainName);
-									SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(domainList2);
+									SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(account);
+									SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(selectedDomain);
 									DeleteUser(selValUser.Name, selValUser.Type, selValDomain.Name);
 								}
 								AdminPanelUtils.SaveState("SessPageReportMessage", "Update successful!", Page.Session);
@@ -241,10 +241,7 @@ public class PlugIns_Users_main : AdminPanelMainPlugin
 							string[] accounts = sValue.Split(',');
 							foreach (string id_acct in accounts)
 							{
-								string domainList2 = AdminPanelUtils.LoadState("selectedDomain", Page.Session) != null ?
-									(string)AdminPanelUtils.LoadState("selectedDomain", Page.Session) : "";
 								SelectedValueStruct selValUser = AdminPanelUtils.ParseSelectedValue(id_acct);
-								SelectedValueStruct selValDomain = AdminPanelUtils.ParseSelectedValue(domainList2);
 								Account acc = Account.LoadFromDb(Int32.Parse(selValUser.Name), -1);
 								if (sAction == "enable")
 									acc.Deleted = false;
