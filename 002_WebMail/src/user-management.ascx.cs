@@ -313,23 +313,9 @@ public class user_management : System.Web.UI.UserControl
 	/// </summary>
 	private void LoadUsers(int page, int pageSize, string orderBy, bool asc, string condition)
 	{
-		DataTable dt = new DataTable();
 		AccountCollection accounts = null;
 		string tableBody = string.Empty;
 		string tableHeader = string.Empty;
-		int usersOnPageCount = 0;
-
-		dt.Columns.Add("id_user", System.Type.GetType("System.String"));
-		dt.Columns.Add("id_acct", System.Type.GetType("System.String"));
-		dt.Columns.Add("email", System.Type.GetType("System.String"));
-		dt.Columns.Add("type", System.Type.GetType("System.String"));
-		dt.Columns.Add("last_login", System.Type.GetType("System.String"));
-		dt.Columns.Add("logins_count", System.Type.GetType("System.String"));
-		dt.Columns.Add("mail_inc_host", System.Type.GetType("System.String"));
-		dt.Columns.Add("mail_out_host", System.Type.GetType("System.String"));
-		dt.Columns.Add("mailbox_size", System.Type.GetType("System.String"));
-		dt.Columns.Add("mailbox_limit", System.Type.GetType("System.String"));
-		dt.Columns.Add("all_mailboxs_size", System.Type.GetType("System.String"));
 
 		// Accounts come from the WebMail database only for "wm" domains when the WebMail plugin
 		// exists, or for "xma" domains; any other type skips the query and ends in the empty-list
@@ -411,7 +397,6 @@ public class user_management : System.Web.UI.UserControl
 
 					foreach (WebMail.Account account in accounts)
 					{
-						usersOnPageCount += 1;
 						// The size is divided by 1024 and rounded, so 1536000 becomes "1500KB".
 						mailboxSize = string.Format("{0}KB", Math.Round(account.MailboxSize / 1024.0));
 
