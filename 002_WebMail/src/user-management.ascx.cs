@@ -528,10 +528,10 @@ public class user_management : System.Web.UI.UserControl
 	public void domainsDropDownListDataBind()
 	{
 		string DomainsDropDownList = string.Empty;
-		string Options = string.Empty;
+		string selectLink = string.Empty;
 		string selectedCaption = string.Empty;
         string selectedType = string.Empty;
-        string DomType = string.Empty;
+        string domainsMenu = string.Empty;
 
         DataTable dt = new DataTable();
         dt.Columns.Add("id", typeof(string));
@@ -681,7 +681,7 @@ public class user_management : System.Web.UI.UserControl
             // the domain type as a CSS class.
             if (dr["id"].ToString() == _selectedDomain)
             {
-                Options = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
+                selectLink = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
                 selectedCaption = string.Format(@"
                 <a class=""l1"" href=""javascript:void(0);"" title=""{0}"">
                     <div class=""link {1}""><div>{0}</div></div>
@@ -691,20 +691,20 @@ public class user_management : System.Web.UI.UserControl
             else
             {
                 selectedType = string.Empty;
-                Options = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
+                selectLink = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
             }
             // список всех доменов
             DomainsDropDownList += string.Format(@"
             <a class=""l2"" title=""{0}"" href=""{4}"">
                 <div class=""{3} {2}"">{0}</div>
-            </a>", dr["name"], dr["id"], selectedType, dr["type"], Options);
+            </a>", dr["name"], dr["id"], selectedType, dr["type"], selectLink);
         }
 
         // With no rows there is no caption, so the label is hidden and the literal is set to
         // empty.
         if (selectedCaption.Trim() != "" && DomainsDropDownList != "")
         {
-            DomType = string.Format(@"
+            domainsMenu = string.Format(@"
             <div class=""menu_select"">
              {0}
               <div class=""dd"">
@@ -722,7 +722,7 @@ public class user_management : System.Web.UI.UserControl
         {
             lblDomains.Visible = false;
         }
-        LiteralDomainsDropDownList.Text = DomType;
+        LiteralDomainsDropDownList.Text = domainsMenu;
 
 	}
 }
