@@ -163,7 +163,7 @@ namespace WebMail.adminpanel.modules.Users
                     txtNewEmail.Value, txtIncomingMailLogin.Value, password, MailingList,
                     protocol, txtIncomingMailHost.Value, int.Parse(txtIncomingMailPort.Value),
                     txtOutgoingMailHost.Value, txtOutgoingMailLogin.Value, txtOutgoingMailPassword.Value,
-                    int.Parse(txtOutgoingMailPort.Value), (SMTPAuthType)((chOutgoingAuth.Checked) ? SMTPAuthType.AuthCurrentUser : SMTPAuthType.AuthNone));
+                    int.Parse(txtOutgoingMailPort.Value), (chOutgoingAuth.Checked) ? SMTPAuthType.AuthCurrentUser : SMTPAuthType.AuthNone);
 
                 AdminPanelUtils.SaveState("xmail_create_control", null, Page.Session);
 
