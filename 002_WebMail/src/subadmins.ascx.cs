@@ -12,7 +12,7 @@ public partial class subadmins_management : UserControl
 
     protected OutputDomains _outputDomains;
     protected int _pageSize = 20;
-    protected int _domainsCount;
+    protected int _subadminsCount;
     protected bool showXMailDomains = true;
     protected int page = 1;
     protected string pluginID = "";
@@ -79,8 +79,8 @@ public partial class subadmins_management : UserControl
         set { _pageSize = value; }
     }
 
-    protected string si_Type = String.Empty;
-    protected string si_Name = String.Empty;
+    protected string si_Login = String.Empty;
+    protected string si_Description = String.Empty;
 
 	#endregion
 
@@ -118,21 +118,21 @@ public partial class subadmins_management : UserControl
             case "login":
                 if (Asc)
                 {
-                    si_Type = "<img src=\"images/menu/order_arrow_down.gif\">";
+                    si_Login = "<img src=\"images/menu/order_arrow_down.gif\">";
                 }
                 else
                 {
-                    si_Type = "<img src=\"images/menu/order_arrow_up.gif\">";
+                    si_Login = "<img src=\"images/menu/order_arrow_up.gif\">";
                 }
                 break;
             case "description":
                 if (Asc)
                 {
-                    si_Name = "<img src=\"images/menu/order_arrow_down.gif\">";
+                    si_Description = "<img src=\"images/menu/order_arrow_down.gif\">";
                 }
                 else
                 {
-                    si_Name = "<img src=\"images/menu/order_arrow_up.gif\">";
+                    si_Description = "<img src=\"images/menu/order_arrow_up.gif\">";
                 }
                 break;
         }
@@ -205,8 +205,8 @@ public partial class subadmins_management : UserControl
         string rowsHtml = String.Empty;
         try
         {
-            _domainsCount = WebMail.Subadmin.Count(this.SearchCondition.Trim());
-            if (page > (_domainsCount + _pageSize - 1) / _pageSize && this.SearchCondition.Trim() != "")
+            _subadminsCount = WebMail.Subadmin.Count(this.SearchCondition.Trim());
+            if (page > (_subadminsCount + _pageSize - 1) / _pageSize && this.SearchCondition.Trim() != "")
             {
                 page = 1;
                 AdminPanelUtils.SaveState("Page", page, this.Page.Session);
@@ -221,24 +221,24 @@ public partial class subadmins_management : UserControl
         }
         try
         {
-			this.HFMaxSize.Value = _domainsCount.ToString();
+			this.HFMaxSize.Value = _subadminsCount.ToString();
 
             if (_subadmins != null)
             {
-                foreach (Subadmin _s in _subadmins)
+                foreach (Subadmin subadmin in _subadmins)
                 {
                         rowsHtml += @"
-				    <tr class=""wm_inbox_read_item"" id=""" + System.Web.HttpUtility.UrlEncode(_s.ID.ToString()) + @""">
+				    <tr class=""wm_inbox_read_item"" id=""" + System.Web.HttpUtility.UrlEncode(subadmin.ID.ToString()) + @""">
 					    <td style=""padding-left: 2px; padding-right: 2px;"" id=""none"">
 						    <input type=""checkbox"" />
 					    </td>
                         <td />
 					    <td class=""wm_inbox_from_subject"" style=""padding-left: 2px; padding-right: 2px;"">
-						    " + System.Web.HttpUtility.HtmlEncode(_s.Login) + @"
+						    " + System.Web.HttpUtility.HtmlEncode(subadmin.Login) + @"
 					    </td>
                         <td />
 					    <td class=""wm_inbox_from_subject"" style=""padding-left: 2px; padding-right: 2px;"">
-						    " + System.Web.HttpUtility.HtmlEncode(_s.Description) + @"
+						    " + System.Web.HttpUtility.HtmlEncode(subadmin.Description) + @"
 					    </td>
 				    </tr>
 				    ";

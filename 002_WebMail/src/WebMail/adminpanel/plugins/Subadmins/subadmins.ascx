@@ -30,12 +30,12 @@ function DoDelete() {
 <table id="<%= ClientPrefix %>_list" class="wm_inbox">
 	<tr class="wm_inbox_headers">
 		<td width="19"></td><td></td>
-		<td id="login" class="wm_control" onclick="Sort(this);">Login<%= si_Type %></td><td></td>
-		<td id="description" class="wm_control" onclick="Sort(this);">Description<%= si_Name %></td>
+		<td id="login" class="wm_control" onclick="Sort(this);">Login<%= si_Login %></td><td></td>
+		<td id="description" class="wm_control" onclick="Sort(this);">Description<%= si_Description %></td>
 	</tr>
 	<asp:Literal ID="LiteralContactsGroups" runat="server" />
 </table>
-<% int pages = Math.Max(1, (_domainsCount + _pageSize - 1) / _pageSize); %>
+<% int pages = Math.Max(1, (_subadminsCount + _pageSize - 1) / _pageSize); %>
 <div class="wm_pager">
 	<% if (page > 1) { %><a href="javascript:GoPage(<%= page - 1 %>);">&lt;</a><% } %>
 	Page <%= page %> of <%= pages %>
