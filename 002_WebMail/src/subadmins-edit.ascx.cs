@@ -80,7 +80,7 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
             foreach (Domain _domain in _domains)
             {
                 lItem = new ListItem(_domain.Name, _domain.ID.ToString());
-                if (_int.Contains(Int32.Parse(_domain.ID.ToString())))
+                if (_int.Contains(_domain.ID))
                 {
                     lItem.Selected = true;
                 }
