@@ -299,9 +299,8 @@ public class ModulesUsersMain : Module
                                 // stored, the current value counts as true, so the first sort sets
                                 // it to false. The flag is kept in Session directly, under a
                                 // different key from the order column.
-                                var yew = Session["wm_adm_umAsc"] != null ? bool.Parse(Session["wm_adm_umAsc"].ToString()) : true;
-                                var Asc = !yew;
-                                Session["wm_adm_umAsc"] = Asc;
+                                var asc = Session["wm_adm_umAsc"] != null ? bool.Parse(Session["wm_adm_umAsc"].ToString()) : true;
+                                Session["wm_adm_umAsc"] = !asc;
                                 Response.Redirect(Request.RawUrl,false);
                             }
                             break;
