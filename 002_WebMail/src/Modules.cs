@@ -160,18 +160,18 @@ public class ModulesUsersMain : Module
             var UserMngt = LoadControl("users.ascx") as user_management;
             if(UserMngt  != null) 
             {
-                var boolTemp = Request.QueryString["asc"];
-                if (!string.IsNullOrEmpty(boolTemp))
+                var asc = Request.QueryString["asc"];
+                if (!string.IsNullOrEmpty(asc))
                 {
                     // The comparison ignores case, so asc=TRUE gives true and any other nonempty
                     // value, such as yes, gives false. With no asc parameter the control keeps its
                     // own default.
-                    UserMngt.Asc = string.Compare(boolTemp, "true", true, System.Globalization.CultureInfo.InvariantCulture) == 0 ? true : false;
+                    UserMngt.Asc = string.Compare(asc, "true", true, System.Globalization.CultureInfo.InvariantCulture) == 0 ? true : false;
                 }
-                var st = Request.QueryString["order"];
-                if (!string.IsNullOrEmpty(st))
+                var order = Request.QueryString["order"];
+                if (!string.IsNullOrEmpty(order))
                 {
-                    UserMngt.OrderBy = st;
+                    UserMngt.OrderBy = order;
                 }
                 UserMngt.ID = "userMngtID";
                 ContentPlaceHolder.Controls.Add(UserMngt);
@@ -187,16 +187,16 @@ public class ModulesUsersMain : Module
                 if (mode == "new")
                 {
                     // The selected domain comes from session. A value of "5" selects create.ascx,
-                    // while a missing, zero or non-numeric value leaves intTemp at 0 and selects
+                    // while a missing, zero or non-numeric value leaves selectedDomainID at 0 and selects
                     // create-ex.ascx. The filter parameter is saved to session only further down,
                     // so it affects the next request, not this choice.
                     var iDomainID = AdminPanelUtils.LoadState("selectedDomain", Page.Session);
-                    int intTemp = 0;
+                    int selectedDomainID = 0;
                     if (iDomainID != null)
                     {
-                        int.TryParse(iDomainID.ToString(), out intTemp);
+                        int.TryParse(iDomainID.ToString(), out selectedDomainID);
                     }
-                    if (intTemp > 0)
+                    if (selectedDomainID > 0)
                     {
                         var Create = LoadControl("create.ascx") as user_create;
                         if (Create != null)
@@ -217,8 +217,8 @@ public class ModulesUsersMain : Module
                 }
                 else if (mode == "edit")
                 {
-                    string guid = Request.QueryString["uid"];
-                    if (guid != null && guid.Length > 0)
+                    string uid = Request.QueryString["uid"];
+                    if (uid != null && uid.Length > 0)
                     {
                         try
                         {
@@ -227,9 +227,9 @@ public class ModulesUsersMain : Module
                             {
                                 // int.TryParse writes 0 on failure, so uid=abc gives AccountID 0,
                                 // not -1.
-                                int intGuid = -1;
-                                int.TryParse(guid, out intGuid);
-                                Edit.AccountID = intGuid;
+                                int accountID = -1;
+                                int.TryParse(uid, out accountID);
+                                Edit.AccountID = accountID;
                                 Edit.ID = "userDetailsID";
                                 UserMngt.FindControl("PlaceHolderUser").Controls.Add(Edit);
                             }
@@ -243,14 +243,14 @@ public class ModulesUsersMain : Module
                 }
                 else if (mode == "delete")
                 {
-                    string guid = Request.QueryString["uid"];
-                    if (guid != null && guid.Length > 0)
+                    string uid = Request.QueryString["uid"];
+                    if (uid != null && uid.Length > 0)
                     {
-                        int intGuid = -1;
-                        int.TryParse(guid, out intGuid);
+                        int accountID = -1;
+                        int.TryParse(uid, out accountID);
                         // Redirect with true ends the request, so the filter handling and page
                         // restore below do not run for delete or close_search.
-                        DeleteUser(intGuid);
+                        DeleteUser(accountID);
                     }
 
                     Response.Redirect("default.aspx?mode=users", true);
