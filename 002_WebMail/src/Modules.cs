@@ -153,7 +153,6 @@ public class ModulesUsersMain : Module
         {
             string mode = Request.QueryString["mode"];
             string filter = Request.QueryString["filter"];
-            string maillogin = Request.QueryString["mlist"];
 
             // The user list control is created on every request, because the create and edit
             // controls and the postback hidden fields are all found inside it by id.
