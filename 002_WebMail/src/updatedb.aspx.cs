@@ -240,13 +240,12 @@ public partial class ModulesWebMail_updatedb : System.Web.UI.Page
 
                 foreach (string table in awm_newTables)
                 {
-                    string curTable = table;
                     sb.Append("<li>");
-                    sb.AppendFormat("<font color='black' sise='3' face='verdana'>Create <b>{0}</b>:</font><BR />", curTable);
+                    sb.AppendFormat("<font color='black' sise='3' face='verdana'>Create <b>{0}</b>:</font><BR />", table);
                     try
                     {
-                        storage.CreateTable(curTable, webMailSettings.Common.DbPrefix);
-                        sb.AppendFormat("<font color='#808080' sise='3' face='verdana'>{0} create successful</font><BR />", curTable);
+                        storage.CreateTable(table, webMailSettings.Common.DbPrefix);
+                        sb.AppendFormat("<font color='#808080' sise='3' face='verdana'>{0} create successful</font><BR />", table);
                     }
                     catch (Exception e1)
                     {
