@@ -148,9 +148,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
             int intID = -1;
             int.TryParse(UID, out intID);
 
-            int sID = intID;
-
-            Subadmin sc = Subadmin.GetSubadmin(sID);
+            Subadmin sc = Subadmin.GetSubadmin(intID);
 
             if (sc != null)
             {
@@ -166,7 +164,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
             if (subc != null)
                 id_cur = subc.ID;
 
-			if (id_cur == sID && textSubAdminLogin.Value != settings.Common.AdminLogin)
+			if (id_cur == intID && textSubAdminLogin.Value != settings.Common.AdminLogin)
 			{
                 List<string> domains = new List<string>();
                 foreach (ListItem item in selDomains.Items)
@@ -176,7 +174,7 @@ public class ModulesSubadmins_subadmins_edit : System.Web.UI.UserControl
                         domains.Add(item.Value);
                     }
                 }
-                WebMail.Subadmin.Update(sID, textSubAdminLogin.Value, pass == textSubAdminPassword.Text ? AdminPanelUtils.EncryptPassword(pass) : pass, textDescription.Value,domains);
+                WebMail.Subadmin.Update(intID, textSubAdminLogin.Value, pass == textSubAdminPassword.Text ? AdminPanelUtils.EncryptPassword(pass) : pass, textDescription.Value,domains);
 			}
 			else
 			{
