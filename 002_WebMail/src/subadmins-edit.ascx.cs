@@ -59,17 +59,17 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
 
     protected void InitSubadmin()
     {
-        List<int> _int = new List<int>();
+        List<int> _domainIds = new List<int>();
         string _ID = "";
         if (_isUpdate)
         {
             _ID = System.Web.HttpUtility.UrlDecode(Request.QueryString["uid"].ToString());
-            _int = Subadmin.GetDomainsId(Int32.Parse(_ID));
+            _domainIds = Subadmin.GetDomainsId(Int32.Parse(_ID));
         }
         DomainCollection _domains = Domain.GetDomains();
         selDomains.Items.Clear();
         ListItem lItemAll = new ListItem("[Users not in domain]", "0");
-        if (_int.Contains(0))
+        if (_domainIds.Contains(0))
         {
             lItemAll.Selected = true;
         }
@@ -80,7 +80,7 @@ public partial class PlugIns_Subadmins_subadmins_edit : UserControl
             foreach (Domain _domain in _domains)
             {
                 lItem = new ListItem(_domain.Name, _domain.ID.ToString());
-                if (_int.Contains(_domain.ID))
+                if (_domainIds.Contains(_domain.ID))
                 {
                     lItem.Selected = true;
                 }
