@@ -40,8 +40,7 @@ public class user_create : UserControl
 		
 		if (!Page.IsPostBack)
 		{
-			Control cntrl = (Control)AdminPanelUtils.LoadState("xmail_create_control", Page.Session);
-			user_create uc = cntrl as user_create;
+			user_create uc = AdminPanelUtils.LoadState("xmail_create_control", Page.Session) as user_create;
 			if (uc != null)
 			{
 				txtXmailLogin.Value = uc.txtXmailLogin.Value;
