@@ -313,23 +313,9 @@ public class user_management : System.Web.UI.UserControl
 	/// </summary>
 	private void LoadUsers(int page, int pageSize, string orderBy, bool asc, string condition)
 	{
-		DataTable dt = new DataTable();
 		AccountCollection accounts = null;
 		string tableBody = string.Empty;
 		string tableHeader = string.Empty;
-		int usersOnPageCount = 0;
-
-		dt.Columns.Add("id_user", System.Type.GetType("System.String"));
-		dt.Columns.Add("id_acct", System.Type.GetType("System.String"));
-		dt.Columns.Add("email", System.Type.GetType("System.String"));
-		dt.Columns.Add("type", System.Type.GetType("System.String"));
-		dt.Columns.Add("last_login", System.Type.GetType("System.String"));
-		dt.Columns.Add("logins_count", System.Type.GetType("System.String"));
-		dt.Columns.Add("mail_inc_host", System.Type.GetType("System.String"));
-		dt.Columns.Add("mail_out_host", System.Type.GetType("System.String"));
-		dt.Columns.Add("mailbox_size", System.Type.GetType("System.String"));
-		dt.Columns.Add("mailbox_limit", System.Type.GetType("System.String"));
-		dt.Columns.Add("all_mailboxs_size", System.Type.GetType("System.String"));
 
 		// Accounts come from the WebMail database only for "wm" domains when the WebMail plugin
 		// exists, or for "xma" domains; any other type skips the query and ends in the empty-list
@@ -411,7 +397,6 @@ public class user_management : System.Web.UI.UserControl
 
 					foreach (WebMail.Account account in accounts)
 					{
-						usersOnPageCount += 1;
 						// The size is divided by 1024 and rounded, so 1536000 becomes "1500KB".
 						mailboxSize = string.Format("{0}KB", Math.Round(account.MailboxSize / 1024.0));
 
@@ -543,10 +528,10 @@ public class user_management : System.Web.UI.UserControl
 	public void domainsDropDownListDataBind()
 	{
 		string DomainsDropDownList = string.Empty;
-		string Options = string.Empty;
+		string selectLink = string.Empty;
 		string selectedCaption = string.Empty;
         string selectedType = string.Empty;
-        string DomType = string.Empty;
+        string domainsMenu = string.Empty;
 
         DataTable dt = new DataTable();
         dt.Columns.Add("id", typeof(string));
@@ -696,7 +681,7 @@ public class user_management : System.Web.UI.UserControl
             // the domain type as a CSS class.
             if (dr["id"].ToString() == _selectedDomain)
             {
-                Options = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
+                selectLink = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
                 selectedCaption = string.Format(@"
                 <a class=""l1"" href=""javascript:void(0);"" title=""{0}"">
                     <div class=""link {1}""><div>{0}</div></div>
@@ -706,20 +691,20 @@ public class user_management : System.Web.UI.UserControl
             else
             {
                 selectedType = string.Empty;
-                Options = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
+                selectLink = string.Format("javascript:DoSelectDomain('{0}');", dr["id"]);
             }
             // список всех доменов
             DomainsDropDownList += string.Format(@"
             <a class=""l2"" title=""{0}"" href=""{4}"">
                 <div class=""{3} {2}"">{0}</div>
-            </a>", dr["name"], dr["id"], selectedType, dr["type"], Options);
+            </a>", dr["name"], dr["id"], selectedType, dr["type"], selectLink);
         }
 
         // With no rows there is no caption, so the label is hidden and the literal is set to
         // empty.
         if (selectedCaption.Trim() != "" && DomainsDropDownList != "")
         {
-            DomType = string.Format(@"
+            domainsMenu = string.Format(@"
             <div class=""menu_select"">
              {0}
               <div class=""dd"">
@@ -737,7 +722,7 @@ public class user_management : System.Web.UI.UserControl
         {
             lblDomains.Visible = false;
         }
-        LiteralDomainsDropDownList.Text = DomType;
+        LiteralDomainsDropDownList.Text = domainsMenu;
 
 	}
 }
