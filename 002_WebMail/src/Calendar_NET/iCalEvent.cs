@@ -240,7 +240,7 @@ namespace Calendar_NET
 				}
 				if (!string.IsNullOrEmpty(tmpStrOrg))
 				{
-					return tmpStrOrg = tmpStrOrg + "\r\n";
+					return tmpStrOrg + "\r\n";
 				}
 			}
 			return null;

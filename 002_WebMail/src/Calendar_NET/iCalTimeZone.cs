@@ -139,7 +139,7 @@ namespace Calendar_NET
 				string tzoto = tz_from["direction"].ToString() + hr + min;
 				string tzOffsetProp;
 				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
+				return tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			else
 			{
@@ -147,7 +147,7 @@ namespace Calendar_NET
 				string tzoto = "+0100";
 				string tzOffsetProp;
 				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
+				return tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			
 		}
@@ -172,8 +172,7 @@ namespace Calendar_NET
 				comment = comment.Trim();
 				if (!string.IsNullOrEmpty(comment))
 				{
-					string tmp_tz_standard_date;
-					return tmp_tz_standard_date = "COMMENT:" + comment + this.stringDelimeter;
+					return "COMMENT:" + comment + this.stringDelimeter;
 				}
 			}
 			return null;
@@ -183,8 +182,7 @@ namespace Calendar_NET
 		{
 			if (!string.IsNullOrEmpty(date))
 			{
-				string tmp_tz_date;
-				return tmp_tz_date = "DTSTART:" + date + this.stringDelimeter;
+				return "DTSTART:" + date + this.stringDelimeter;
 			}
 			return null;
 		}

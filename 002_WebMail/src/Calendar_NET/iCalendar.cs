@@ -86,8 +86,7 @@ namespace Calendar_NET
 		
 		protected iCalTimeZone createTimeZone()
 		{
-			iCalTimeZone itimeZone = new iCalTimeZone(null, null, null, null, null, null, null);
-			return itimeZone;
+			return new iCalTimeZone(null, null, null, null, null, null, null);
 		}
 
 		public static iCalendar ParseICal(string icalData)
