@@ -505,8 +505,8 @@ namespace Calendar_NET
 
                     iCalLine trigger = iCalLine.GetICalLineForKey("TRIGGER", _icalLines);
                     if (trigger != null) {
-                        int tmpValarmSeconds = -(int)System.Xml.XmlConvert.ToTimeSpan(trigger.Value).TotalMinutes;
-                        _valarmSeconds = tmpValarmSeconds * 60;
+                        int valarmMinutes = -(int)System.Xml.XmlConvert.ToTimeSpan(trigger.Value).TotalMinutes;
+                        _valarmSeconds = valarmMinutes * 60;
                     }
 
                     List<iCalLine> tmpAttendees = iCalLine.GetICalLinesForKey("ATTENDEE", _icalLines);
