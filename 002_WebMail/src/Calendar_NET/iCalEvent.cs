@@ -108,10 +108,10 @@ namespace Calendar_NET
 			contentTextBuffer.AppendFormat("PRIORITY:5\r\n");
 			if (_event_repeats)
 			{
-				string tmp = setRepeatProp(_event_data);
-				if (tmp != null)
+				string rruleProp = setRepeatProp(_event_data);
+				if (rruleProp != null)
 				{
-					contentTextBuffer.AppendFormat(tmp);
+					contentTextBuffer.AppendFormat(rruleProp);
 				}
 			}
 			else
@@ -478,12 +478,12 @@ namespace Calendar_NET
                     _event_repeats = iCalLine.GetValueForKey("RRULE", _icalLines) == null ? false : true;
 
                     _recurrence_id = DateTime.MinValue;
-                    iCalLine tmpRecurIDEB = iCalLine.GetICalLineForKey("RECURRENCE-ID", _icalLines);
-                    if (tmpRecurIDEB != null)
+                    iCalLine recurrenceIdLine = iCalLine.GetICalLineForKey("RECURRENCE-ID", _icalLines);
+                    if (recurrenceIdLine != null)
                     {
                         bool tmpIsDateFormat = false;
-                        string tv = iCalLine.GetICalLineParameterValue("VALUE", tmpRecurIDEB);
-                        if (String.Compare(tv, "DATE", StringComparison.InvariantCultureIgnoreCase) == 0)
+                        string recurrenceIdType = iCalLine.GetICalLineParameterValue("VALUE", recurrenceIdLine);
+                        if (String.Compare(recurrenceIdType, "DATE", StringComparison.InvariantCultureIgnoreCase) == 0)
                         {
                             tmpIsDateFormat = true;
                         }
@@ -549,78 +549,78 @@ namespace Calendar_NET
 			}
 			else
 			{
-				Event event1 = Event.Load(_uid);
-				if(event1 != null)
+				Event ev = Event.Load(_uid);
+				if(ev != null)
 				{
-					if(event1.EventLastModified < _last_modified)
+					if(ev.EventLastModified < _last_modified)
 					{
-						bool hadRepeats = event1.EventRepeats > 0;
-						event1.EventAllday = _all_day;
-						event1.EventText = _description;
-						event1.EventTimeTill = _dtend;
-						event1.EventTimeFrom = _dtstart;
-						event1.EventRepeats = (byte)(_event_repeats ? 1 : 0);
-						event1.EventLastModified = _last_modified;
-						event1.EventPriority = _priority;
-						event1.EventName = _summary;
-						event1.Save();
+						bool hadRepeats = ev.EventRepeats > 0;
+						ev.EventAllday = _all_day;
+						ev.EventText = _description;
+						ev.EventTimeTill = _dtend;
+						ev.EventTimeFrom = _dtstart;
+						ev.EventRepeats = (byte)(_event_repeats ? 1 : 0);
+						ev.EventLastModified = _last_modified;
+						ev.EventPriority = _priority;
+						ev.EventName = _summary;
+						ev.Save();
 						if(hadRepeats)
 						{
-							event1.ClearRepeats();
+							ev.ClearRepeats();
 						}
 						if(_event_repeats)
 						{
-							_rrule.ProcessParsedRRule(event1.EventID);
+							_rrule.ProcessParsedRRule(ev.EventID);
 						}
 					}
 				}
 				else
 				{
-					event1 = Event.Create(calendar_id, _dtstart, _dtend, _all_day,
+					ev = Event.Create(calendar_id, _dtstart, _dtend, _all_day,
 					                      _summary, _description, _priority, (byte)(_event_repeats ? 1 : 0), _uid, _last_modified);
 					if(_event_repeats)
 					{
 						if(_rrule != null)
 						{
-							_rrule.ProcessParsedRRule(event1.EventID);
+							_rrule.ProcessParsedRRule(ev.EventID);
 						}
 					}
 				}
 				
 				if (_valarmSeconds > 0)
 				{
-					Reminder reminder = event1.GetReminder();
+					Reminder reminder = ev.GetReminder();
 					if (reminder != null)
 					{
 						reminder.RemindOffset = _valarmSeconds;
 					}
 					else
 					{
-						reminder = Reminder.Create(event1.EventID, (byte) 0, _valarmSeconds, 0, event1.IDUser);
+						reminder = Reminder.Create(ev.EventID, (byte) 0, _valarmSeconds, 0, ev.IDUser);
 					}
-					event1.SetReminder(reminder);
+					ev.SetReminder(reminder);
 				}
 				else
 				{
-					event1.ClearReminder();
+					ev.ClearReminder();
 				}
 
-				List<Appointment> appointments = Appointment.LoadAllForEvent(event1.EventID, -1);
+				List<Appointment> appointments = Appointment.LoadAllForEvent(ev.EventID, -1);
 				foreach (string email in _attendees)
 				{
 					int index = appointments.FindIndex(a => string.Compare(a.Email, email, StringComparison.InvariantCultureIgnoreCase) == 0);
 					if (index < 0)
 					{
-						Appointment.Create(event1.EventID, email, 0, AppointmentStatusEnum.None);
+						Appointment.Create(ev.EventID, email, 0, AppointmentStatusEnum.None);
 					}
 					else
 					{
 						appointments.RemoveAt(index);
 					}
 				}
-				foreach (Appointment appointment1 in appointments)
+				foreach (Appointment appointment in appointments)
 				{
-					appointment1.Delete();
+					appointment.Delete();
 				}
 			}
 		}
