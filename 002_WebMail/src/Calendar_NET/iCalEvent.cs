@@ -176,7 +176,7 @@ namespace Calendar_NET
 				{
 					id += 1;
 				}
-				_uid = "040000008200E00074C5B7101A82E008" + id.ToString(CultureInfo.InvariantCulture);
+				_uid = iCalConstants.EventIDPreffix + id.ToString(CultureInfo.InvariantCulture);
 				ev = Event.Load(_event_id);
 				if(string.IsNullOrEmpty(ev.EventStrID))
 				{

@@ -48,7 +48,7 @@ namespace Calendar_NET
 
 			if (String.IsNullOrEmpty(this._relcalid))
 			{
-				this._relcalid = "5765624D61696C50726F"+DateTime.Now.ToUniversalTime().ToFileTime().ToString(CultureInfo.InvariantCulture);
+				this._relcalid = iCalConstants.CalendarIDPreffix+DateTime.Now.ToUniversalTime().ToFileTime().ToString(CultureInfo.InvariantCulture);
 				Calendar cal = Calendar.Load(_calendar_id);
 				cal.CalendarStrID = _relcalid;
 				cal.Save();
