@@ -157,11 +157,11 @@ namespace Calendar_NET
 					// An end date wins over a count when both are present.
 					if (this._repeat_until > DateTime.MinValue)
 					{
-						this._repeat_end = 2;
+						this._repeat_end = (byte)RepeatEndEnum.EndsByDate;
 					}
 					else if (this._repeat_num > 0)
 					{
-						this._repeat_end = 1;
+						this._repeat_end = (byte)RepeatEndEnum.EndsAfterNIterations;
 					}
 				}
 			}
