@@ -412,16 +412,16 @@ namespace Calendar_NET
 			// below.
 			week_day = (week_day == 0) ? 7 : week_day; // week_day - the real day. Not code. monday - 1 code -1
 			int daysToAdd = 0;
-			int weekDayShouldBe = 0;
+			int newDateWeekDay = 0;
 			DateTime newDate = DateTime.MinValue;
 			// Position 4 takes the last day of the month and steps back to the wanted weekday: if
 			// the last day is a Wednesday and Friday is wanted, the day moves back by 2 - 7 = -5.
 			if (week_number == 4)
 			{
 				newDate = new DateTime(date.Year, date.Month, 1).AddMonths(1).AddDays(-1);
-				weekDayShouldBe = (int)newDate.DayOfWeek;  //code - DayOfWeek returns code count: from 0 (sunday)
-				weekDayShouldBe = (weekDayShouldBe == 0) ? 7 : weekDayShouldBe;
-				if (weekDayShouldBe < week_day)
+				newDateWeekDay = (int)newDate.DayOfWeek;  //code - DayOfWeek returns code count: from 0 (sunday)
+				newDateWeekDay = (newDateWeekDay == 0) ? 7 : newDateWeekDay;
+				if (newDateWeekDay < week_day)
 					daysToAdd = -7;
 				else
 					daysToAdd = 0;
@@ -429,18 +429,18 @@ namespace Calendar_NET
 			else
 			{
 				newDate = new DateTime(date.Year, date.Month, 1);
-				weekDayShouldBe = (int)newDate.DayOfWeek;
-				weekDayShouldBe = (weekDayShouldBe == 0) ? 7 : weekDayShouldBe;
+				newDateWeekDay = (int)newDate.DayOfWeek;
+				newDateWeekDay = (newDateWeekDay == 0) ? 7 : newDateWeekDay;
 				// Counts from the first of the month. With week_number 1, Tuesday wanted and a
 				// month that starts on a Monday, the day is 1 + 2 - 1 + 0 = 2.
-				if (weekDayShouldBe <= week_day)
+				if (newDateWeekDay <= week_day)
 					daysToAdd = 7 * (week_number - 1);
 				else
 					daysToAdd = 7 * week_number;
 			}
 
 			// Keeps hour and minute from date and sets seconds to zero.
-			newDate = new DateTime(newDate.Year, newDate.Month, newDate.Day + week_day - weekDayShouldBe + daysToAdd,
+			newDate = new DateTime(newDate.Year, newDate.Month, newDate.Day + week_day - newDateWeekDay + daysToAdd,
 				date.Hour, date.Minute, 0);
 			return newDate;
 		}
