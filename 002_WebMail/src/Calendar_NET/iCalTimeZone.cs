@@ -29,12 +29,12 @@ namespace Calendar_NET
 			this._comment = comment;
 			if (tzoffset != null)
 			{
-				string tmp_tzoffset0 = tzoffset.Substring(0, 1);
-				string tmp_tzoffset1 = tzoffset.Substring(1);
-				string[] tmp_tzoffset_parts = tmp_tzoffset1.Split(':');
+				string tmp_tzoffset_direction = tzoffset.Substring(0, 1);
+				string tmp_tzoffset_time = tzoffset.Substring(1);
+				string[] tmp_tzoffset_parts = tmp_tzoffset_time.Split(':');
 				string tmp_tzoffset_hour = tmp_tzoffset_parts[0];
 				string tmp_tzoffset_minute = tmp_tzoffset_parts[1];
-				this._tzoffset["direction"] = tmp_tzoffset0;
+				this._tzoffset["direction"] = tmp_tzoffset_direction;
 				this._tzoffset["hours"] = tmp_tzoffset_hour;
 				this._tzoffset["minutes"] = tmp_tzoffset_minute;
 			}
