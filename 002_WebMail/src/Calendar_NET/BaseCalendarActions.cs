@@ -22,8 +22,6 @@ namespace Calendar_NET
 
 		public string UpdateEventHashAction(NameValueCollection queryString, List<string> appointments_save_ids, List<string> appointments_delete_ids)
 		{
-			DBHelper dbHelper = new DBHelper();
-
 			return null;
 		}
 

@@ -30,7 +30,6 @@ namespace Calendar_NET
                 _hash = Request["hash"].ToString().Trim();
                 _status = Request["status"] != null ? Convert.ToInt32(Request["status"]) : 0;
                 
-                DBHelper helper = new DBHelper();
                 try
                 {
                     Appointment appointment = Appointment.Load(_appointmentID, _hash);

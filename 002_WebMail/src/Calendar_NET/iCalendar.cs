@@ -227,7 +227,6 @@ namespace Calendar_NET
 		}
 		public void ProcessParsedCalendar(int user_id)
 		{
-			DBHelper dbHelper = new DBHelper();
 			Calendar calendar = Calendar.Load(user_id, this._relcalid);
 			List<Event> eventsCol  = null;
 			if (calendar != null)
