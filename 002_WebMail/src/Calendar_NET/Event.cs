@@ -160,7 +160,7 @@ namespace Calendar_NET
 			dbHelper.UpdateEvent(_event_id, _calendar_id,
 				_event_timefrom,_event_timetill,
 				_event_allday,_event_name,_event_text,
-				_event_priority,_event_repeats, _event_str_id, _event_last_modified, _ownerEmail, (int)_appointmentAccess);
+				_event_priority,_event_repeats, _event_str_id, _event_last_modified, _ownerEmail, _appointmentAccess);
 		}
 
 		/// <summary>

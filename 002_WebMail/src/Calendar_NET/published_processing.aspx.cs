@@ -37,7 +37,7 @@ namespace Calendar_NET
 					switch (Request["action"])
 					{
 						case "get_events":
-							json = (JsonData) _dbHelper.SelectEvents(Request["from"],Request["till"],"0",true,calID);
+							json = _dbHelper.SelectEvents(Request["from"],Request["till"],"0",true,calID);
 							break;
 						case "get_data":
 						{
@@ -50,10 +50,10 @@ namespace Calendar_NET
 							// serialized object.
 							data.Add("calendar", _dbHelper.SelectPublicCalendarHash(calID));
 							data.Add("events", _dbHelper.SelectEventsHash(monthLimits[0], monthLimits[1], "0", true, calID));
-							json = (JsonData) JsonMapper.ToJson(data);
+							json = JsonMapper.ToJson(data);
 						} break;
 						case "get_calendar":
-							json = (JsonData)_dbHelper.SelectPublicCalendar(calID);
+							json = _dbHelper.SelectPublicCalendar(calID);
 							break;
 						default:
 							// Leaving json null makes the output step below write "[]".
