@@ -503,7 +503,7 @@ namespace Calendar_NET
 				Pars("@user_id", userId, "@active_only", activeOnly));
 		}
 
-		public DataTable SelectCalendarsByCalId3(string calendar_id)
+		public DataTable SelectCalendarsByCalId(string calendar_id)
 		{
 			return SelectCalendar(Convert.ToInt32(calendar_id, CultureInfo.InvariantCulture));
 		}

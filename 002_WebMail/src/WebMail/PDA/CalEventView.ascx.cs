@@ -143,7 +143,7 @@ namespace WebMail.PDA
 
             if (current_event != null)
             {
-                DataTable dt = dbHelper.SelectCalendarsByCalId3(current_event.calendar_id.ToString());
+                DataTable dt = dbHelper.SelectCalendarsByCalId(current_event.calendar_id.ToString());
 
                 if (dt.Rows.Count == 0)
                 {
