@@ -17,9 +17,9 @@ namespace Calendar_NET
 			}
 			if (!string.IsNullOrEmpty(time))
 			{
-				string[] temp = time.Split(':');
-				dateTime = dateTime.AddHours(Double.Parse(temp[0]));
-				dateTime = dateTime.AddMinutes(Double.Parse(temp[1]));
+				string[] timeParts = time.Split(':');
+				dateTime = dateTime.AddHours(Double.Parse(timeParts[0]));
+				dateTime = dateTime.AddMinutes(Double.Parse(timeParts[1]));
 			}
 			return dateTime;
 		}
