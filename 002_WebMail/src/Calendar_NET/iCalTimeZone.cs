@@ -29,12 +29,12 @@ namespace Calendar_NET
 			this._comment = comment;
 			if (tzoffset != null)
 			{
-				string tmp_tzoffset0 = tzoffset.Substring(0, 1);
-				string tmp_tzoffset1 = tzoffset.Substring(1);
-				string[] tmp_tzoffset_parts = tmp_tzoffset1.Split(':');
+				string tmp_tzoffset_direction = tzoffset.Substring(0, 1);
+				string tmp_tzoffset_time = tzoffset.Substring(1);
+				string[] tmp_tzoffset_parts = tmp_tzoffset_time.Split(':');
 				string tmp_tzoffset_hour = tmp_tzoffset_parts[0];
 				string tmp_tzoffset_minute = tmp_tzoffset_parts[1];
-				this._tzoffset["direction"] = tmp_tzoffset0;
+				this._tzoffset["direction"] = tmp_tzoffset_direction;
 				this._tzoffset["hours"] = tmp_tzoffset_hour;
 				this._tzoffset["minutes"] = tmp_tzoffset_minute;
 			}
@@ -139,7 +139,7 @@ namespace Calendar_NET
 				string tzoto = tz_from["direction"].ToString() + hr + min;
 				string tzOffsetProp;
 				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
+				return tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			else
 			{
@@ -147,7 +147,7 @@ namespace Calendar_NET
 				string tzoto = "+0100";
 				string tzOffsetProp;
 				tzOffsetProp = "TZOFFSETFROM:" + (standard ? tzoto : tzofrom) + this.stringDelimeter;
-				return tzOffsetProp = tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
+				return tzOffsetProp + "TZOFFSETTO:" + (standard ? tzofrom : tzoto) + this.stringDelimeter;
 			}
 			
 		}
@@ -172,8 +172,7 @@ namespace Calendar_NET
 				comment = comment.Trim();
 				if (!string.IsNullOrEmpty(comment))
 				{
-					string tmp_tz_standard_date;
-					return tmp_tz_standard_date = "COMMENT:" + comment + this.stringDelimeter;
+					return "COMMENT:" + comment + this.stringDelimeter;
 				}
 			}
 			return null;
@@ -183,8 +182,7 @@ namespace Calendar_NET
 		{
 			if (!string.IsNullOrEmpty(date))
 			{
-				string tmp_tz_date;
-				return tmp_tz_date = "DTSTART:" + date + this.stringDelimeter;
+				return "DTSTART:" + date + this.stringDelimeter;
 			}
 			return null;
 		}

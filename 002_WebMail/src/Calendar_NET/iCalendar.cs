@@ -48,7 +48,7 @@ namespace Calendar_NET
 
 			if (String.IsNullOrEmpty(this._relcalid))
 			{
-				this._relcalid = "5765624D61696C50726F"+DateTime.Now.ToUniversalTime().ToFileTime().ToString(CultureInfo.InvariantCulture);
+				this._relcalid = iCalConstants.CalendarIDPreffix+DateTime.Now.ToUniversalTime().ToFileTime().ToString(CultureInfo.InvariantCulture);
 				Calendar cal = Calendar.Load(_calendar_id);
 				cal.CalendarStrID = _relcalid;
 				cal.Save();
@@ -86,8 +86,7 @@ namespace Calendar_NET
 		
 		protected iCalTimeZone createTimeZone()
 		{
-			iCalTimeZone itimeZone = new iCalTimeZone(null, null, null, null, null, null, null);
-			return itimeZone;
+			return new iCalTimeZone(null, null, null, null, null, null, null);
 		}
 
 		public static iCalendar ParseICal(string icalData)
@@ -228,7 +227,6 @@ namespace Calendar_NET
 		}
 		public void ProcessParsedCalendar(int user_id)
 		{
-			DBHelper dbHelper = new DBHelper();
 			Calendar calendar = Calendar.Load(user_id, this._relcalid);
 			List<Event> eventsCol  = null;
 			if (calendar != null)
