@@ -185,8 +185,8 @@ namespace WebMail.PDA
 
         protected void SetViewMsgLinks(short MsgsPerPage, BaseWebMailActions bwml, WebMailMessage _wmm, Folder currentFolder)
         {
-            string _stract = String.Empty;
-            string _prev = String.Empty;
+            string _prevId = String.Empty;
+            string _nextId = String.Empty;
 
 
             this.hlkPrevious.Visible = false;
@@ -204,7 +204,7 @@ namespace WebMail.PDA
 
             WebMailMessageCollection msgColl = bwml.GetMessages(currentFolder.ID, currentFolder.Name, this.PageNum, 0, 0, look_for, 1, out this._msg_count, out this._unread_msg_count);
 
-            bool bMP = false;
+            bool bCurrentFound = false;
             bool bPrev = false;
             bool bNext = false;
 
@@ -216,15 +216,15 @@ namespace WebMail.PDA
                 {
                     if (_wmm.IDMsg == _msg.IDMsg)
                     {
-                        bMP = true;
+                        bCurrentFound = true;
                         this._curr_msg_seq_id = ((this.PageNum - 1) * MsgsPerPage) + i + 1;
 
                         if (!bPrev)
                         {
                             // Looking for previous message to set up link
-                            for (int _iCurrMsgCount = this.PageNum - 1; _iCurrMsgCount > 0; _iCurrMsgCount--)
+                            for (int _iPrevPage = this.PageNum - 1; _iPrevPage > 0; _iPrevPage--)
                             {
-                                WebMailMessageCollection msgCollLook = bwml.GetMessages(currentFolder.ID, currentFolder.Name, _iCurrMsgCount, 0, 0, look_for, 1, out this._msg_count, out this._unread_msg_count);
+                                WebMailMessageCollection msgCollLook = bwml.GetMessages(currentFolder.ID, currentFolder.Name, _iPrevPage, 0, 0, look_for, 1, out this._msg_count, out this._unread_msg_count);
 
                                 int CountMsgCollLook = msgCollLook.Count;
 
@@ -235,11 +235,11 @@ namespace WebMail.PDA
                                     if (_msg_val != null)
                                     {
                                         bPrev = true;
-                                        _stract = (_msg_val.IDMsg + "---" + ((_msg_val.StrUid != null) && (_msg_val.StrUid.Length > 0) ? _msg_val.StrUid : _msg_val.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg_val.IDFolderDB + "---" + _msg_val.FolderFullName.Replace("#", "") + "---" + _msg_val.OverrideCharset);
+                                        _prevId = (_msg_val.IDMsg + "---" + ((_msg_val.StrUid != null) && (_msg_val.StrUid.Length > 0) ? _msg_val.StrUid : _msg_val.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg_val.IDFolderDB + "---" + _msg_val.FolderFullName.Replace("#", "") + "---" + _msg_val.OverrideCharset);
 
                                         this.hlkPrevious.Visible = true;
 
-                                        this.hlkPrevious.NavigateUrl = ("../pdawebmail.aspx?screen=content&id=" + _stract + "&page=" + _iCurrMsgCount.ToString());
+                                        this.hlkPrevious.NavigateUrl = ("../pdawebmail.aspx?screen=content&id=" + _prevId + "&page=" + _iPrevPage.ToString());
 
                                         break;
                                     }
@@ -254,14 +254,14 @@ namespace WebMail.PDA
                     }
                     else
                     {
-                        if (bMP)
+                        if (bCurrentFound)
                         {
                             bNext = true;
 
-                            _prev = (_msg.IDMsg + "---" + ((_msg.StrUid != null) && (_msg.StrUid.Length > 0) ? _msg.StrUid : _msg.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg.IDFolderDB + "---" + _msg.FolderFullName.Replace("#", "") + "---" + _msg.OverrideCharset);
+                            _nextId = (_msg.IDMsg + "---" + ((_msg.StrUid != null) && (_msg.StrUid.Length > 0) ? _msg.StrUid : _msg.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg.IDFolderDB + "---" + _msg.FolderFullName.Replace("#", "") + "---" + _msg.OverrideCharset);
 
                             this.hlkNext.Visible = true;
-                            this.hlkNext.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _prev + "&page=" + this.PageNum;
+                            this.hlkNext.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _nextId + "&page=" + this.PageNum;
 
                             break;
                         }
@@ -269,10 +269,10 @@ namespace WebMail.PDA
                         {
                             // Get ordered
                             bPrev = true;
-                            _stract = (_msg.IDMsg + "---" + ((_msg.StrUid != null) && (_msg.StrUid.Length > 0) ? _msg.StrUid : _msg.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg.IDFolderDB + "---" + _msg.FolderFullName.Replace("#", "") + "---" + _msg.OverrideCharset);
+                            _prevId = (_msg.IDMsg + "---" + ((_msg.StrUid != null) && (_msg.StrUid.Length > 0) ? _msg.StrUid : _msg.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg.IDFolderDB + "---" + _msg.FolderFullName.Replace("#", "") + "---" + _msg.OverrideCharset);
 
                             this.hlkPrevious.Visible = true;
-                            this.hlkPrevious.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _stract + "&page=" + this.PageNum;
+                            this.hlkPrevious.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _prevId + "&page=" + this.PageNum;
                         }
                     }
 
@@ -297,10 +297,10 @@ namespace WebMail.PDA
                         if (_msg_val != null)
                         {
                             bNext = true;
-                            _prev = (_msg_val.IDMsg + "---" + ((_msg_val.StrUid != null) && (_msg_val.StrUid.Length > 0) ? _msg_val.StrUid : _msg_val.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg_val.IDFolderDB + "---" + _msg_val.FolderFullName.Replace("#", "") + "---" + _msg_val.OverrideCharset);
+                            _nextId = (_msg_val.IDMsg + "---" + ((_msg_val.StrUid != null) && (_msg_val.StrUid.Length > 0) ? _msg_val.StrUid : _msg_val.IntUid.ToString(System.Globalization.CultureInfo.InvariantCulture)) + "---" + _msg_val.IDFolderDB + "---" + _msg_val.FolderFullName.Replace("#", "") + "---" + _msg_val.OverrideCharset);
 
                             this.hlkNext.Visible = true;
-                            this.hlkNext.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _prev + "&page=" + _iCurrPage.ToString();
+                            this.hlkNext.NavigateUrl = "../pdawebmail.aspx?screen=content&id=" + _nextId + "&page=" + _iCurrPage.ToString();
 
                             break;
                         }
