@@ -117,13 +117,13 @@ namespace WebMail.PDA
                 try
                 {
 
-                    string[] mas = Regex.Split(id, "---");
-                    int iDmess = Convert.ToInt32(mas[0]);
-                    string strUid = mas[1];
-                    long intUid = Convert.ToInt64(mas[2]);
-                    string strFolderFullName = mas[3];
-                    int overrideCharset = Convert.ToInt32(mas[4]);
-                    WebMailMessage _wmm = actions.GetMessage(iDmess, ((strUid != null) && (strUid.Length > 0)) ? strUid : strUid.ToString(System.Globalization.CultureInfo.InvariantCulture), intUid, strFolderFullName, overrideCharset, false, MessageMode.None);
+                    string[] idParts = Regex.Split(id, "---");
+                    int iDmess = Convert.ToInt32(idParts[0]);
+                    string strUid = idParts[1];
+                    long idFolder = Convert.ToInt64(idParts[2]);
+                    string strFolderFullName = idParts[3];
+                    int overrideCharset = Convert.ToInt32(idParts[4]);
+                    WebMailMessage _wmm = actions.GetMessage(iDmess, ((strUid != null) && (strUid.Length > 0)) ? strUid : strUid.ToString(System.Globalization.CultureInfo.InvariantCulture), idFolder, strFolderFullName, overrideCharset, false, MessageMode.None);
 
                     if (action.Equals("send_from_drafts"))
                     {
