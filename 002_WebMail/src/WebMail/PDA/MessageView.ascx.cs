@@ -125,7 +125,7 @@ namespace WebMail.PDA
                 int overrideCharset = Convert.ToInt32(idParts[4]);
 
                 BaseWebMailActions actions = new BaseWebMailActions(this.acct, this.Page);
-                WebMailMessage _wmm = actions.GetMessage(iDmess, ((strUid != null) && (strUid.Length > 0)) ? strUid : strUid.ToString(System.Globalization.CultureInfo.InvariantCulture), idFolder, strFolderFullName, overrideCharset, false, MessageMode.None);
+                WebMailMessage _wmm = actions.GetMessage(iDmess, strUid, idFolder, strFolderFullName, overrideCharset, false, MessageMode.None);
 
 
                 string bodyplaintext = _wmm.MailBeeMessage.BodyPlainText;

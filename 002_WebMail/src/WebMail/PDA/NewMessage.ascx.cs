@@ -123,7 +123,7 @@ namespace WebMail.PDA
                     long idFolder = Convert.ToInt64(idParts[2]);
                     string strFolderFullName = idParts[3];
                     int overrideCharset = Convert.ToInt32(idParts[4]);
-                    WebMailMessage _wmm = actions.GetMessage(iDmess, ((strUid != null) && (strUid.Length > 0)) ? strUid : strUid.ToString(System.Globalization.CultureInfo.InvariantCulture), idFolder, strFolderFullName, overrideCharset, false, MessageMode.None);
+                    WebMailMessage _wmm = actions.GetMessage(iDmess, strUid, idFolder, strFolderFullName, overrideCharset, false, MessageMode.None);
 
                     if (action.Equals("send_from_drafts"))
                     {
