@@ -45,7 +45,7 @@ namespace WebMail.PDA
 
 			int timeZone = dbHelper.GetTimeZone();
 
-			DateTime tmpTime = DateTime.UtcNow.AddMinutes(timeZone);
+			DateTime userNow = DateTime.UtcNow.AddMinutes(timeZone);
 
 			DateTime from;
 			DateTime till;
@@ -56,7 +56,7 @@ namespace WebMail.PDA
 			}
 			else
 			{
-				from = new DateTime(tmpTime.Year, tmpTime.Month, tmpTime.Day).AddMinutes(-1 * timeZone);
+				from = new DateTime(userNow.Year, userNow.Month, userNow.Day).AddMinutes(-1 * timeZone);
 			}
 			till = from.AddDays(1);
 

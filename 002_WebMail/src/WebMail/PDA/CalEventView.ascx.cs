@@ -38,11 +38,11 @@ namespace WebMail.PDA
             {
                 Response.Redirect("pdawebmail.aspx?screen=calendar");
             }
-            int tmp = -1;
-            int tmp1 = -1;
+            int eventId = -1;
+            int occurence = -1;
 
-            if (!int.TryParse(Request["event_id"], out tmp)
-                || !int.TryParse(Request["occurence"], out tmp1))
+            if (!int.TryParse(Request["event_id"], out eventId)
+                || !int.TryParse(Request["occurence"], out occurence))
             {
                 Response.Redirect("pdawebmail.aspx?screen=calendar");
             }
@@ -52,7 +52,7 @@ namespace WebMail.PDA
 
             int timeZone = dbHelper.GetTimeZone();
 
-            DateTime tmpTime = DateTime.UtcNow.AddMinutes(timeZone);
+            DateTime userNow = DateTime.UtcNow.AddMinutes(timeZone);
 
             DateTime from;
             DateTime till;
@@ -63,7 +63,7 @@ namespace WebMail.PDA
             }
             else
             {
-                from = new DateTime(tmpTime.Year, tmpTime.Month, tmpTime.Day).AddMinutes(-1 * timeZone);
+                from = new DateTime(userNow.Year, userNow.Month, userNow.Day).AddMinutes(-1 * timeZone);
             }
             till = from.AddDays(1);
 
@@ -129,7 +129,7 @@ namespace WebMail.PDA
 
             for (int i = 0; i < _events.Count; i++)
             {
-                if (_events[i].event_id == tmp && _events[i].current_occurence == tmp1)
+                if (_events[i].event_id == eventId && _events[i].current_occurence == occurence)
                 {
                     current_event = _events[i];
 
