@@ -80,7 +80,7 @@ namespace WebMail.PDA
 			   acct.IDUser.ToString(),
 			   null);
 
-			List<CalendarEvent> _events2 = dbHelper.SelectRepeatEvents(
+			List<CalendarEvent> _repeatEvents = dbHelper.SelectRepeatEvents(
 			   from,
 			   till,
 			   acct.IDUser.ToString(),
@@ -88,7 +88,7 @@ namespace WebMail.PDA
 
 			List<string> tmpEventIdList = new List<string>();
 
-			foreach (CalendarEvent _evt in _events2)
+			foreach (CalendarEvent _evt in _repeatEvents)
 			{
 				if (_evt.excluded)
 					tmpEventIdList.Add(_evt.event_id.ToString());
@@ -101,11 +101,11 @@ namespace WebMail.PDA
 			  );
 			List<CalendarEvent> excluded_ = new List<CalendarEvent>();
 
-			List<CalendarEvent> _events2_tmp = new List<CalendarEvent>();
+			List<CalendarEvent> _repeatOccurrences = new List<CalendarEvent>();
 
-			if (_events2.Count > 0 && _events_excluded.Count > 0)
+			if (_repeatEvents.Count > 0 && _events_excluded.Count > 0)
 			{
-				foreach (CalendarEvent _evt in _events2)
+				foreach (CalendarEvent _evt in _repeatEvents)
 				{
 					if (_evt.excluded)
 					{
@@ -122,12 +122,12 @@ namespace WebMail.PDA
 				}
 			}
 
-			foreach (CalendarEvent _evt in _events2)
+			foreach (CalendarEvent _evt in _repeatEvents)
 			{
-				_events2_tmp.AddRange(_evt.GetEventsSequence(from, till));
+				_repeatOccurrences.AddRange(_evt.GetEventsSequence(from, till));
 			}
 
-			_events.AddRange(_events2_tmp);
+			_events.AddRange(_repeatOccurrences);
 			_events.AddRange(excluded_);
 
 			_events.Sort(CalendarEvent.CompareEvents);
