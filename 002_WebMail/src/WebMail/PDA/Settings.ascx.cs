@@ -38,9 +38,9 @@ namespace WebMail.PDA
             Calendar_NET.DBHelper dbh = new Calendar_NET.DBHelper();
 
             DataTable dt = dbh.SelectCalendarsDTByUserId(acct.IDUser.ToString());
-            bool btnSingin_is_pressed = ((Request[this.btnSave.UniqueID] == null) ? false : true);
+            bool btnSave_is_pressed = ((Request[this.btnSave.UniqueID] == null) ? false : true);
             
-            if (btnSingin_is_pressed)
+            if (btnSave_is_pressed)
             {
                 if ((cbx_time_format.Checked && acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ||
                     (!cbx_time_format.Checked && acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F24))
