@@ -135,8 +135,8 @@ namespace WebMailPro
 			maxResultReached = false;
 			int resultLimit = 100;
 
-			WebMailMessage wmm = new WebMailMessage(_account);
-			DateTime date = DateTime.Now;
+			WebMailMessage wmm;
+			DateTime date;
 
 			string folder;
 			string[] foldersList;
@@ -538,10 +538,8 @@ namespace WebMailPro
 			
 			string[] foldersList = GetMailBoxFolders(maildirPath);
 
-			WmServerFS fs = new WmServerFS(_account);
 			foreach(string userDir in foldersList)
 			{
-				this.GetMessageFileName(index.ToString(), "IN");
 				string filename = System.IO.Path.Combine(userDir,
 					GetMessageFileName(index.ToString(), "IN"));
 		
@@ -642,10 +640,9 @@ namespace WebMailPro
 
 		public FolderCollection _addLevelToFolderTree(string[] folders)
 		{
-			string[] folderDB=folders;
 			string rootPrefix="";
 			bool[] param = new bool[5];
-			return this._addLevelToFolderTree(folderDB, rootPrefix, param);
+			return this._addLevelToFolderTree(folders, rootPrefix, param);
 		}
 
 		public FolderCollection _addLevelToFolderTree(string[] folders, string rootPrefix, bool[] param)
