@@ -64,8 +64,6 @@ namespace WebMail.PDA
 				{
 					DbStorage db = DbStorageCreator.CreateDatabaseStorage(acct);
 					MailProcessor mp = new MailProcessor(db);
-					WebmailResourceManagerCreator resManCreator = new WebmailResourceManagerCreator();
-					WebmailResourceManager resMan = resManCreator.CreateResourceManager();
 					try
 					{
 						mp.MessageDownloaded += new DownloadedMessageHandler(this.mp_MessageDownloaded);
