@@ -105,9 +105,7 @@ namespace WebMailPro.classic {
 
         public void OutputFoldersTree() {
             try {
-                object objTemp = Session["account"];
-                // Only the presence of AUTH is tested; the account entry read above does not
-                // affect the branch.
+                // Only the presence of AUTH is tested.
                 if (Session["AUTH"] != null) {
                     if (!IsPostBack) {
 
