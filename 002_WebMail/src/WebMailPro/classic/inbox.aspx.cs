@@ -134,15 +134,15 @@ namespace WebMailPro.classic
 				}
 				else
 				{
-					string searchSubject = (string)Request.Form["searchSubject"];
-					string searchFrom = (string)Request.Form["searchFrom"];
-					string searchTo = (string)Request.Form["searchTo"];
-					string searchText = (string)Request.Form["searchText"];
+					string searchSubject = Request.Form["searchSubject"];
+					string searchFrom = Request.Form["searchFrom"];
+					string searchTo = Request.Form["searchTo"];
+					string searchText = Request.Form["searchText"];
 					
-					string fromCal = (string)Request.Form["dateFromCal_input"];
-					string toCal = (string)Request.Form["dateToCal_input"];
+					string fromCal = Request.Form["dateFromCal_input"];
+					string toCal = Request.Form["dateToCal_input"];
 					
-					string searchDomain = (string)Request.Form["searchDomain"];
+					string searchDomain = Request.Form["searchDomain"];
 					
 					_criteria.usesearchcriteria = true;
 					
