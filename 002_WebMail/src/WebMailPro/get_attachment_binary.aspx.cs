@@ -27,11 +27,11 @@ namespace WebMailPro
 			{
 				string name = Path.GetFileName(filename);
 			
-				object myTempFolder = Path.Combine(Utils.GetDataFolderPath(),"arch_tmp");
+				string myTempFolder = Path.Combine(Utils.GetDataFolderPath(),"arch_tmp");
 
 			    if (myTempFolder != null)
 			    {
-			        string newPath = Path.Combine(myTempFolder.ToString(), name);
+			        string newPath = Path.Combine(myTempFolder, name);
 
 			        //用文件流读文件
 			        if (File.Exists(newPath))
