@@ -22,31 +22,31 @@ namespace WebMailPro
             {
                 Response.Redirect("../../Login.aspx", true);
             }
-            string Idz = Request["id"];
-            if (!string.IsNullOrEmpty(Idz))//确认是否存在该变量
+            string id = Request["id"];
+            if (!string.IsNullOrEmpty(id))//确认是否存在该变量
             {
-                string[] idl = Idz.Split(new[] {"----"}, StringSplitOptions.None);
-                if (idl.Length > 1)
+                string[] idParts = id.Split(new[] {"----"}, StringSplitOptions.None);
+                if (idParts.Length > 1)
                 {//是要下载该邮件
-                    string path = idl[1];
+                    string path = idParts[1];
                     // only a file of the archive folder, where the search finds the messages
                     AdminPanelArchiveSettings archiveSettings = new AdminPanelArchiveSettings();
                     archiveSettings.LoadArchiveSettings();
                     string archiveFolder = Path.GetFullPath(Path.Combine(Utils.GetDataFolderPath(), archiveSettings.PathToArchive)).TrimEnd('/') + "/";
                     if (File.Exists(path) && Path.GetFullPath(path).StartsWith(archiveFolder, StringComparison.Ordinal))
                     {
-                        var fStream = File.ReadAllBytes(path);
+                        var messageBytes = File.ReadAllBytes(path);
 
                         Response.Clear();
                         Response.ContentType = "application/octet-stream";
                         Response.AddHeader("Accept-Ranges", "bytes");
                         Response.AddHeader("Content-Length",
-                                           fStream.Length.ToString(CultureInfo.InvariantCulture));
+                                           messageBytes.Length.ToString(CultureInfo.InvariantCulture));
                         Response.AddHeader("Content-Disposition",
                                            string.Format("attachment; filename=\"{0}.eml\"",
                                                          Path.GetFileNameWithoutExtension(path)));
                         Response.AddHeader("Content-Transfer-Encoding", "binary");
-                        Response.BinaryWrite(fStream);
+                        Response.BinaryWrite(messageBytes);
                         Response.Flush();
                         Response.End();
                     }
