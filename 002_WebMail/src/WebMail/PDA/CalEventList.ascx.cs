@@ -50,7 +50,7 @@ namespace WebMail.PDA
 			DateTime from;
 			DateTime till;
 
-			if (Request["from"] != null && TryParseDate(Request["from"].ToString(), out from))
+			if (Request["from"] != null && TryParseDate(Request["from"], out from))
 			{
 				from = from.AddMinutes(-1 * timeZone);
 			}
@@ -243,7 +243,7 @@ namespace WebMail.PDA
 				   );
 			}
 
-			string date = ((Request["from"] != null) ? Request["from"].ToString() : string.Empty);
+			string date = ((Request["from"] != null) ? Request["from"] : string.Empty);
 
 			hlk.NavigateUrl = "../pdawebmail.aspx?screen=event&event_id=" + evt.event_id.ToString()
 				+ "&occurence=" + evt.current_occurence

@@ -57,7 +57,7 @@ namespace WebMail.PDA
             DateTime from;
             DateTime till;
 
-            if (Request["from"] != null && TryParseDate(Request["from"].ToString(), out from))
+            if (Request["from"] != null && TryParseDate(Request["from"], out from))
             {
                 from = from.AddMinutes(-1 * timeZone);
             }

@@ -47,7 +47,7 @@ namespace WebMail.PDA
             btnCancel.Text = _resMan.GetString("Cancel");
 
 
-            string action = (Request["action"] == null) ? "" : Request["action"].ToString().ToLower();
+            string action = (Request["action"] == null) ? "" : Request["action"].ToLower();
             switch (action)
             {
                 case "forward":
