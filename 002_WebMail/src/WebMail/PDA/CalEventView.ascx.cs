@@ -38,11 +38,11 @@ namespace WebMail.PDA
             {
                 Response.Redirect("pdawebmail.aspx?screen=calendar");
             }
-            int tmp = -1;
-            int tmp1 = -1;
+            int eventId = -1;
+            int occurence = -1;
 
-            if (!int.TryParse(Request["event_id"], out tmp)
-                || !int.TryParse(Request["occurence"], out tmp1))
+            if (!int.TryParse(Request["event_id"], out eventId)
+                || !int.TryParse(Request["occurence"], out occurence))
             {
                 Response.Redirect("pdawebmail.aspx?screen=calendar");
             }
@@ -52,18 +52,18 @@ namespace WebMail.PDA
 
             int timeZone = dbHelper.GetTimeZone();
 
-            DateTime tmpTime = DateTime.UtcNow.AddMinutes(timeZone);
+            DateTime userNow = DateTime.UtcNow.AddMinutes(timeZone);
 
             DateTime from;
             DateTime till;
 
-            if (Request["from"] != null && TryParseDate(Request["from"].ToString(), out from))
+            if (Request["from"] != null && TryParseDate(Request["from"], out from))
             {
                 from = from.AddMinutes(-1 * timeZone);
             }
             else
             {
-                from = new DateTime(tmpTime.Year, tmpTime.Month, tmpTime.Day).AddMinutes(-1 * timeZone);
+                from = new DateTime(userNow.Year, userNow.Month, userNow.Day).AddMinutes(-1 * timeZone);
             }
             till = from.AddDays(1);
 
@@ -73,7 +73,7 @@ namespace WebMail.PDA
                acct.IDUser.ToString(),
                null);
 
-            List<CalendarEvent> _events2 = dbHelper.SelectRepeatEvents(
+            List<CalendarEvent> _repeatEvents = dbHelper.SelectRepeatEvents(
                from,
                till,
                acct.IDUser.ToString(),
@@ -81,7 +81,7 @@ namespace WebMail.PDA
 
             List<string> tmpEventIdList = new List<string>();
 
-            foreach (CalendarEvent _evt in _events2)
+            foreach (CalendarEvent _evt in _repeatEvents)
             {
                 if (_evt.excluded)
                     tmpEventIdList.Add(_evt.event_id.ToString());
@@ -94,11 +94,11 @@ namespace WebMail.PDA
               );
             List<CalendarEvent> excluded_ = new List<CalendarEvent>();
 
-            List<CalendarEvent> _events2_tmp = new List<CalendarEvent>();
+            List<CalendarEvent> _repeatOccurrences = new List<CalendarEvent>();
 
-            if (_events2.Count > 0 && _events_excluded.Count > 0)
+            if (_repeatEvents.Count > 0 && _events_excluded.Count > 0)
             {
-                foreach (CalendarEvent _evt in _events2)
+                foreach (CalendarEvent _evt in _repeatEvents)
                 {
                     if (_evt.excluded)
                     {
@@ -115,12 +115,12 @@ namespace WebMail.PDA
                 }
             }
 
-            foreach (CalendarEvent _evt in _events2)
+            foreach (CalendarEvent _evt in _repeatEvents)
             {
-                _events2_tmp.AddRange(_evt.GetEventsSequence(from, till));
+                _repeatOccurrences.AddRange(_evt.GetEventsSequence(from, till));
             }
 
-            _events.AddRange(_events2_tmp);
+            _events.AddRange(_repeatOccurrences);
             _events.AddRange(excluded_);
 
             _events.Sort(CalendarEvent.CompareEvents);
@@ -129,7 +129,7 @@ namespace WebMail.PDA
 
             for (int i = 0; i < _events.Count; i++)
             {
-                if (_events[i].event_id == tmp && _events[i].current_occurence == tmp1)
+                if (_events[i].event_id == eventId && _events[i].current_occurence == occurence)
                 {
                     current_event = _events[i];
 
