@@ -31,7 +31,7 @@ Public Class DeleteMail
         ADVIMAP4Lib_IMAP4.Password = Session("Password")
         ADVIMAP4Lib_IMAP4.MailBoxName = Session("MailboxName")
 
-        Dim ctrlArray, mailboxName, dataItem, subject
+        Dim ctrlArray, mailboxName, dataItem
         dataItem = 0
 
         If Request.QueryString("search") = "yes" Then
@@ -71,8 +71,7 @@ Public Class DeleteMail
 
                             ADVIMAP4Lib_IMAP4.MailBoxName = mailboxName
                             ADVIMAP4Lib_IMAP4.MessageNumberOrUid = ctrlArray(dataItem)
-                            Dim returnValue
-                            returnValue = ADVIMAP4Lib_IMAP4.UIDDeleteMessages
+                            ADVIMAP4Lib_IMAP4.UIDDeleteMessages()
 
                             If ADVIMAP4Lib_IMAP4.IsError Then
                                 Response.Write(ADVIMAP4Lib_IMAP4.ErrorReason)
@@ -103,8 +102,7 @@ Public Class DeleteMail
                 'Passes a list of UID's appended with a comma to UidDeleteMessages method
                 ADVIMAP4Lib_IMAP4.MessageNumberOrUid = ctrlArray
 
-                Dim returnValue
-                returnValue = ADVIMAP4Lib_IMAP4.UidDeleteMessages()
+                ADVIMAP4Lib_IMAP4.UidDeleteMessages()
 
                 If ADVIMAP4Lib_IMAP4.IsError Then
                     Response.Write(ADVIMAP4Lib_IMAP4.ErrorReason)
@@ -125,8 +123,7 @@ Public Class DeleteMail
 
                 ADVIMAP4Lib_IMAP4.MailBoxName = Session("MailboxName")
                 ADVIMAP4Lib_IMAP4.MessageNumberOrUid = Session("MessageUID")
-                Dim returnValue
-                returnValue = ADVIMAP4Lib_IMAP4.UIDDeleteMessages()
+                ADVIMAP4Lib_IMAP4.UIDDeleteMessages()
                 If ADVIMAP4Lib_IMAP4.IsError Then
                     Response.Write(ADVIMAP4Lib_IMAP4.ErrorReason)
                     Response.End()

@@ -24,7 +24,7 @@ Partial Public Class MoveTo
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim objIMAP4 As ADVIMAP4Lib.IMAP4
         Dim MailboxArray, indexarray, indexarray1 As Object
-        Dim Temp, Counter, ReturnValue, ArrayUpperBound As Object
+        Dim Temp, Counter, ArrayUpperBound As Object
         Dim LoopVariable As Object
 
         objIMAP4 = New ADVIMAP4Lib.IMAP4
@@ -57,7 +57,7 @@ Partial Public Class MoveTo
 
                             objIMAP4.MailBoxName = indexarray1
                             objIMAP4.MessageNumberOrUid = MailboxArray(Counter)
-                            ReturnValue = objIMAP4.UIDDeleteMessages
+                            objIMAP4.UIDDeleteMessages()
                             If objIMAP4.IsError Then
                                 Response.Write(objIMAP4.ErrorReason)
                                 Response.End()
@@ -81,7 +81,7 @@ Partial Public Class MoveTo
 
                 objIMAP4.MailBoxName = Session("MailboxName")
                 objIMAP4.MessageNumberOrUid = MailboxArray
-                ReturnValue = objIMAP4.UIDDeleteMessages
+                objIMAP4.UIDDeleteMessages()
                 If objIMAP4.IsError Then
                     Response.Write(objIMAP4.ErrorReason)
                     Response.End()
@@ -98,7 +98,7 @@ Partial Public Class MoveTo
 
                 objIMAP4.MailBoxName = Session("MailboxName")
                 objIMAP4.MessageNumberOrUid = Session("MessageUID")
-                ReturnValue = objIMAP4.UIDDeleteMessages
+                objIMAP4.UIDDeleteMessages()
                 If objIMAP4.IsError Then
                     Response.Write(objIMAP4.ErrorReason)
                     Response.End()
