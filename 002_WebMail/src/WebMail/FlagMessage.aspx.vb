@@ -82,11 +82,11 @@ Public Class FlagMessage
                                             IMAP4ServerName.MailBoxName = Ctrl
                                             IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
                                             IMAP4ServerName.DataItemValues = "\Flagged"
-                                            arr = IMAP4ServerName.UIDStore
+                                            IMAP4ServerName.UIDStore()
                                         Else
                                             IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
                                             IMAP4ServerName.DataItemValues = "\Flagged"
-                                            arr = IMAP4ServerName.UIDStore
+                                            IMAP4ServerName.UIDStore()
                                         End If
                                         If Session("ShowAllMails") = "yes" Then
                                             ' FileName must already carry a query string because
@@ -106,11 +106,11 @@ Public Class FlagMessage
                                         If Request.QueryString("ctrlArray") <> "" Then
                                             IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
                                             IMAP4ServerName.DataItemValues = "\Flagged"
-                                            arr = IMAP4ServerName.UIDStore
+                                            IMAP4ServerName.UIDStore()
                                         Else
                                             IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
                                             IMAP4ServerName.DataItemValues = "\Flagged"
-                                            arr = IMAP4ServerName.UIDStore
+                                            IMAP4ServerName.UIDStore()
                                         End If
                                         If Session("ShowAllMails") = "yes" Then
                                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes", False)
@@ -152,11 +152,11 @@ Public Class FlagMessage
                         If Request.QueryString("ctrlArray") <> "" Then
                             IMAP4ServerName.MessageNumberOrUid = Ctrls
                             IMAP4ServerName.DataItemValues = "\Flagged"
-                            arr = IMAP4ServerName.UIDStore
+                            IMAP4ServerName.UIDStore()
                         Else
                             IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
                             IMAP4ServerName.DataItemValues = "\Flagged"
-                            arr = IMAP4ServerName.UIDStore
+                            IMAP4ServerName.UIDStore()
                         End If
                         If Session("ShowAllMails") = "yes" Then
                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes")
@@ -170,11 +170,11 @@ Public Class FlagMessage
                         If Request.QueryString("ctrlArray") <> "" Then
                             IMAP4ServerName.MessageNumberOrUid = Ctrls
                             IMAP4ServerName.DataItemValues = "\Flagged"
-                            arr = IMAP4ServerName.UIDStore
+                            IMAP4ServerName.UIDStore()
                         Else
                             IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
                             IMAP4ServerName.DataItemValues = "\Flagged"
-                            arr = IMAP4ServerName.UIDStore
+                            IMAP4ServerName.UIDStore()
                         End If
                         If Session("ShowAllMails") = "yes" Then
                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes")
