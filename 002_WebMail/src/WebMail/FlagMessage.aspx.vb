@@ -32,61 +32,61 @@ Public Class FlagMessage
     ''' come from session.
     ''' </summary>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim Ctrl, Ctrls, Ctrlss, Count, Count2, arr, arr2, Element1 As Object
-        Dim IMAP4ServerName As New IMAP4()
-        IMAP4ServerName.ServerName = Session("IMAP4ServerName")
+        Dim MailboxName, Ctrls, CtrlArray, Count, Array2DLimit, Messages, Array2D, Message As Object
+        Dim objIMAP4 As New IMAP4()
+        objIMAP4.ServerName = Session("IMAP4ServerName")
         ' Port and timeout are read as strings from appSettings and converted when assigned.
-        IMAP4ServerName.Port = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Port")
-        IMAP4ServerName.Timeout = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Timeout")
-        IMAP4ServerName.UserName = Session("User_Name")
-        IMAP4ServerName.Password = Session("Password")
+        objIMAP4.Port = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Port")
+        objIMAP4.Timeout = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Timeout")
+        objIMAP4.UserName = Session("User_Name")
+        objIMAP4.Password = Session("Password")
         Dim CntVariable, ArrayLenVar
         CntVariable = 0
         If Request.QueryString("search") = "yes" Then
             If Request.QueryString("ctrlArray") <> "" Then
-                Ctrlss = Split(Request.QueryString("ctrlArray"), ",")
+                CtrlArray = Split(Request.QueryString("ctrlArray"), ",")
                 ' This is the highest index of the selected UIDs, so "5,9" gives 1. Matching stops
                 ' once every selected UID has been used.
-                ArrayLenVar = UBound(Ctrlss)
+                ArrayLenVar = UBound(CtrlArray)
                 ' Session("Array2D") holds one column per search hit, with the mailbox name in row
                 ' 0 and the UID in row 1.
-                arr2 = Session("Array2D")
-                Count2 = UBound(arr2, 2)
-                For Count = 0 To Count2
+                Array2D = Session("Array2D")
+                Array2DLimit = UBound(Array2D, 2)
+                For Count = 0 To Array2DLimit
                     ' Selected UIDs are matched in column order, so ctrlArray must list them in
                     ' the same order as Array2D.
                     If CntVariable <= ArrayLenVar Then
-                        If arr2(1, Count) = Ctrlss(CntVariable) Then
-                            Ctrl = arr2(0, Count)
-                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
+                        If Array2D(1, Count) = CtrlArray(CntVariable) Then
+                            MailboxName = Array2D(0, Count)
+                            objIMAP4.MessageNumberOrUid = CtrlArray(CntVariable)
                             ' Each hit may be in a different folder, so the mailbox is set for
                             ' every message before the fetch.
-                            IMAP4ServerName.MailBoxName = Ctrl
-                            IMAP4ServerName.DataItems = "GetHeader"
-                            arr = IMAP4ServerName.UIDFetch
+                            objIMAP4.MailBoxName = MailboxName
+                            objIMAP4.DataItems = "GetHeader"
+                            Messages = objIMAP4.UIDFetch
                             ' On a server error the reason text ends the response; no redirect
                             ' follows unless a store for an earlier hit has set it.
-                            If IMAP4ServerName.IsError = 1 Then
-                                Response.Write(IMAP4ServerName.ErrorReason)
+                            If objIMAP4.IsError = 1 Then
+                                Response.Write(objIMAP4.ErrorReason)
                                 Response.End()
                             End If
-                            For Each Element1 In arr
+                            For Each Message In Messages
                                 ' UCase makes the match ignore case. InStr returns 0 when \Flagged
                                 ' is absent, which tests as False.
-                                If InStr(UCase(Element1.Flags), "\FLAGGED") Then
+                                If InStr(UCase(Message.Flags), "\FLAGGED") Then
                                     If Request.QueryString("markAs") = "unflagged" Then
                                         ' "-flags" removes only \Flagged and leaves the message's
                                         ' other flags.
-                                        IMAP4ServerName.DataItems = "-flags"
+                                        objIMAP4.DataItems = "-flags"
                                         If Request.QueryString("ctrlArray") <> "" Then
-                                            IMAP4ServerName.MailBoxName = Ctrl
-                                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
-                                            IMAP4ServerName.DataItemValues = "\Flagged"
-                                            IMAP4ServerName.UIDStore()
+                                            objIMAP4.MailBoxName = MailboxName
+                                            objIMAP4.MessageNumberOrUid = CtrlArray(CntVariable)
+                                            objIMAP4.DataItemValues = "\Flagged"
+                                            objIMAP4.UIDStore()
                                         Else
-                                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
-                                            IMAP4ServerName.DataItemValues = "\Flagged"
-                                            IMAP4ServerName.UIDStore()
+                                            objIMAP4.MessageNumberOrUid = Session("MessageUID")
+                                            objIMAP4.DataItemValues = "\Flagged"
+                                            objIMAP4.UIDStore()
                                         End If
                                         If Session("ShowAllMails") = "yes" Then
                                             ' FileName must already carry a query string because
@@ -102,15 +102,15 @@ Public Class FlagMessage
                                     If Request.QueryString("markAs") = "flagged" Then
                                         ' "+flags" adds \Flagged without replacing other flags.
                                         ' The mailbox is still the one set for this hit.
-                                        IMAP4ServerName.DataItems = "+flags"
+                                        objIMAP4.DataItems = "+flags"
                                         If Request.QueryString("ctrlArray") <> "" Then
-                                            IMAP4ServerName.MessageNumberOrUid = Ctrlss(CntVariable)
-                                            IMAP4ServerName.DataItemValues = "\Flagged"
-                                            IMAP4ServerName.UIDStore()
+                                            objIMAP4.MessageNumberOrUid = CtrlArray(CntVariable)
+                                            objIMAP4.DataItemValues = "\Flagged"
+                                            objIMAP4.UIDStore()
                                         Else
-                                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
-                                            IMAP4ServerName.DataItemValues = "\Flagged"
-                                            IMAP4ServerName.UIDStore()
+                                            objIMAP4.MessageNumberOrUid = Session("MessageUID")
+                                            objIMAP4.DataItemValues = "\Flagged"
+                                            objIMAP4.UIDStore()
                                         End If
                                         If Session("ShowAllMails") = "yes" Then
                                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes", False)
@@ -130,33 +130,33 @@ Public Class FlagMessage
         Else
 
             ' Outside search, all selected UIDs belong to the current folder held in session.
-            IMAP4ServerName.MailBoxName = Session("MailboxName")
-            IMAP4ServerName.DataItems = "GetHeader"
+            objIMAP4.MailBoxName = Session("MailboxName")
+            objIMAP4.DataItems = "GetHeader"
             If Request.QueryString("ctrlArray") <> "" Then
                 Ctrls = Request.QueryString("ctrlArray")
-                IMAP4ServerName.MessageNumberOrUid = Ctrls
-                arr = IMAP4ServerName.UIDFetch
+                objIMAP4.MessageNumberOrUid = Ctrls
+                Messages = objIMAP4.UIDFetch
             Else
                 ' With no selection, the target is the message currently open.
-                IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
-                arr = IMAP4ServerName.UIDFetch
+                objIMAP4.MessageNumberOrUid = Session("MessageUID")
+                Messages = objIMAP4.UIDFetch
             End If
-            If IMAP4ServerName.IsError = 1 Then
-                Response.Write(IMAP4ServerName.ErrorReason)
+            If objIMAP4.IsError = 1 Then
+                Response.Write(objIMAP4.ErrorReason)
                 Response.End()
             End If
-            For Each Element1 In arr
-                If InStr(UCase(Element1.Flags), "\FLAGGED") Then
+            For Each Message In Messages
+                If InStr(UCase(Message.Flags), "\FLAGGED") Then
                     If Request.QueryString("markAs") = "unflagged" Then
-                        IMAP4ServerName.DataItems = "-flags"
+                        objIMAP4.DataItems = "-flags"
                         If Request.QueryString("ctrlArray") <> "" Then
-                            IMAP4ServerName.MessageNumberOrUid = Ctrls
-                            IMAP4ServerName.DataItemValues = "\Flagged"
-                            IMAP4ServerName.UIDStore()
+                            objIMAP4.MessageNumberOrUid = Ctrls
+                            objIMAP4.DataItemValues = "\Flagged"
+                            objIMAP4.UIDStore()
                         Else
-                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
-                            IMAP4ServerName.DataItemValues = "\Flagged"
-                            IMAP4ServerName.UIDStore()
+                            objIMAP4.MessageNumberOrUid = Session("MessageUID")
+                            objIMAP4.DataItemValues = "\Flagged"
+                            objIMAP4.UIDStore()
                         End If
                         If Session("ShowAllMails") = "yes" Then
                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=unflagged&showAllMails=yes")
@@ -166,15 +166,15 @@ Public Class FlagMessage
                     End If
                 Else
                     If Request.QueryString("markAs") = "flagged" Then
-                        IMAP4ServerName.DataItems = "+flags"
+                        objIMAP4.DataItems = "+flags"
                         If Request.QueryString("ctrlArray") <> "" Then
-                            IMAP4ServerName.MessageNumberOrUid = Ctrls
-                            IMAP4ServerName.DataItemValues = "\Flagged"
-                            IMAP4ServerName.UIDStore()
+                            objIMAP4.MessageNumberOrUid = Ctrls
+                            objIMAP4.DataItemValues = "\Flagged"
+                            objIMAP4.UIDStore()
                         Else
-                            IMAP4ServerName.MessageNumberOrUid = Session("MessageUID")
-                            IMAP4ServerName.DataItemValues = "\Flagged"
-                            IMAP4ServerName.UIDStore()
+                            objIMAP4.MessageNumberOrUid = Session("MessageUID")
+                            objIMAP4.DataItemValues = "\Flagged"
+                            objIMAP4.UIDStore()
                         End If
                         If Session("ShowAllMails") = "yes" Then
                             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount") & "&MarkAs=flagged&showAllMails=yes")
@@ -192,7 +192,7 @@ Public Class FlagMessage
         ElseIf Response.RedirectLocation Is Nothing Then
             Response.Redirect(Session("FileName") & "&NextCount=" & Session("NextCount") & "&BackCount=" & Session("BackCount"))
         End If
-        IMAP4ServerName = Nothing
+        objIMAP4 = Nothing
         GC.Collect()
     End Sub
 
