@@ -23,8 +23,8 @@ Partial Public Class MoveTo
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim objIMAP4 As ADVIMAP4Lib.IMAP4
-        Dim MailboxArray, indexarray, indexarray1 As Object
-        Dim Temp, Counter, ArrayUpperBound As Object
+        Dim CtrlArray, Array2DLimit, MailboxName As Object
+        Dim Array2D, Counter, ArrayUpperBound As Object
         Dim LoopVariable As Object
 
         objIMAP4 = New ADVIMAP4Lib.IMAP4
@@ -37,16 +37,16 @@ Partial Public Class MoveTo
         Counter = 0
         If Request.QueryString("search") = "yes" Then
             If Request.QueryString("ctrlArray") <> "" Then
-                MailboxArray = Split(Request.QueryString("ctrlArray"), ",")
-                ArrayUpperBound = UBound(MailboxArray)
-                Temp = Session("Array2D")
-                indexarray = UBound(Temp, 2)
-                For LoopVariable = 0 To indexarray
+                CtrlArray = Split(Request.QueryString("ctrlArray"), ",")
+                ArrayUpperBound = UBound(CtrlArray)
+                Array2D = Session("Array2D")
+                Array2DLimit = UBound(Array2D, 2)
+                For LoopVariable = 0 To Array2DLimit
                     If Counter <= ArrayUpperBound Then
-                        If Temp(1, LoopVariable) = MailboxArray(Counter) Then
-                            indexarray1 = Temp(0, LoopVariable)
-                            objIMAP4.MailBoxName = indexarray1
-                            objIMAP4.MessageNumberOrUid = MailboxArray(Counter)
+                        If Array2D(1, LoopVariable) = CtrlArray(Counter) Then
+                            MailboxName = Array2D(0, LoopVariable)
+                            objIMAP4.MailBoxName = MailboxName
+                            objIMAP4.MessageNumberOrUid = CtrlArray(Counter)
                             objIMAP4.NewMailBoxName = Request.QueryString("MailboxName")
                             objIMAP4.UIDCopy()
                             If objIMAP4.IsError = 1 Then
@@ -55,8 +55,8 @@ Partial Public Class MoveTo
                                 Response.End()
                             End If
 
-                            objIMAP4.MailBoxName = indexarray1
-                            objIMAP4.MessageNumberOrUid = MailboxArray(Counter)
+                            objIMAP4.MailBoxName = MailboxName
+                            objIMAP4.MessageNumberOrUid = CtrlArray(Counter)
                             objIMAP4.UIDDeleteMessages()
                             If objIMAP4.IsError Then
                                 Response.Write(objIMAP4.ErrorReason)
@@ -70,8 +70,8 @@ Partial Public Class MoveTo
         Else
             objIMAP4.MailBoxName = Session("MailboxName")
             If Request.QueryString("ctrlArray") <> "" Then
-                MailboxArray = Request.QueryString("ctrlArray")
-                objIMAP4.MessageNumberOrUid = MailboxArray
+                CtrlArray = Request.QueryString("ctrlArray")
+                objIMAP4.MessageNumberOrUid = CtrlArray
                 objIMAP4.NewMailBoxName = Request.QueryString("MailboxName")
                 objIMAP4.UIDCopy()
                 If objIMAP4.IsError = 1 Then
@@ -80,7 +80,7 @@ Partial Public Class MoveTo
                 End If
 
                 objIMAP4.MailBoxName = Session("MailboxName")
-                objIMAP4.MessageNumberOrUid = MailboxArray
+                objIMAP4.MessageNumberOrUid = CtrlArray
                 objIMAP4.UIDDeleteMessages()
                 If objIMAP4.IsError Then
                     Response.Write(objIMAP4.ErrorReason)
