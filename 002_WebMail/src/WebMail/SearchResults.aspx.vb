@@ -41,9 +41,9 @@ Public Class SearchResults
         If Request.QueryString("search") = "yes" Then
             If Request.QueryString("advancedsearch") = "yes" Then
                 Dim Mailboxes, objFol1, CurrentMailBoxName, Restult As Object
-                Dim Array2D(,), X, Index, Index2, FirstTimeDetermine As Object
-                Dim TempString, TotalLoopCount, TotalUnReadLoopCount, RecordNotFound As Object
-                Dim MessageNumber, UpperLimit, LowerLimit, UnRead As Object
+                Dim Array2D(,), X, Index, Index2 As Object
+                Dim TempString, TotalLoopCount, RecordNotFound As Object
+                Dim MessageNumber, UpperLimit, LowerLimit As Object
                 Dim Encoding As System.Text.Encoding, Subject As Object, Length As Object
                 Dim CoonverToString As Object, ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
@@ -270,7 +270,6 @@ Public Class SearchResults
                                             TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                             If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                                 TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                                UnRead = UnRead + 1
                                             Else
                                                 TempString = TempString & "<Status>R</Status>" & vbCrLf
                                             End If
@@ -378,12 +377,10 @@ Public Class SearchResults
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                         TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                        FirstTimeDetermine = FirstTimeDetermine + 1
                                     Else
                                         TempString = TempString & "<Status>R</Status>" & vbCrLf
                                     End If
                                     TempString = TempString & "</Mail>" & vbCrLf
-                                    TotalUnReadLoopCount = TotalUnReadLoopCount + 1
                                     Index = Index + 1
                                     Index2 = 0
                                     TotalLoopCount = "Yes"
@@ -393,7 +390,6 @@ Public Class SearchResults
                                 Response.End()
                             End If
                             MessageNumber = ""
-                            TotalUnReadLoopCount = 0
                             TempString = TempString & "</Mails>"
                         End If
                     Else
@@ -441,7 +437,7 @@ Public Class SearchResults
                 Dim Mailboxes, objFol1, Restult, Messages As Object
                 Dim Array2D(,), X As Object
                 Dim TempString, TotalLoopCount, SearchQuery As Object
-                Dim MessageNumber, UpperLimit, LowerLimit, UnRead As Object
+                Dim MessageNumber, UpperLimit, LowerLimit As Object
                 Dim Encoding As System.Text.Encoding, Subject As Object
                 Dim ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
@@ -454,7 +450,6 @@ Public Class SearchResults
                 oIMAP4.UserName = Session("User_Name")
                 oIMAP4.Password = Session("Password")
                 oIMAP4.WildCard = "%"
-                UnRead = 0
                 TotalLoopCount = 0
                 SearchQuery = Session("SearchQuery")
                 Mailboxes = oIMAP4.List()
@@ -618,7 +613,6 @@ Public Class SearchResults
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                         TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                        UnRead = UnRead + 1
                                     Else
                                         TempString = TempString & "<Status>R</Status>" & vbCrLf
                                     End If
