@@ -254,9 +254,9 @@ Public Class SearchResults
                                             bytes = EncodingWIN1252.GetBytes(X.subject)
                                             CoonverToString1 = Encoding.GetString(bytes)
                                             ShortSubject = CoonverToString1
-                                            Subject = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                            If Len(CoonverToString1) > Subject Then
-                                                ShortSubject = Left(CoonverToString1, Subject) & " ..."
+                                            Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
+                                            If Len(CoonverToString1) > Length Then
+                                                ShortSubject = Left(CoonverToString1, Length) & " ..."
                                             End If
                                             Date_Renamed = X.Date
                                             If Len(Date_Renamed) = 31 Then
@@ -438,7 +438,7 @@ Public Class SearchResults
                 Dim Array2D(,), X As Object
                 Dim TempString, TotalLoopCount, SearchQuery As Object
                 Dim MessageNumber, UpperLimit, LowerLimit As Object
-                Dim Encoding As System.Text.Encoding, Subject As Object
+                Dim Encoding As System.Text.Encoding, Length As Object
                 Dim ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
                 Dim bytes As Byte(), CoonverToString1 As Object
@@ -597,9 +597,9 @@ Public Class SearchResults
                                     bytes = EncodingWIN1252.GetBytes(X.subject)
                                     CoonverToString1 = Encoding.GetString(bytes)
                                     ShortSubject = CoonverToString1
-                                    Subject = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                    If Len(CoonverToString1) > Subject Then
-                                        ShortSubject = Left(CoonverToString1, Subject) & " ..."
+                                    Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
+                                    If Len(CoonverToString1) > Length Then
+                                        ShortSubject = Left(CoonverToString1, Length) & " ..."
                                     End If
                                     Date_Renamed = X.Date
                                     If Len(Date_Renamed) = 31 Then
