@@ -42,7 +42,7 @@ Public Class SearchResults
             If Request.QueryString("advancedsearch") = "yes" Then
                 Dim Mailboxes, objFol1, CurrentMailBoxName, Restult As Object
                 Dim Array2D(,), X, Index, Index2 As Object
-                Dim TempString, TotalLoopCount, RecordNotFound As Object
+                Dim TempString, TotalLoopCount, RecordFound As Object
                 Dim MessageNumber, UpperLimit, LowerLimit As Object
                 Dim Encoding As System.Text.Encoding, Subject As Object, Length As Object
                 Dim CoonverToString As Object, ShortSubject As Object
@@ -181,7 +181,7 @@ Public Class SearchResults
                 If Session("AdvSelSearchIn") = "All" Then
                     UpperLimit = 0
                     LowerLimit = 0
-                    RecordNotFound = "No"
+                    RecordFound = "No"
                     ReDim Array2D(1, 1)
                     For Each objFol1 In Mailboxes
                         If objFol1.name = "INBOX" Then
@@ -284,7 +284,7 @@ Public Class SearchResults
                                     End If
                                     MessageNumber = ""
                                     TotalLoopCount = 0
-                                    RecordNotFound = "Yes"
+                                    RecordFound = "Yes"
                                     TempString = TempString & "</Mails>"
                                 End If
                             Else
@@ -292,7 +292,7 @@ Public Class SearchResults
                             End If
                         End If
                     Next
-                    If RecordNotFound = "No" Then
+                    If RecordFound = "No" Then
                         TempString = TempString & "<RecordNotFound>yes</RecordNotFound>" & vbCrLf
                     End If
                     TempString = TempString & "</Mailbox>" & vbCrLf
@@ -301,7 +301,7 @@ Public Class SearchResults
                     Index = 0
                     Index2 = 0
                     ReDim Array2D(1, 1)
-                    TotalLoopCount = "No"
+                    RecordFound = "No"
                     oIMAP4.MailBoxName = Session("AdvSelSearchIn")
                     Dim SearchQuery As Object
                     SearchQuery = ""
@@ -383,7 +383,7 @@ Public Class SearchResults
                                     TempString = TempString & "</Mail>" & vbCrLf
                                     Index = Index + 1
                                     Index2 = 0
-                                    TotalLoopCount = "Yes"
+                                    RecordFound = "Yes"
                                 Next
                             Else
                                 Response.Write("2: " & oIMAP4List.ErrorReason & "<br>")
@@ -395,7 +395,7 @@ Public Class SearchResults
                     Else
                         Response.Write("1" & oIMAP4.ErrorReason & "<br>")
                     End If
-                    If TotalLoopCount = "No" Then
+                    If RecordFound = "No" Then
                         TempString = TempString & "<RecordNotFound>yes</RecordNotFound>" & vbCrLf
                     End If
                     TempString = TempString & "</Mailbox>" & vbCrLf
@@ -429,8 +429,8 @@ Public Class SearchResults
                     XmlContainer.Controls.Add(Page.ParseControl(htmlData))
                 End If
             Else
-                Dim RecordNotFound As Object
-                RecordNotFound = "No"
+                Dim RecordFound As Object
+                RecordFound = "No"
                 ' Search Box Search
                 Dim oIMAP4 As New ADVIMAP4Lib.IMAP4
                 Dim oIMAP4List As New ADVIMAP4Lib.IMAP4
@@ -620,7 +620,7 @@ Public Class SearchResults
                                     TotalLoopCount = TotalLoopCount + 1
                                     UpperLimit = UpperLimit + 1
                                     LowerLimit = 0
-                                    RecordNotFound = "Yes"
+                                    RecordFound = "Yes"
 
 
                                 Next
@@ -636,7 +636,7 @@ Public Class SearchResults
                         Response.Write("1: " & oIMAP4.ErrorReason & "<br>")
                     End If
                 Next
-                If RecordNotFound = "No" Then
+                If RecordFound = "No" Then
                     TempString = TempString & "<RecordNotFound>No</RecordNotFound>" & vbCrLf
                 End If
                 TempString = TempString & "</Mailbox>" & vbCrLf
