@@ -47,7 +47,7 @@ Public Class SearchResults
                 Dim Encoding As System.Text.Encoding, Subject As Object, Length As Object
                 Dim CoonverToString As Object, ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
-                Dim bytes As Byte(), CoonverToString1 As Object, Date_Renamed As Object
+                Dim bytes As Byte(), CoonverToString1 As Object, MailDate As Object
 
                 TempString = "<Mails>" & vbCrLf
                 TempString = TempString & "<AdvancedSearchResults>" & "yes" _
@@ -258,13 +258,13 @@ Public Class SearchResults
                                             If Len(CoonverToString1) > Length Then
                                                 ShortSubject = Left(CoonverToString1, Length) & " ..."
                                             End If
-                                            Date_Renamed = X.Date
-                                            If Len(Date_Renamed) = 31 Then
-                                                Date_Renamed = Left(Date_Renamed, 16)
+                                            MailDate = X.Date
+                                            If Len(MailDate) = 31 Then
+                                                MailDate = Left(MailDate, 16)
                                             Else
-                                                Date_Renamed = Left(Date_Renamed, 15)
+                                                MailDate = Left(MailDate, 15)
                                             End If
-                                            TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                            TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                             TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                             TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                             TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
@@ -365,13 +365,13 @@ Public Class SearchResults
                                     If Len(CoonverToString) > Length Then
                                         Subject = Left(CoonverToString, Length) & " ..."
                                     End If
-                                    Date_Renamed = X.Date
-                                    If Len(Date_Renamed) = 31 Then
-                                        Date_Renamed = Left(Date_Renamed, 16)
+                                    MailDate = X.Date
+                                    If Len(MailDate) = 31 Then
+                                        MailDate = Left(MailDate, 16)
                                     Else
-                                        Date_Renamed = Left(Date_Renamed, 15)
+                                        MailDate = Left(MailDate, 15)
                                     End If
-                                    TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                    TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                     TempString = TempString & "<Subject><![CDATA[" & CDataText(Subject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
@@ -442,7 +442,7 @@ Public Class SearchResults
                 Dim ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
                 Dim bytes As Byte(), CoonverToString1 As Object
-                Dim Date_Renamed As Object
+                Dim MailDate As Object
 
                 oIMAP4.ServerName = Session("IMAP4ServerName")
                 oIMAP4.Port = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Port")
@@ -601,13 +601,13 @@ Public Class SearchResults
                                     If Len(CoonverToString1) > Length Then
                                         ShortSubject = Left(CoonverToString1, Length) & " ..."
                                     End If
-                                    Date_Renamed = X.Date
-                                    If Len(Date_Renamed) = 31 Then
-                                        Date_Renamed = Left(Date_Renamed, 16)
+                                    MailDate = X.Date
+                                    If Len(MailDate) = 31 Then
+                                        MailDate = Left(MailDate, 16)
                                     Else
-                                        Date_Renamed = Left(Date_Renamed, 15)
+                                        MailDate = Left(MailDate, 15)
                                     End If
-                                    TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                    TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                     TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
