@@ -47,7 +47,7 @@ Public Class SearchResults
                 Dim Encoding As System.Text.Encoding, Subject As Object, Length As Object
                 Dim CoonverToString As Object, ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
-                Dim bytes As Byte(), CoonverToString1 As Object, MailDate As Object
+                Dim bytes As Byte(), MailDate As Object
 
                 TempString = "<Mails>" & vbCrLf
                 TempString = TempString & "<AdvancedSearchResults>" & "yes" _
@@ -252,11 +252,11 @@ Public Class SearchResults
                                             Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                             EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                             bytes = EncodingWIN1252.GetBytes(X.subject)
-                                            CoonverToString1 = Encoding.GetString(bytes)
-                                            ShortSubject = CoonverToString1
+                                            CoonverToString = Encoding.GetString(bytes)
+                                            ShortSubject = CoonverToString
                                             Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                            If Len(CoonverToString1) > Length Then
-                                                ShortSubject = Left(CoonverToString1, Length) & " ..."
+                                            If Len(CoonverToString) > Length Then
+                                                ShortSubject = Left(CoonverToString, Length) & " ..."
                                             End If
                                             MailDate = X.Date
                                             If Len(MailDate) = 31 Then
@@ -441,7 +441,7 @@ Public Class SearchResults
                 Dim Encoding As System.Text.Encoding, Length As Object
                 Dim ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
-                Dim bytes As Byte(), CoonverToString1 As Object
+                Dim bytes As Byte(), CoonverToString As Object
                 Dim MailDate As Object
 
                 oIMAP4.ServerName = Session("IMAP4ServerName")
@@ -595,11 +595,11 @@ Public Class SearchResults
                                     Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                     EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                     bytes = EncodingWIN1252.GetBytes(X.subject)
-                                    CoonverToString1 = Encoding.GetString(bytes)
-                                    ShortSubject = CoonverToString1
+                                    CoonverToString = Encoding.GetString(bytes)
+                                    ShortSubject = CoonverToString
                                     Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                    If Len(CoonverToString1) > Length Then
-                                        ShortSubject = Left(CoonverToString1, Length) & " ..."
+                                    If Len(CoonverToString) > Length Then
+                                        ShortSubject = Left(CoonverToString, Length) & " ..."
                                     End If
                                     MailDate = X.Date
                                     If Len(MailDate) = 31 Then
