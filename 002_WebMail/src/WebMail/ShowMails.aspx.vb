@@ -84,7 +84,6 @@ Public Class ShowMails
         Dim NoOfMailsToDisplay As Integer
         Dim NextCount As Integer
         Dim SubjectLen As Integer
-        Dim z
 
         mystrXML = ""
         mystrXML = mystrXML & "<Mails>" + vbNewLine
@@ -427,8 +426,7 @@ Public Class ShowMails
                         mystrXML = mystrXML & "<MailboxNames>" + vbNewLine
                         ' INBOX is sent lower-cased. It is a constant, so it needs no escaping.
                         If x.name = "INBOX" Then
-                            z = LCase(x.name)
-                            mystrXML = mystrXML & "<MailboxName>" & z & "</MailboxName>" + vbNewLine
+                            mystrXML = mystrXML & "<MailboxName>" & LCase(x.name) & "</MailboxName>" + vbNewLine
                         Else
                             mystrXML = mystrXML & "<MailboxName>" & EscapeXmlText(x.Name) & "</MailboxName>" + vbNewLine
                         End If
