@@ -44,7 +44,7 @@ Public Class ShowMails
     ''' </summary>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        Dim LoadingColor, x
+        Dim LoadingColor, Folder
         LoadingColor = ConfigurationSettings.AppSettings.Get("LoadingColor")
 
         ' Written directly to the response, so this markup comes before the form's own output.
@@ -420,15 +420,15 @@ Public Class ShowMails
             If objIMAP4.IsError() Then
                 Response.Write("<script language=javascript>top.location = 'Default.aspx';</script>")
             Else
-                For Each x In MailboxNames
+                For Each Folder In MailboxNames
                     ' The folder being shown is left out of the move targets.
-                    If Not (x.Name = Session.Item("MailboxName")) Then
+                    If Not (Folder.Name = Session.Item("MailboxName")) Then
                         mystrXML = mystrXML & "<MailboxNames>" + vbNewLine
                         ' INBOX is sent lower-cased. It is a constant, so it needs no escaping.
-                        If x.name = "INBOX" Then
-                            mystrXML = mystrXML & "<MailboxName>" & LCase(x.name) & "</MailboxName>" + vbNewLine
+                        If Folder.name = "INBOX" Then
+                            mystrXML = mystrXML & "<MailboxName>" & LCase(Folder.name) & "</MailboxName>" + vbNewLine
                         Else
-                            mystrXML = mystrXML & "<MailboxName>" & EscapeXmlText(x.Name) & "</MailboxName>" + vbNewLine
+                            mystrXML = mystrXML & "<MailboxName>" & EscapeXmlText(Folder.Name) & "</MailboxName>" + vbNewLine
                         End If
                         mystrXML = mystrXML & "</MailboxNames>" + vbNewLine
                     End If
@@ -444,32 +444,32 @@ Public Class ShowMails
         ' is shown.
         If Session.Item("Language") <> "" Then
 
-            Dim x1Doc As XmlDocument = New XmlDocument()
-            x1Doc.LoadXml(mystrXML)
+            Dim xmlDoc As XmlDocument = New XmlDocument()
+            xmlDoc.LoadXml(mystrXML)
 
             Dim XslFile
 
             XslFile = (Server.MapPath("Languages") & "/" & Session.Item("Language") & "/ShowMails.xslt")
 
-            Dim transform2 As XslTransform = New XslTransform()
+            Dim transform As XslTransform = New XslTransform()
 
-            Dim x2Resolver As XmlUrlResolver = New XmlUrlResolver()
+            Dim resolver As XmlUrlResolver = New XmlUrlResolver()
 
             ' The resolver passed to Transform serves document() calls in the template and uses
             ' the process's default credentials.
-            x2Resolver.Credentials = System.Net.CredentialCache.DefaultCredentials
+            resolver.Credentials = System.Net.CredentialCache.DefaultCredentials
 
-            Dim writer1 As System.IO.StringWriter = New System.IO.StringWriter()
+            Dim writer As System.IO.StringWriter = New System.IO.StringWriter()
 
-            Dim x2Doc As XmlDocument = New XmlDocument()
+            Dim xslDoc As XmlDocument = New XmlDocument()
 
-            x2Doc.Load(XslFile)
+            xslDoc.Load(XslFile)
 
-            transform2.Load(x2Doc, Nothing, Nothing)
+            transform.Load(xslDoc, Nothing, Nothing)
 
-            transform2.Transform(x1Doc, Nothing, writer1, x2Resolver)
+            transform.Transform(xmlDoc, Nothing, writer, resolver)
 
-            Dim strTableCode As String = writer1.ToString()
+            Dim strTableCode As String = writer.ToString()
 
             ' The transform output is parsed as ASP.NET markup, so server controls in the template
             ' become live controls on this page.
