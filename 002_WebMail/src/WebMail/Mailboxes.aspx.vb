@@ -29,8 +29,8 @@ Namespace WebMail
             Dim MyIMAP4Client As New IMAP4
             Dim Mailbox As Object
             Dim ImapFoldersList As Object
-            Dim MailboxStatus As Object
-            Dim INBOXFolder As Object
+            Dim LowerCaseName As Object
+            Dim Folder As Object
             Dim XmlMailboxList As String
 
             MyIMAP4Client.ServerName = Session("IMAP4ServerName")
@@ -51,10 +51,10 @@ Namespace WebMail
 
                 XmlMailboxList = "<MailboxList>" & vbCrLf
 
-                For Each INBOXFolder In ImapFoldersList
+                For Each Folder In ImapFoldersList
 
                     XmlMailboxList = XmlMailboxList & "<Mailbox>" & vbCrLf
-                    MyIMAP4Client.MailBoxName = INBOXFolder.Name
+                    MyIMAP4Client.MailBoxName = Folder.Name
                     ' Examine opens the folder read-only, so counting its messages leaves their
                     ' flags as they were.
                     Mailbox = MyIMAP4Client.Examine()
@@ -74,12 +74,12 @@ Namespace WebMail
 
                     ' The name is lowercased before the comparison, so the INBOX setting must be
                     ' lowercase to match, whatever case the server uses.
-                    MailboxStatus = LCase(INBOXFolder.Name)
+                    LowerCaseName = LCase(Folder.Name)
 
-                    If MailboxStatus = ConfigurationSettings.AppSettings("INBOX") Then
+                    If LowerCaseName = ConfigurationSettings.AppSettings("INBOX") Then
                         ' This holds the lowercased server name, which equals the INBOX setting
                         ' here.
-                        XmlMailboxList = XmlMailboxList & "<INBOX>" & MailboxStatus & "</INBOX>" & vbCrLf
+                        XmlMailboxList = XmlMailboxList & "<INBOX>" & LowerCaseName & "</INBOX>" & vbCrLf
                         XmlMailboxList = XmlMailboxList & "<INBOXFolder>" & ConfigurationSettings.AppSettings("INBOX") & "</INBOXFolder>" & vbCrLf
                         XmlMailboxList = XmlMailboxList & "<FolderName>" & ConfigurationSettings.AppSettings("INBOX") & "</FolderName>" & vbCrLf
                         XmlMailboxList = XmlMailboxList & "<MailsCount>" & Mailbox.Exists & "</MailsCount>" & vbCrLf
@@ -87,7 +87,7 @@ Namespace WebMail
                         ' does, the count from an earlier request stays in the session.
                         Session("INBOXMailsCount") = Mailbox.Exists
                     Else
-                        XmlMailboxList = XmlMailboxList & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(INBOXFolder.Name)) & "</MailboxName>" & vbCrLf
+                        XmlMailboxList = XmlMailboxList & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(Folder.Name)) & "</MailboxName>" & vbCrLf
                         XmlMailboxList = XmlMailboxList & "<MailsCount>" & Mailbox.Exists & "</MailsCount>" & vbCrLf
                     End If
 
