@@ -269,7 +269,6 @@ Public Class MailManager
                 End If
                 'Element's Dynamic Values
                 Dim cc, AddMoreLength
-                cc = 0
                 AddMoreLength = -1
                 If Not (Request.Cookies("AddMoreLength") Is Nothing) AndAlso IsNumeric(Request.Cookies("AddMoreLength").Value) Then
                     AddMoreLength = CDbl(Request.Cookies("AddMoreLength").Value)
@@ -386,8 +385,6 @@ Public Class MailManager
             Response.Write("<script language=javascript>top.location = 'Default.aspx';</script>")
         End Try
         EmailID = Request.Form("txtPrimaryEmail")
-        Dim contactRoot As System.Xml.XmlElement
-        contactRoot = XMLDoc.DocumentElement
         Contacts = XMLDoc.SelectNodes("//Contact")
         If Not (Contacts Is Nothing) Then
             For Each Contact In Contacts
@@ -399,7 +396,6 @@ Public Class MailManager
         CheckExistingRecord = returnMSG
     End Function
     Public Function ContactDetails()
-        Dim cc
         Dim contactNode As System.Xml.XmlNode
         Dim nodeList As System.Xml.XmlNodeList
         Dim DesiredNode
@@ -417,10 +413,7 @@ Public Class MailManager
                 Response.Write("<script language=javascript>top.location = 'Default.aspx';</script>")
             End Try
             ContactEmail = Request.QueryString("email")
-            Dim root As System.Xml.XmlElement
-            root = XMLDoc.DocumentElement
             nodeList = XMLDoc.SelectNodes("//Contact")
-            cc = nodeList.Count
             If Not (nodeList Is Nothing) Then
                 For Each contactNode In nodeList
                     If (contactNode.Attributes.GetNamedItem("id").Value = ContactEmail) Then
