@@ -35,10 +35,10 @@ Public Class ComposeMail
             Session("Forward") = ""
             Session("Clean") = "Clean"
         End If
-        Dim from, dt, toCstr, cc, contentStr, contentHTML, subjectStr As String
+        Dim from, dt, toStr, cc, contentStr, contentHTML, subjectStr As String
 
         from = CDataText(Session("MailFrom"))
-        toCstr = Session("MailTo")
+        toStr = Session("MailTo")
         dt = Session("MailDate")
         cc = CDataText(Session("MailCc"))
         subjectStr = CDataText(Session("MailSubject"))
@@ -85,7 +85,7 @@ Public Class ComposeMail
             MailsString = MailsString & "<AttachmentCount><![CDATA[" & attachmentNum & "]]></AttachmentCount>" & vbCrLf
             MailsString = MailsString & "</Attachments>" & vbCrLf
             MailsString = MailsString & "<To><![CDATA[" & from & "]]></To>" & vbCrLf
-            MailsString = MailsString & "<From><![CDATA[" & toCstr & "]]></From>" & vbCrLf
+            MailsString = MailsString & "<From><![CDATA[" & toStr & "]]></From>" & vbCrLf
             MailsString = MailsString & "<Date><![CDATA[" & dt & "]]></Date>" & vbCrLf
             MailsString = MailsString & "<TextAreaFocus>yes</TextAreaFocus>" & vbCrLf
             MailsString = MailsString & "<Append>yes</Append>" & vbCrLf
@@ -95,7 +95,7 @@ Public Class ComposeMail
         ElseIf Request.QueryString("option") = "replyall" Then
             Session("Clean") = ""
             MailsString = MailsString & "<To><![CDATA[" & from & "]]></To>" & vbCrLf
-            MailsString = MailsString & "<From><![CDATA[" & toCstr & "]]></From>" & vbCrLf
+            MailsString = MailsString & "<From><![CDATA[" & toStr & "]]></From>" & vbCrLf
             MailsString = MailsString & "<Cc><![CDATA[" & cc & "]]></Cc>" & vbCrLf
             MailsString = MailsString & "<Date><![CDATA[" & dt & "]]></Date>" & vbCrLf
 
@@ -108,7 +108,7 @@ Public Class ComposeMail
         ElseIf Request.QueryString("option") = "reply" Then
             Session("Clean") = ""
             MailsString = MailsString & "<To><![CDATA[" & from & "]]></To>" & vbCrLf
-            MailsString = MailsString & "<From><![CDATA[" & toCstr & "]]></From>" & vbCrLf
+            MailsString = MailsString & "<From><![CDATA[" & toStr & "]]></From>" & vbCrLf
             MailsString = MailsString & "<Date><![CDATA[" & dt & "]]></Date>" & vbCrLf
             MailsString = MailsString & "<TextAreaFocus>yes</TextAreaFocus>" & vbCrLf
 
