@@ -38,7 +38,6 @@ Public Class MessageDetails
 
         'Put user code to initialize the page here
         Dim strMessage As String
-        Dim strTemp As String
         Dim objImapMail As ADVIMAP4Lib.IMAP4
         Dim objMessages As Object
         Dim objHeaderFields As Object
@@ -63,7 +62,6 @@ Public Class MessageDetails
         Dim asciiBytes() As Byte
         If Page.IsPostBack = False Then
 
-            strTemp = Request.QueryString("MessageID")
             objImapMail = New ADVIMAP4Lib.IMAP4
             objImapMail.ServerName = Session("IMAP4ServerName") 'Send Server name
             objImapMail.Port = CType(Configuration.ConfigurationSettings.AppSettings("IMAP4Port"), Integer)   'Send Port number
