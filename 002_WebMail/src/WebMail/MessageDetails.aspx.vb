@@ -45,10 +45,10 @@ Public Class MessageDetails
         Dim objElement As Object
         Dim objMailboxName As Object
         Dim ServerPath As Object
-        Dim strMessage2 As String
-        Dim strTemp2 As String
-        Dim lngTemp2 As Integer
-        Dim lngTemp3 As Integer
+        Dim strSentRest As String
+        Dim strSavedRest As String
+        Dim lngSentTab As Integer
+        Dim lngSavedTab As Integer
         Dim strAttachmentSent As Object
         Dim strAttachmentsaved As Object
         Dim arrAttachmentSent() As Object
@@ -128,30 +128,30 @@ Public Class MessageDetails
                     Session("MailSubject") = strstring
                     strMessage = strMessage & "<Subject><![CDATA[" & CDataText(strstring) & "]]></Subject>" & vbCrLf
 
-                    strMessage2 = strAttachmentSent
-                    strTemp2 = strAttachmentsaved
+                    strSentRest = strAttachmentSent
+                    strSavedRest = strAttachmentsaved
                     lngAttachmentCounter = 0
-                    ReDim arrAttachmentSent(UBound(Split(strMessage2, vbTab)))
-                    ReDim arrAttachmentSaved(UBound(Split(strMessage2, vbTab)))
+                    ReDim arrAttachmentSent(UBound(Split(strSentRest, vbTab)))
+                    ReDim arrAttachmentSaved(UBound(Split(strSentRest, vbTab)))
                     strMessage = strMessage & "<Attachments>" & vbCrLf
-                    While strMessage2 <> "!"
+                    While strSentRest <> "!"
                         Session("AttachmentsCount") = lngAttachmentCounter
                         strMessage = strMessage & "<Attach>" & vbCrLf
-                        lngTemp2 = strMessage2.IndexOf(vbTab)
-                        lngTemp3 = strTemp2.IndexOf(vbTab)
-                        If lngTemp2 > -1 Then
-                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & Left(strMessage2, lngTemp2) & "]]></AttachmentSent>" & vbCrLf
-                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & Left(strTemp2, lngTemp3) & "]]></AttachmentSaved>" & vbCrLf
-                            arrAttachmentSent(lngAttachmentCounter) = Left(strMessage2, lngTemp2)
-                            arrAttachmentSaved(lngAttachmentCounter) = Left(strTemp2, lngTemp3)
-                            strMessage2 = Mid(strMessage2, lngTemp2 + 2)
-                            strTemp2 = Mid(strTemp2, lngTemp3 + 2)
+                        lngSentTab = strSentRest.IndexOf(vbTab)
+                        lngSavedTab = strSavedRest.IndexOf(vbTab)
+                        If lngSentTab > -1 Then
+                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & Left(strSentRest, lngSentTab) & "]]></AttachmentSent>" & vbCrLf
+                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & Left(strSavedRest, lngSavedTab) & "]]></AttachmentSaved>" & vbCrLf
+                            arrAttachmentSent(lngAttachmentCounter) = Left(strSentRest, lngSentTab)
+                            arrAttachmentSaved(lngAttachmentCounter) = Left(strSavedRest, lngSavedTab)
+                            strSentRest = Mid(strSentRest, lngSentTab + 2)
+                            strSavedRest = Mid(strSavedRest, lngSavedTab + 2)
                         Else
-                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & strMessage2 & "]]></AttachmentSent>" & vbCrLf
-                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & strTemp2 & "]]></AttachmentSaved>" & vbCrLf
-                            arrAttachmentSent(lngAttachmentCounter) = strMessage2
-                            arrAttachmentSaved(lngAttachmentCounter) = strTemp2
-                            strMessage2 = "!"
+                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & strSentRest & "]]></AttachmentSent>" & vbCrLf
+                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & strSavedRest & "]]></AttachmentSaved>" & vbCrLf
+                            arrAttachmentSent(lngAttachmentCounter) = strSentRest
+                            arrAttachmentSaved(lngAttachmentCounter) = strSavedRest
+                            strSentRest = "!"
                         End If
                         strMessage = strMessage & "</Attach>" & vbCrLf
                         lngAttachmentCounter = lngAttachmentCounter + 1
