@@ -56,10 +56,10 @@ Public Class MessageDetails
         Dim lngAttachmentCounter As Integer
         Dim strXmlFilePath As Object
         Dim strhtml As String
-        Dim encoding1 As System.Text.Encoding
-        Dim encoding2 As System.Text.Encoding
+        Dim utf8Encoding As System.Text.Encoding
+        Dim win1252Encoding As System.Text.Encoding
         Dim strstring As Object
-        Dim asciiBytes() As Byte
+        Dim win1252Bytes() As Byte
         If Page.IsPostBack = False Then
 
             objImapMail = New ADVIMAP4Lib.IMAP4
@@ -121,10 +121,10 @@ Public Class MessageDetails
                     strMessage = strMessage & "<From><![CDATA[" & CDataText(objElement.From) & "]]></From>" & vbCrLf
                     strMessage = strMessage & "<To><![CDATA[" & CDataText(objElement.To) & "]]></To>" & vbCrLf
                     strMessage = strMessage & "<Cc><![CDATA[" & CDataText(objElement.Cc) & "]]></Cc>" & vbCrLf
-                    encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                    encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                    asciiBytes = encoding2.GetBytes(objElement.Subject)
-                    strstring = encoding1.GetString(asciiBytes)
+                    utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                    win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                    win1252Bytes = win1252Encoding.GetBytes(objElement.Subject)
+                    strstring = utf8Encoding.GetString(win1252Bytes)
                     Session("MailSubject") = strstring
                     strMessage = strMessage & "<Subject><![CDATA[" & CDataText(strstring) & "]]></Subject>" & vbCrLf
 
@@ -184,20 +184,20 @@ Public Class MessageDetails
                         strMessage = strMessage & "</ExtraHeaders>" & vbCrLf
                     Next
                     If objElement.HTMLText = "" Then
-                        encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                        encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                        asciiBytes = encoding2.GetBytes(objElement.Text)
-                        strstring = encoding1.GetString(asciiBytes)
+                        utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                        win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                        win1252Bytes = win1252Encoding.GetBytes(objElement.Text)
+                        strstring = utf8Encoding.GetString(win1252Bytes)
                         strMessage = strMessage & "<MessageBody><![CDATA[" & Replace(Server.HtmlEncode(strstring), vbCrLf, "<br>") & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailText") = strstring
                         Session("MailHTMLText") = ""
                     Else
 
-                        encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                        encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                        asciiBytes = encoding2.GetBytes(objElement.HTMLText)
-                        strstring = encoding1.GetString(asciiBytes)
+                        utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                        win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                        win1252Bytes = win1252Encoding.GetBytes(objElement.HTMLText)
+                        strstring = utf8Encoding.GetString(win1252Bytes)
                         strMessage = strMessage & "<MessageBody><![CDATA[" & CDataText(strstring) & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailHTMLText") = strstring
