@@ -99,8 +99,7 @@ Partial Public Class RightHeader
 
             For Each LoopVariable In Mailboxes
                 If LoopVariable.name = "INBOX" Then
-                    Dim Fname1 As Object = LCase(LoopVariable.name)
-                    XmlOutput = XmlOutput & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(Fname1)) & "</MailboxName>" & vbCrLf
+                    XmlOutput = XmlOutput & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(LCase(LoopVariable.name))) & "</MailboxName>" & vbCrLf
                 Else
                     XmlOutput = XmlOutput & "<MailboxName>" & System.Security.SecurityElement.Escape(CStr(LoopVariable.Name)) & "</MailboxName>" & vbCrLf
                 End If
