@@ -38,7 +38,6 @@ Public Class MessageDetails
 
         'Put user code to initialize the page here
         Dim strMessage As String
-        Dim strTemp As String
         Dim objImapMail As ADVIMAP4Lib.IMAP4
         Dim objMessages As Object
         Dim objHeaderFields As Object
@@ -46,10 +45,10 @@ Public Class MessageDetails
         Dim objElement As Object
         Dim objMailboxName As Object
         Dim ServerPath As Object
-        Dim strMessage2 As String
-        Dim strTemp2 As String
-        Dim lngTemp2 As Integer
-        Dim lngTemp3 As Integer
+        Dim strSentRest As String
+        Dim strSavedRest As String
+        Dim lngSentTab As Integer
+        Dim lngSavedTab As Integer
         Dim strAttachmentSent As Object
         Dim strAttachmentsaved As Object
         Dim arrAttachmentSent() As Object
@@ -57,13 +56,12 @@ Public Class MessageDetails
         Dim lngAttachmentCounter As Integer
         Dim strXmlFilePath As Object
         Dim strhtml As String
-        Dim encoding1 As System.Text.Encoding
-        Dim encoding2 As System.Text.Encoding
+        Dim utf8Encoding As System.Text.Encoding
+        Dim win1252Encoding As System.Text.Encoding
         Dim strstring As Object
-        Dim asciiBytes() As Byte
+        Dim win1252Bytes() As Byte
         If Page.IsPostBack = False Then
 
-            strTemp = Request.QueryString("MessageID")
             objImapMail = New ADVIMAP4Lib.IMAP4
             objImapMail.ServerName = Session("IMAP4ServerName") 'Send Server name
             objImapMail.Port = CType(Configuration.ConfigurationSettings.AppSettings("IMAP4Port"), Integer)   'Send Port number
@@ -123,37 +121,37 @@ Public Class MessageDetails
                     strMessage = strMessage & "<From><![CDATA[" & CDataText(objElement.From) & "]]></From>" & vbCrLf
                     strMessage = strMessage & "<To><![CDATA[" & CDataText(objElement.To) & "]]></To>" & vbCrLf
                     strMessage = strMessage & "<Cc><![CDATA[" & CDataText(objElement.Cc) & "]]></Cc>" & vbCrLf
-                    encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                    encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                    asciiBytes = encoding2.GetBytes(objElement.Subject)
-                    strstring = encoding1.GetString(asciiBytes)
+                    utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                    win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                    win1252Bytes = win1252Encoding.GetBytes(objElement.Subject)
+                    strstring = utf8Encoding.GetString(win1252Bytes)
                     Session("MailSubject") = strstring
                     strMessage = strMessage & "<Subject><![CDATA[" & CDataText(strstring) & "]]></Subject>" & vbCrLf
 
-                    strMessage2 = strAttachmentSent
-                    strTemp2 = strAttachmentsaved
+                    strSentRest = strAttachmentSent
+                    strSavedRest = strAttachmentsaved
                     lngAttachmentCounter = 0
-                    ReDim arrAttachmentSent(UBound(Split(strMessage2, vbTab)))
-                    ReDim arrAttachmentSaved(UBound(Split(strMessage2, vbTab)))
+                    ReDim arrAttachmentSent(UBound(Split(strSentRest, vbTab)))
+                    ReDim arrAttachmentSaved(UBound(Split(strSentRest, vbTab)))
                     strMessage = strMessage & "<Attachments>" & vbCrLf
-                    While strMessage2 <> "!"
+                    While strSentRest <> "!"
                         Session("AttachmentsCount") = lngAttachmentCounter
                         strMessage = strMessage & "<Attach>" & vbCrLf
-                        lngTemp2 = strMessage2.IndexOf(vbTab)
-                        lngTemp3 = strTemp2.IndexOf(vbTab)
-                        If lngTemp2 > -1 Then
-                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & Left(strMessage2, lngTemp2) & "]]></AttachmentSent>" & vbCrLf
-                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & Left(strTemp2, lngTemp3) & "]]></AttachmentSaved>" & vbCrLf
-                            arrAttachmentSent(lngAttachmentCounter) = Left(strMessage2, lngTemp2)
-                            arrAttachmentSaved(lngAttachmentCounter) = Left(strTemp2, lngTemp3)
-                            strMessage2 = Mid(strMessage2, lngTemp2 + 2)
-                            strTemp2 = Mid(strTemp2, lngTemp3 + 2)
+                        lngSentTab = strSentRest.IndexOf(vbTab)
+                        lngSavedTab = strSavedRest.IndexOf(vbTab)
+                        If lngSentTab > -1 Then
+                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & Left(strSentRest, lngSentTab) & "]]></AttachmentSent>" & vbCrLf
+                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & Left(strSavedRest, lngSavedTab) & "]]></AttachmentSaved>" & vbCrLf
+                            arrAttachmentSent(lngAttachmentCounter) = Left(strSentRest, lngSentTab)
+                            arrAttachmentSaved(lngAttachmentCounter) = Left(strSavedRest, lngSavedTab)
+                            strSentRest = Mid(strSentRest, lngSentTab + 2)
+                            strSavedRest = Mid(strSavedRest, lngSavedTab + 2)
                         Else
-                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & strMessage2 & "]]></AttachmentSent>" & vbCrLf
-                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & strTemp2 & "]]></AttachmentSaved>" & vbCrLf
-                            arrAttachmentSent(lngAttachmentCounter) = strMessage2
-                            arrAttachmentSaved(lngAttachmentCounter) = strTemp2
-                            strMessage2 = "!"
+                            strMessage = strMessage & "<AttachmentSent><![CDATA[" & strSentRest & "]]></AttachmentSent>" & vbCrLf
+                            strMessage = strMessage & "<AttachmentSaved><![CDATA[" & strSavedRest & "]]></AttachmentSaved>" & vbCrLf
+                            arrAttachmentSent(lngAttachmentCounter) = strSentRest
+                            arrAttachmentSaved(lngAttachmentCounter) = strSavedRest
+                            strSentRest = "!"
                         End If
                         strMessage = strMessage & "</Attach>" & vbCrLf
                         lngAttachmentCounter = lngAttachmentCounter + 1
@@ -186,20 +184,20 @@ Public Class MessageDetails
                         strMessage = strMessage & "</ExtraHeaders>" & vbCrLf
                     Next
                     If objElement.HTMLText = "" Then
-                        encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                        encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                        asciiBytes = encoding2.GetBytes(objElement.Text)
-                        strstring = encoding1.GetString(asciiBytes)
+                        utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                        win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                        win1252Bytes = win1252Encoding.GetBytes(objElement.Text)
+                        strstring = utf8Encoding.GetString(win1252Bytes)
                         strMessage = strMessage & "<MessageBody><![CDATA[" & Replace(Server.HtmlEncode(strstring), vbCrLf, "<br>") & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailText") = strstring
                         Session("MailHTMLText") = ""
                     Else
 
-                        encoding1 = System.Text.Encoding.GetEncoding("UTF-8")
-                        encoding2 = System.Text.Encoding.GetEncoding("windows-1252")
-                        asciiBytes = encoding2.GetBytes(objElement.HTMLText)
-                        strstring = encoding1.GetString(asciiBytes)
+                        utf8Encoding = System.Text.Encoding.GetEncoding("UTF-8")
+                        win1252Encoding = System.Text.Encoding.GetEncoding("windows-1252")
+                        win1252Bytes = win1252Encoding.GetBytes(objElement.HTMLText)
+                        strstring = utf8Encoding.GetString(win1252Bytes)
                         strMessage = strMessage & "<MessageBody><![CDATA[" & CDataText(strstring) & "]]></MessageBody>" & vbCrLf
                         'Sets values to be used while forwarding mail
                         Session("MailHTMLText") = strstring

@@ -41,13 +41,13 @@ Public Class SearchResults
         If Request.QueryString("search") = "yes" Then
             If Request.QueryString("advancedsearch") = "yes" Then
                 Dim Mailboxes, objFol1, CurrentMailBoxName, Restult As Object
-                Dim Array2D(,), X, Index, Index2, FirstTimeDetermine As Object
-                Dim TempString, TotalLoopCount, TotalUnReadLoopCount, RecordNotFound As Object
-                Dim MessageNumber, UpperLimit, LowerLimit, UnRead As Object
+                Dim Array2D(,), X, Index, Index2 As Object
+                Dim TempString, TotalLoopCount, RecordFound As Object
+                Dim MessageNumber, UpperLimit, LowerLimit As Object
                 Dim Encoding As System.Text.Encoding, Subject As Object, Length As Object
                 Dim CoonverToString As Object, ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
-                Dim bytes As Byte(), CoonverToString1 As Object, Date_Renamed As Object
+                Dim bytes As Byte(), MailDate As Object
 
                 TempString = "<Mails>" & vbCrLf
                 TempString = TempString & "<AdvancedSearchResults>" & "yes" _
@@ -181,7 +181,7 @@ Public Class SearchResults
                 If Session("AdvSelSearchIn") = "All" Then
                     UpperLimit = 0
                     LowerLimit = 0
-                    RecordNotFound = "No"
+                    RecordFound = "No"
                     ReDim Array2D(1, 1)
                     For Each objFol1 In Mailboxes
                         If objFol1.name = "INBOX" Then
@@ -252,25 +252,24 @@ Public Class SearchResults
                                             Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                             EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                             bytes = EncodingWIN1252.GetBytes(X.subject)
-                                            CoonverToString1 = Encoding.GetString(bytes)
-                                            ShortSubject = CoonverToString1
-                                            Subject = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                            If Len(CoonverToString1) > Subject Then
-                                                ShortSubject = Left(CoonverToString1, Subject) & " ..."
+                                            CoonverToString = Encoding.GetString(bytes)
+                                            ShortSubject = CoonverToString
+                                            Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
+                                            If Len(CoonverToString) > Length Then
+                                                ShortSubject = Left(CoonverToString, Length) & " ..."
                                             End If
-                                            Date_Renamed = X.Date
-                                            If Len(Date_Renamed) = 31 Then
-                                                Date_Renamed = Left(Date_Renamed, 16)
+                                            MailDate = X.Date
+                                            If Len(MailDate) = 31 Then
+                                                MailDate = Left(MailDate, 16)
                                             Else
-                                                Date_Renamed = Left(Date_Renamed, 15)
+                                                MailDate = Left(MailDate, 15)
                                             End If
-                                            TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                            TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                             TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                             TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                             TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                             If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                                 TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                                UnRead = UnRead + 1
                                             Else
                                                 TempString = TempString & "<Status>R</Status>" & vbCrLf
                                             End If
@@ -285,7 +284,7 @@ Public Class SearchResults
                                     End If
                                     MessageNumber = ""
                                     TotalLoopCount = 0
-                                    RecordNotFound = "Yes"
+                                    RecordFound = "Yes"
                                     TempString = TempString & "</Mails>"
                                 End If
                             Else
@@ -293,7 +292,7 @@ Public Class SearchResults
                             End If
                         End If
                     Next
-                    If RecordNotFound = "No" Then
+                    If RecordFound = "No" Then
                         TempString = TempString & "<RecordNotFound>yes</RecordNotFound>" & vbCrLf
                     End If
                     TempString = TempString & "</Mailbox>" & vbCrLf
@@ -302,7 +301,7 @@ Public Class SearchResults
                     Index = 0
                     Index2 = 0
                     ReDim Array2D(1, 1)
-                    TotalLoopCount = "No"
+                    RecordFound = "No"
                     oIMAP4.MailBoxName = Session("AdvSelSearchIn")
                     Dim SearchQuery As Object
                     SearchQuery = ""
@@ -366,40 +365,37 @@ Public Class SearchResults
                                     If Len(CoonverToString) > Length Then
                                         Subject = Left(CoonverToString, Length) & " ..."
                                     End If
-                                    Date_Renamed = X.Date
-                                    If Len(Date_Renamed) = 31 Then
-                                        Date_Renamed = Left(Date_Renamed, 16)
+                                    MailDate = X.Date
+                                    If Len(MailDate) = 31 Then
+                                        MailDate = Left(MailDate, 16)
                                     Else
-                                        Date_Renamed = Left(Date_Renamed, 15)
+                                        MailDate = Left(MailDate, 15)
                                     End If
-                                    TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                    TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                     TempString = TempString & "<Subject><![CDATA[" & CDataText(Subject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                         TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                        FirstTimeDetermine = FirstTimeDetermine + 1
                                     Else
                                         TempString = TempString & "<Status>R</Status>" & vbCrLf
                                     End If
                                     TempString = TempString & "</Mail>" & vbCrLf
-                                    TotalUnReadLoopCount = TotalUnReadLoopCount + 1
                                     Index = Index + 1
                                     Index2 = 0
-                                    TotalLoopCount = "Yes"
+                                    RecordFound = "Yes"
                                 Next
                             Else
                                 Response.Write("2: " & oIMAP4List.ErrorReason & "<br>")
                                 Response.End()
                             End If
                             MessageNumber = ""
-                            TotalUnReadLoopCount = 0
                             TempString = TempString & "</Mails>"
                         End If
                     Else
                         Response.Write("1" & oIMAP4.ErrorReason & "<br>")
                     End If
-                    If TotalLoopCount = "No" Then
+                    If RecordFound = "No" Then
                         TempString = TempString & "<RecordNotFound>yes</RecordNotFound>" & vbCrLf
                     End If
                     TempString = TempString & "</Mailbox>" & vbCrLf
@@ -433,20 +429,20 @@ Public Class SearchResults
                     XmlContainer.Controls.Add(Page.ParseControl(htmlData))
                 End If
             Else
-                Dim RecordNotFound As Object
-                RecordNotFound = "No"
+                Dim RecordFound As Object
+                RecordFound = "No"
                 ' Search Box Search
                 Dim oIMAP4 As New ADVIMAP4Lib.IMAP4
                 Dim oIMAP4List As New ADVIMAP4Lib.IMAP4
                 Dim Mailboxes, objFol1, Restult, Messages As Object
                 Dim Array2D(,), X As Object
                 Dim TempString, TotalLoopCount, SearchQuery As Object
-                Dim MessageNumber, UpperLimit, LowerLimit, UnRead As Object
-                Dim Encoding As System.Text.Encoding, Subject As Object
+                Dim MessageNumber, UpperLimit, LowerLimit As Object
+                Dim Encoding As System.Text.Encoding, Length As Object
                 Dim ShortSubject As Object
                 Dim EncodingWIN1252 As System.Text.Encoding
-                Dim bytes As Byte(), CoonverToString1 As Object
-                Dim Date_Renamed As Object
+                Dim bytes As Byte(), CoonverToString As Object
+                Dim MailDate As Object
 
                 oIMAP4.ServerName = Session("IMAP4ServerName")
                 oIMAP4.Port = System.Configuration.ConfigurationSettings.AppSettings("IMAP4Port")
@@ -454,7 +450,6 @@ Public Class SearchResults
                 oIMAP4.UserName = Session("User_Name")
                 oIMAP4.Password = Session("Password")
                 oIMAP4.WildCard = "%"
-                UnRead = 0
                 TotalLoopCount = 0
                 SearchQuery = Session("SearchQuery")
                 Mailboxes = oIMAP4.List()
@@ -600,25 +595,24 @@ Public Class SearchResults
                                     Encoding = System.Text.Encoding.GetEncoding("UTF-8")
                                     EncodingWIN1252 = System.Text.Encoding.GetEncoding("windows-1252")
                                     bytes = EncodingWIN1252.GetBytes(X.subject)
-                                    CoonverToString1 = Encoding.GetString(bytes)
-                                    ShortSubject = CoonverToString1
-                                    Subject = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
-                                    If Len(CoonverToString1) > Subject Then
-                                        ShortSubject = Left(CoonverToString1, Subject) & " ..."
+                                    CoonverToString = Encoding.GetString(bytes)
+                                    ShortSubject = CoonverToString
+                                    Length = System.Configuration.ConfigurationSettings.AppSettings("SubjectLength")
+                                    If Len(CoonverToString) > Length Then
+                                        ShortSubject = Left(CoonverToString, Length) & " ..."
                                     End If
-                                    Date_Renamed = X.Date
-                                    If Len(Date_Renamed) = 31 Then
-                                        Date_Renamed = Left(Date_Renamed, 16)
+                                    MailDate = X.Date
+                                    If Len(MailDate) = 31 Then
+                                        MailDate = Left(MailDate, 16)
                                     Else
-                                        Date_Renamed = Left(Date_Renamed, 15)
+                                        MailDate = Left(MailDate, 15)
                                     End If
-                                    TempString = TempString & "<Date><![CDATA[" & Date_Renamed & "]]></Date>" & vbCrLf
+                                    TempString = TempString & "<Date><![CDATA[" & MailDate & "]]></Date>" & vbCrLf
                                     TempString = TempString & "<Subject><![CDATA[" & CDataText(ShortSubject) & "]]></Subject>" & vbCrLf
                                     TempString = TempString & "<ContentType><![CDATA[" & X.ContentType & "]]></ContentType>" & vbCrLf
                                     TempString = TempString & "<UID><![CDATA[" & X.UID & "]]></UID>" & vbCrLf
                                     If InStr(UCase(X.Flags), "\SEEN") = 0 Then
                                         TempString = TempString & "<Status>U</Status>" & vbCrLf
-                                        UnRead = UnRead + 1
                                     Else
                                         TempString = TempString & "<Status>R</Status>" & vbCrLf
                                     End If
@@ -626,7 +620,7 @@ Public Class SearchResults
                                     TotalLoopCount = TotalLoopCount + 1
                                     UpperLimit = UpperLimit + 1
                                     LowerLimit = 0
-                                    RecordNotFound = "Yes"
+                                    RecordFound = "Yes"
 
 
                                 Next
@@ -642,7 +636,7 @@ Public Class SearchResults
                         Response.Write("1: " & oIMAP4.ErrorReason & "<br>")
                     End If
                 Next
-                If RecordNotFound = "No" Then
+                If RecordFound = "No" Then
                     TempString = TempString & "<RecordNotFound>No</RecordNotFound>" & vbCrLf
                 End If
                 TempString = TempString & "</Mailbox>" & vbCrLf
