@@ -221,8 +221,8 @@ namespace WebMail.PDA
 			Label lbl = (Label)e.Item.FindControl("lblEventTime");
 			HyperLink hlk = (HyperLink)e.Item.FindControl("hlkEvent");
 
-			string format1 = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "hh:mm tt" : "HH:mm";
-			string format2 = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "dd MMM yyyy hh:mm tt" : "dd MMM yyyy HH:mm";
+			string timeFormat = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "hh:mm tt" : "HH:mm";
+			string dateTimeFormat = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "dd MMM yyyy hh:mm tt" : "dd MMM yyyy HH:mm";
 
 			CalendarEvent evt = (CalendarEvent)e.Item.DataItem;
 
@@ -231,15 +231,15 @@ namespace WebMail.PDA
 				&& evt.event_timefrom.Year == evt.event_timetill.Year)
 			{
 				lbl.Text = string.Format("{0} - {1}"
-				   , evt.event_timefrom.ToString(format1, CultureInfo.InvariantCulture)
-				   , evt.event_timetill.ToString(format1, CultureInfo.InvariantCulture)
+				   , evt.event_timefrom.ToString(timeFormat, CultureInfo.InvariantCulture)
+				   , evt.event_timetill.ToString(timeFormat, CultureInfo.InvariantCulture)
 				   );
 			}
 			else
 			{
 				lbl.Text = string.Format("{0} - {1}"
-				   , evt.event_timefrom.ToString(format2, CultureInfo.InvariantCulture)
-				   , evt.event_timetill.ToString(format2, CultureInfo.InvariantCulture)
+				   , evt.event_timefrom.ToString(dateTimeFormat, CultureInfo.InvariantCulture)
+				   , evt.event_timetill.ToString(dateTimeFormat, CultureInfo.InvariantCulture)
 				   );
 			}
 

@@ -161,22 +161,22 @@ namespace WebMail.PDA
                 lblEventSubject.Text = Server.HtmlEncode(current_event.event_name);
                 divMessage.InnerText = current_event.event_text;
 
-                string format1 = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "hh:mm tt" : "HH:mm";
-                string format2 = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "dd MMM yyyy hh:mm tt" : "dd MMM yyyy HH:mm";
+                string timeFormat = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "hh:mm tt" : "HH:mm";
+                string dateTimeFormat = (acct.UserOfAccount.Settings.DefaultTimeFormat == TimeFormats.F12) ? "dd MMM yyyy hh:mm tt" : "dd MMM yyyy HH:mm";
 
                 if (current_event.event_timefrom.Day == current_event.event_timetill.Day
                     && current_event.event_timefrom.Month == current_event.event_timetill.Month
                     && current_event.event_timefrom.Year == current_event.event_timetill.Year)
                 {
                     lblEventTime.Text = string.Format("{0} - {1}"
-                                                        , current_event.event_timefrom.ToString(format1, CultureInfo.InvariantCulture)
-                                                        , current_event.event_timetill.ToString(format1, CultureInfo.InvariantCulture));
+                                                        , current_event.event_timefrom.ToString(timeFormat, CultureInfo.InvariantCulture)
+                                                        , current_event.event_timetill.ToString(timeFormat, CultureInfo.InvariantCulture));
                 }
                 else
                 {
                     lblEventTime.Text = string.Format("{0} - {1}"
-                                                        , current_event.event_timefrom.ToString(format2, CultureInfo.InvariantCulture)
-                                                        , current_event.event_timetill.ToString(format2, CultureInfo.InvariantCulture));
+                                                        , current_event.event_timefrom.ToString(dateTimeFormat, CultureInfo.InvariantCulture)
+                                                        , current_event.event_timetill.ToString(dateTimeFormat, CultureInfo.InvariantCulture));
                 }
             }
             else
