@@ -10,7 +10,7 @@ fi
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 dlls=$(ls tests/*/bin/Debug/net48/*.Tests.dll)
 out=$(mktemp -d)
-mono "$runner" $dlls -noColor -xml "$out/results.xml"
+mono "$runner" $dlls -noColor -noappdomain -xml "$out/results.xml"
 rc=$?
 python3 - "$out/results.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET

@@ -34,7 +34,7 @@ namespace WebMail.Tests
 
 		private static string FindRepoRoot()
 		{
-			string dir = AppDomain.CurrentDomain.BaseDirectory;
+			string dir = Path.GetDirectoryName(typeof(TestData).Assembly.Location);
 			while (!File.Exists(Path.Combine(dir, "WebMail.sln"))) dir = Path.GetDirectoryName(dir);
 			return dir;
 		}
